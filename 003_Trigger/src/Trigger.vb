@@ -8,7 +8,7 @@ Module Trigger
 	Public Sub Main()
 		' The executable's own name picks the trigger, e.g. "Sin.exe" in the startup folder gives
 		' "Sin".
-		sTriggerName = System.Windows.Forms.Application.ExecutablePath.Replace(System.Windows.Forms.Application.StartupPath & "\", "").Replace(".exe", "")
+		sTriggerName = System.Windows.Forms.Application.ExecutablePath.Replace(System.Windows.Forms.Application.StartupPath & IO.Path.DirectorySeparatorChar, "").Replace(".exe", "")
 		Dim sInput(1) As String
 		sInput(0) = "ChangeTrigger"
 		sInput(1) = sTriggerName

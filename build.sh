@@ -1,0 +1,14 @@
+#!/bin/bash
+# Builds every part and lays out the run folder out/: the host's folder, with the plug-in's
+# programs under Plugins/Fenmelix/TriggerCalc as Module1.cAppPath expects.
+set -e
+cd "$(dirname "$0")"
+OUT=out
+APP=$OUT/Plugins/Fenmelix/TriggerCalc
+mkdir -p "$APP/Data"
+dotnet build 003_Trigger/src/Trigger.vbproj -nologo -v q -c Release -o build/Trigger
+dotnet build 002_EntryTrigger/src/EntryTrigger.vbproj -nologo -v q -c Release -o build/EntryTrigger
+cp build/Trigger/Trigger.exe build/EntryTrigger/EntryTrigger.exe "$APP/"
+for lib in user32 kernel32; do
+  gcc -shared -fPIC -O2 -o "$APP/lib$lib.so" stubs/user32.c
+done
