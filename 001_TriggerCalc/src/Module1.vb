@@ -24,7 +24,7 @@ Imports Fenmelix.Act.Controls
 
 Imports Act.Framework.Activities
 
-Module Module1
+Public Module Module1
     Public cAppName As String = "TriggerCalc"
     Public cAppVersion As String = "4.4.04"
     Public cSoftwareCode As String = "TGC"

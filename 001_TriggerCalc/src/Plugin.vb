@@ -253,7 +253,7 @@ Public Class Plugin
 
             ACTAPP.RegisterCommand(urn, Handler, Act.UI.RegisterType.PublicCommand)
             parentControl.AddSubItem(commandbar)
-            Dim objIcon2 As New Drawing.Icon(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase.Substring(8)) & "\\Fenmelix\\" & cAppName & "\\" & cAppName & ".ico")
+            Dim objIcon2 As New Drawing.Icon(System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath) & "\\Fenmelix\\" & cAppName & "\\" & cAppName & ".ico")
 
             Dim cmds1 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Contact Detail Toolbar")
             Dim cmds2 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Contact List Toolbar")

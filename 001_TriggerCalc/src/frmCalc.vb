@@ -335,6 +335,7 @@ Public Class frmCalc
                     ' Calculations run only while cCurrentCompany matches record r. After 100
                     ' checks without a match the record is passed over with nothing calculated.
                     Do
+                        cCurrentCompany = ACTAPP.ApplicationState.CurrentCompany
                         If cCurrentCompany.ID.ToString = u Then
                             For i = 0 To m_fCalculations.GetUpperBound(0)
                                 Dim iniread As New IniReader(m_fCalculations(i).Fullname)
@@ -424,6 +425,7 @@ Public Class frmCalc
                     ' Calculations run only while cCurrentGroup matches record r. After 100 checks
                     ' without a match the record is passed over with nothing calculated.
                     Do
+                        cCurrentGroup = ACTAPP.ApplicationState.CurrentGroup
                         If cCurrentGroup.ID.ToString = u Then
                             For i = 0 To m_fCalculations.GetUpperBound(0)
                                 Dim iniread As New IniReader(m_fCalculations(i).Fullname)

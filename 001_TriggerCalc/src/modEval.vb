@@ -915,7 +915,7 @@ Module modEval
 
         Select Case sParams(0)
             Case "yyyy"
-                If CDate(sParams(2)) < DateSerial(Year(CDate(sParams(2))), Month(CDate(sParams(1))), Day(CDate(sParams(1)))) Then
+                If CDate(sParams(2)) < DateSerial(Year(CDate(sParams(2))), Month(CDate(sParams(1))), Microsoft.VisualBasic.DateAndTime.Day(CDate(sParams(1)))) Then
                     Function_DateDiff -= 1
                 End If
 
