@@ -1,16 +1,31 @@
 #!/bin/bash
-# Builds everything, then runs the tests under a virtual display; ends with "N passed, N failed".
+# Builds everything, then runs the tests under a virtual display from a copy of the run folder
+# (build/run), so the plug-in finds its folders as under the host; ends with "N passed, N failed".
 set -e
 cd "$(dirname "$0")"
 bash build.sh
-dotnet build tests/Tests.vbproj -nologo -v q -c Release -o build/tests
-export MONO_IOMAP=all
+TAG=${BUILD_TAG:+-$BUILD_TAG}
+RUN=build/run$TAG
+RES=build/tests$TAG
+dotnet build tests/Tests.vbproj -nologo -v q -c Release
+rm -rf $RUN $RUN-registry $RES && mkdir -p $RES
+cp -r out$TAG $RUN
+cp ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/*.dll ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe $RUN/
+cat > $RUN/xunit.console.exe.config <<'XML'
+<?xml version="1.0" encoding="utf-8"?>
+<configuration>
+  <runtime>
+    <assemblyBinding xmlns="urn:schemas-microsoft-com:asm.v1"><probing privatePath="Plugins" /></assemblyBinding>
+  </runtime>
+</configuration>
+XML
+export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/$RUN-registry"
 set +e
-xvfb-run -a mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" build/tests/Tests.dll -noshadow -xml build/tests/results.xml | tee build/tests/output.txt
+xvfb-run -a -s "-screen 0 1024x768x24" mono $RUN/xunit.console.exe build/bin/$BUILD_TAG/Tests/Tests.dll -noshadow -noappdomain -xml $RES/results.xml | tee $RES/output.txt
 status=${PIPESTATUS[0]}
-python3 - <<'PY'
-import xml.etree.ElementTree as ET
-a = ET.parse("build/tests/results.xml").getroot().find("assembly")
+RES=$RES python3 - <<'PY'
+import os, xml.etree.ElementTree as ET
+a = ET.parse(os.environ["RES"] + "/results.xml").getroot().find("assembly")
 print(f"{int(a.get('passed'))} passed, {int(a.get('failed')) + int(a.get('errors', 0))} failed")
 PY
 exit $status

@@ -10,7 +10,7 @@ Imports Trigger.Messaging
 ''' Messenger listening on the plug-in's port.
 ''' </summary>
 Public Class MessagingTests
-    Public Shared ReadOnly AppPath As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "out", "Plugins", "Fenmelix", "TriggerCalc"))
+    Public Shared ReadOnly AppPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Plugins", "Fenmelix", "TriggerCalc")
 
     ''' <summary>
     ''' Runs a program of the run folder under mono, copied first under another name when one is
