@@ -18,3 +18,4 @@ for lib in user32 kernel32; do
   gcc -shared -fPIC -O2 -o "$APP/lib$lib.so" stubs/user32.c
   cp "$APP/lib$lib.so" "$OUT/Plugins/"
 done
+cp -n stubs/Sample.pad "$OUT/Sample.pad"

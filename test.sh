@@ -21,7 +21,8 @@ cat > $RUN/xunit.console.exe.config <<'XML'
 XML
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/$RUN-registry"
 set +e
-xvfb-run -a -s "-screen 0 1024x768x24" mono $RUN/xunit.console.exe build/bin/$BUILD_TAG/Tests/Tests.dll -noshadow -noappdomain -xml $RES/results.xml | tee $RES/output.txt
+# A window manager, as on a desktop: forms are activated only under one.
+timeout 1800 xvfb-run -a -s "-screen 0 1024x768x24" bash -c "openbox >/dev/null 2>&1 & sleep 1; mono $RUN/xunit.console.exe build/bin/$BUILD_TAG/Tests/Tests.dll -noshadow -noappdomain -xml $RES/results.xml" | tee $RES/output.txt
 status=${PIPESTATUS[0]}
 RES=$RES python3 - <<'PY'
 import os, xml.etree.ElementTree as ET
