@@ -28,6 +28,8 @@ Public Class HostSession
         Registry.CurrentUser.CreateSubKey("Software\Fenmelix\TriggerCalc\Application").SetValue("DataFile", DataPath)
         TriggerCalc.Module1.bAllowed = TrialAccepted
         TriggerCalc.Module1.ACTFM = New Act.Framework.ActFramework
+        ' A new host process starts with no password remembered from an earlier logon.
+        GetType(TriggerCalc.Module1).GetField("sPassWord", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
         Window = MainWindow.Start(DatabasePath, Path.Combine(RunPath, "Plugins"), User, Password)
         Window.Show()
         Application.DoEvents()

@@ -87,4 +87,124 @@ Public Class PluginJobTests
             Assert.Equal("Northwind Tools/238.80", s.Value("Contact.Company"))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Writes a calculation Total = Quantity * Unit Price and a trigger Totals running it on the
+    ''' current record, with its program (a copy of Trigger.exe) beside it.
+    ''' </summary>
+    Private Shared Sub WriteTotalsTrigger(ByVal s As HostSession)
+        s.WriteDataFile("CONT_Total.cal", "Calculation", "TargetField", "Contact.Total", "Calculation", "Overwrite", "3",
+                        "Calculation", "Calc", "[Contact.Quantity] * [Contact.UnitPrice]")
+        s.WriteDataFile("CONT_Totals.trg", "Target", "Modify", "0", "Calculations", "Calc0", "Total", "DB", "Path", s.DatabasePath)
+        File.Copy(Path.Combine(Module1.cAppPath, "Trigger.exe"), Path.Combine(s.DataPath, "CONT_Totals.exe"))
+    End Sub
+
+    ''' <summary>
+    ''' Assigns a trigger to run when a contact field changes, through the TriggerCalc window's
+    ''' Assign menu, and returns the View all report.
+    ''' </summary>
+    Private Shared Function AssignOnChange(ByVal s As HostSession, ByVal Field As String, ByVal Trigger As String) As String
+        Dim sNotice As String = Nothing
+        HostSession.OnNext(Of FormMain)(
+            Sub(m)
+                HostSession.OnNext(Of frmChooseField)(
+                    Sub(c)
+                        For Each d As Object In c.CboTargetField.Items
+                            If d.Name = Field Then c.CboTargetField.SelectedItem = d
+                        Next
+                        HostSession.OnNext(Of frmAssignment)(
+                            Sub(a)
+                                For Each t As Object In a.cboTriggers.Items
+                                    If TypeOf t Is FileInfoExt AndAlso t.TruncatedFileName = Trigger Then a.cboTriggers.SelectedItem = t
+                                Next
+                                a.rbChangeTrigger.Checked = True
+                                a.btnOK.PerformClick()
+                            End Sub)
+                        c.btnAssign.PerformClick()
+                        Try
+                            c.btnViewAll.PerformClick()
+                        Catch ex As System.ComponentModel.Win32Exception
+                            ' No program here opens .txt files; the report is written all the same.
+                        End Try
+                        HostSession.OnNextMessage(Sub(t) sNotice = t)
+                        c.btnClose.PerformClick()
+                    End Sub)
+                m.mnuAssign.PerformClick()
+                m.Close()
+            End Sub)
+        s.OpenTriggerCalc()
+        Assert.StartsWith("You need to close and re-start", sNotice)
+        Return File.ReadAllText(Path.Combine(Module1.cAppPath, "FieldAssignments.txt"))
+    End Function
+
+    <Fact>
+    Public Sub AssigningATriggerSetsTheFieldProgramsAndIsReported()
+        Using s As New HostSession
+            WriteTotalsTrigger(s)
+            Dim sReport As String = AssignOnChange(s, "Contact.Quantity", "Totals")
+            Assert.Contains("Quantity - On Change: Totals", sReport)
+            Dim Events As Act.Framework.MutableEntities.FieldEventsAttribute = New clsTrigger(s.App.ActFramework.Contacts.GetContactFieldDescriptor("Contact.Quantity")).FieldEvents
+            Assert.Equal("File://" & Module1.cAppPath & "\EntryTrigger.exe", Events.FieldEnter)
+            Assert.Equal("File://" & Path.Combine(s.DataPath, "CONT_Totals.exe"), Events.FieldChange)
+            Assert.Equal("None://", Events.FieldLeave)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The current view's field control of that field.
+    ''' </summary>
+    Private Shared Function FieldControl(ByVal s As HostSession, ByVal Field As String) As Control
+        Dim Found As Control = Nothing
+        Dim Walk As Action(Of Control) = Sub(Parent)
+                                             For Each c As Control In Parent.Controls
+                                                 If TypeOf c Is Act.UI.PickList.NuPicklistControl AndAlso CType(c, Act.UI.PickList.NuPicklistControl).ContactFieldDescriptor.Name = Field Then Found = c
+                                                 Walk(c)
+                                             Next
+                                         End Sub
+        Walk(s.App.CurrentView)
+        Return Found
+    End Function
+
+    <Fact>
+    Public Sub EnteringAnAssignedFieldRecordsItsHandle()
+        Using s As New HostSession
+            WriteTotalsTrigger(s)
+            AssignOnChange(s, "Contact.Quantity", "Totals")
+            s.Window.Activate()
+            FieldControl(s, "Contact.Quantity").Focus()
+            Assert.True(HostSession.WaitFor(Function() Registry.CurrentUser.OpenSubKey("Software\Fenmelix\TriggerCalc\FieldHandles")?.GetValue("Contact.Quantity") IsNot Nothing))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangingAnAssignedFieldRunsItsTrigger()
+        Using s As New HostSession
+            WriteTotalsTrigger(s)
+            AssignOnChange(s, "Contact.Quantity", "Totals")
+            s.Window.Activate()
+            Dim Quantity As Control = FieldControl(s, "Contact.Quantity")
+            Quantity.Focus()
+            Quantity.Text = "10"
+            FieldControl(s, "Contact.Phone").Focus()
+            Assert.True(HostSession.WaitFor(Function() s.Value("Contact.Total") = "199.00"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LayoutButtonRunsItsTrigger()
+        Using s As New HostSession
+            WriteTotalsTrigger(s)
+            Dim Button As Button = Nothing
+            Dim Walk As Action(Of Control) = Sub(Parent)
+                                                 For Each c As Control In Parent.Controls
+                                                     If TypeOf c Is Button AndAlso c.Text = "Recalc" Then Button = c
+                                                     Walk(c)
+                                                 Next
+                                             End Sub
+            Walk(s.App.CurrentView)
+            Assert.Equal("CONT_Totals", Button.Tag)
+            Button.PerformClick()
+            Assert.Equal("238.80", s.Value("Contact.Total"))
+        End Using
+    End Sub
 End Class
