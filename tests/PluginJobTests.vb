@@ -194,17 +194,131 @@ Public Class PluginJobTests
     Public Sub LayoutButtonRunsItsTrigger()
         Using s As New HostSession
             WriteTotalsTrigger(s)
-            Dim Button As Button = Nothing
-            Dim Walk As Action(Of Control) = Sub(Parent)
-                                                 For Each c As Control In Parent.Controls
-                                                     If TypeOf c Is Button AndAlso c.Text = "Recalc" Then Button = c
-                                                     Walk(c)
-                                                 Next
-                                             End Sub
-            Walk(s.App.CurrentView)
+            Dim Button As Button = LayoutButton(s, "Recalc")
             Assert.Equal("CONT_Totals", Button.Tag)
             Button.PerformClick()
             Assert.Equal("238.80", s.Value("Contact.Total"))
+        End Using
+    End Sub
+
+    Private Shared Sub WriteCalc(ByVal s As HostSession, ByVal Name As String, ByVal Target As String, ByVal Overwrite As String, ByVal Formula As String)
+        s.WriteDataFile(Name & ".cal", "Calculation", "TargetField", Target, "Calculation", "Overwrite", Overwrite, "Calculation", "Calc", Formula)
+    End Sub
+
+    Private Shared Sub WriteTrigger(ByVal s As HostSession, ByVal Name As String, ByVal Modify As String, ByVal ParamArray Calcs() As String)
+        Dim Values As New List(Of String) From {"Target", "Modify", Modify, "DB", "Path", s.DatabasePath}
+        For i As Integer = 0 To Calcs.Length - 1
+            Values.AddRange({"Calculations", "Calc" & i, Calcs(i)})
+        Next
+        s.WriteDataFile(Name & ".trg", Values.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub TriggerWritesEachFieldTypeByItsOverwriteRule()
+        Using s As New HostSession
+            WriteCalc(s, "CONT_Birthday", "Contact.Birthday", "3", """2001-02-03""")
+            WriteCalc(s, "CONT_LastMeeting", "Contact.LastMeeting", "3", """2024-03-01 10:30""")
+            WriteCalc(s, "CONT_CallTime", "Contact.CallTime", "3", """14:05""")
+            WriteCalc(s, "CONT_Discount", "Contact.Discount", "3", "1 / 8")
+            WriteCalc(s, "CONT_Quantity", "Contact.Quantity", "3", "7.6")
+            WriteCalc(s, "CONT_Phone", "Contact.Phone", "3", """555-0199""")
+            WriteCalc(s, "CONT_Customer", "Contact.Customer", "3", "1 > 2")
+            WriteCalc(s, "CONT_Name", "Contact.Name", "0", """Nobody""")
+            WriteCalc(s, "CONT_Total", "Contact.Total", "0", "[Contact.Quantity] * 2")
+            WriteCalc(s, "CONT_Company", "Contact.Company", "2", """""")
+            WriteTrigger(s, "CONT_Types", "0", "Birthday", "LastMeeting", "CallTime", "Discount", "Quantity", "Phone", "Customer", "Name", "Total", "Company")
+            RunFromWindow(s, "Types", "rbCurRecord")
+            Assert.Equal({CStr(#2/3/2001#), CStr(#3/1/2024 10:30:00 AM#), CStr(#2:05:00 PM#), "0.13", "8", "5550199", "False", "Anna Berg", "16.00", "Northwind Tools"},
+                         {"Birthday", "LastMeeting", "CallTime", "Discount", "Quantity", "Phone", "Customer", "Name", "Total", "Company"}.Select(Function(f) s.Value("Contact." & f)).ToArray)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs a trigger on a list from the TriggerCalc window and returns the progress window's
+    ''' last message, once the run is over.
+    ''' </summary>
+    Private Shared Function RunOnList(ByVal s As HostSession, ByVal Trigger As String, ByVal Target As String) As String
+        Dim sMessage As String = Nothing
+        HostSession.OnNext(Of frmCalc)(Sub(f)
+                                           HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.ProgressBar1.Value = 100)
+                                           sMessage = f.lblMessage.Text
+                                           f.btnClose.PerformClick()
+                                       End Sub)
+        RunFromWindow(s, Trigger, Target)
+        Return sMessage
+    End Function
+
+    <Fact>
+    Public Sub TriggerRunsOnAllContactsAndCountsThem()
+        Using s As New HostSession
+            WriteTotalsTrigger(s)
+            Assert.Equal("3 contacts processed out of 3", RunOnList(s, "Totals", "rbAll"))
+            Dim Totals As New List(Of String)
+            For i As Integer = 1 To 3
+                Totals.Add(s.Value("Contact.Total"))
+                s.Window.MoveNext()
+            Next
+            Assert.Equal({"238.80", "750.00", "190.00"}, Totals)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TriggerRunsOnTheCompanyAndGroupLookups()
+        Using s As New HostSession
+            WriteCalc(s, "COMP_Staff", "Company.Employees", "3", "[Company.Employees] + 1")
+            WriteTrigger(s, "COMP_Staff", "1", "Staff")
+            WriteCalc(s, "GRP_Members", "Group.Members", "3", "[Group.Members] * 2")
+            WriteTrigger(s, "GRP_Members", "1", "Members")
+            s.Window.ShowView("Act.UI.ICompanyListView")
+            Assert.Equal("2 companies processed out of 2", RunOnList(s, "Staff", "rbCurLookup"))
+            s.Window.ShowView("Act.UI.IGroupListView")
+            Assert.Equal("2 groups processed out of 2", RunOnList(s, "Members", "rbCurLookup"))
+            Dim Values As New List(Of String)
+            For Each View As String In {"Act.UI.ICompanyDetailView", "Act.UI.IGroupDetailView"}
+                s.Window.ShowView(View)
+                s.Window.MoveFirst()
+                Values.Add(s.Value(If(View.Contains("Company"), "Company.Employees", "Group.Members")))
+                s.Window.MoveNext()
+                Values.Add(s.Value(If(View.Contains("Company"), "Company.Employees", "Group.Members")))
+            Next
+            Assert.Equal({"121", "36", "4", "2"}, Values)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The current view's button of that caption.
+    ''' </summary>
+    Private Shared Function LayoutButton(ByVal s As HostSession, ByVal Caption As String) As Button
+        Dim Found As Button = Nothing
+        Dim Walk As Action(Of Control) = Sub(Parent)
+                                             For Each c As Control In Parent.Controls
+                                                 If TypeOf c Is Button AndAlso c.Text = Caption Then Found = c
+                                                 Walk(c)
+                                             Next
+                                         End Sub
+        Walk(s.App.CurrentView)
+        Return Found
+    End Function
+
+    <Fact>
+    Public Sub PromptMeAsksForTheRecords()
+        Using s As New HostSession
+            WriteCalc(s, "CONT_Total", "Contact.Total", "3", "[Contact.Quantity] * [Contact.UnitPrice]")
+            WriteTrigger(s, "CONT_Totals", "3", "Total")
+            HostSession.OnNext(Of FormLookup)(Sub(f)
+                                                  HostSession.Find(Of RadioButton)(f, "rbAllRecords").Checked = True
+                                                  HostSession.Find(Of Button)(f, "btnOK").PerformClick()
+                                              End Sub)
+            Dim sMessage As String = Nothing
+            HostSession.OnNext(Of frmCalc)(Sub(f)
+                                               HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.ProgressBar1.Value = 100)
+                                               sMessage = f.lblMessage.Text
+                                               f.btnClose.PerformClick()
+                                           End Sub)
+            LayoutButton(s, "Recalc").PerformClick()
+            Assert.Equal("3 contacts processed out of 3", sMessage)
+            s.Window.MoveLast()
+            Assert.Equal("190.00", s.Value("Contact.Total"))
         End Using
     End Sub
 End Class
