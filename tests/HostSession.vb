@@ -28,7 +28,11 @@ Public Class HostSession
         Registry.CurrentUser.CreateSubKey("Software\Fenmelix\TriggerCalc\Application").SetValue("DataFile", DataPath)
         TriggerCalc.Module1.bAllowed = TrialAccepted
         TriggerCalc.Module1.ACTFM = New Act.Framework.ActFramework
-        ' A new host process starts with no password remembered from an earlier logon.
+        ' A new host process starts as the unregistered edition, with no formula left aborted and no
+        ' password remembered from an earlier logon.
+        TriggerCalc.Module1.Version = TriggerCalc.Module1.VersionType.Regular
+        TriggerCalc.modEval.bAborted = False
+        TriggerCalc.modEval.bFunctionWithoutResult = False
         GetType(TriggerCalc.Module1).GetField("sPassWord", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
         Window = MainWindow.Start(DatabasePath, Path.Combine(RunPath, "Plugins"), User, Password)
         Window.Show()

@@ -234,16 +234,23 @@ Public Class PluginJobTests
     End Sub
 
     ''' <summary>
+    ''' Closes the next progress window once its run is over and hands on its last message.
+    ''' </summary>
+    Private Shared Sub OnProgressDone(ByVal Seen As Action(Of String))
+        HostSession.OnNext(Of frmCalc)(Sub(f)
+                                           HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.ProgressBar1.Value = 100)
+                                           Seen(f.lblMessage.Text)
+                                           f.btnClose.PerformClick()
+                                       End Sub)
+    End Sub
+
+    ''' <summary>
     ''' Runs a trigger on a list from the TriggerCalc window and returns the progress window's
     ''' last message, once the run is over.
     ''' </summary>
     Private Shared Function RunOnList(ByVal s As HostSession, ByVal Trigger As String, ByVal Target As String) As String
         Dim sMessage As String = Nothing
-        HostSession.OnNext(Of frmCalc)(Sub(f)
-                                           HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.ProgressBar1.Value = 100)
-                                           sMessage = f.lblMessage.Text
-                                           f.btnClose.PerformClick()
-                                       End Sub)
+        OnProgressDone(Sub(m) sMessage = m)
         RunFromWindow(s, Trigger, Target)
         Return sMessage
     End Function
@@ -310,15 +317,107 @@ Public Class PluginJobTests
                                                   HostSession.Find(Of Button)(f, "btnOK").PerformClick()
                                               End Sub)
             Dim sMessage As String = Nothing
-            HostSession.OnNext(Of frmCalc)(Sub(f)
-                                               HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.ProgressBar1.Value = 100)
-                                               sMessage = f.lblMessage.Text
-                                               f.btnClose.PerformClick()
-                                           End Sub)
+            OnProgressDone(Sub(m) sMessage = m)
             LayoutButton(s, "Recalc").PerformClick()
             Assert.Equal("3 contacts processed out of 3", sMessage)
             s.Window.MoveLast()
             Assert.Equal("190.00", s.Value("Contact.Total"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Opens the TriggerCalc window, lets Use work in it, then closes it.
+    ''' </summary>
+    Private Shared Sub InWindow(ByVal s As HostSession, ByVal Use As Action(Of FormMain))
+        HostSession.OnNext(Of FormMain)(Sub(f)
+                                            Use(f)
+                                            f.Close()
+                                        End Sub)
+        s.OpenTriggerCalc()
+    End Sub
+
+    <Fact>
+    Public Sub PreferencesMoveTheDataFolderAndTurnTracingOn()
+        Using s As New HostSession
+            Dim sOther As String = Path.Combine(s.DataPath, "..", "Other")
+            Directory.CreateDirectory(sOther)
+            WriteTotalsTrigger(s)
+            For Each f As String In Directory.GetFiles(s.DataPath)
+                File.Move(f, Path.Combine(sOther, Path.GetFileName(f)))
+            Next
+            File.Delete(Path.Combine(Module1.cAppPath, "Trace.log"))
+            Dim Listed As New List(Of String)
+            InWindow(s, Sub(f)
+                            HostSession.OnNext(Of FormBrowseForFolder)(Sub(b)
+                                                                           b.txtLocation.Text = sOther
+                                                                           HostSession.OnNextMessage(Sub(m) Assert.StartsWith("Tracing has been enable", m))
+                                                                           b.chkTracingOn.Checked = True
+                                                                           b.btnOK.PerformClick()
+                                                                       End Sub)
+                            f.mnuPreferences.PerformClick()
+                            For Each Item As Object In f.cboTriggers.Items
+                                Listed.Add(Item.TruncatedFileName)
+                            Next
+                        End Sub)
+            Assert.Equal({"Totals"}, Listed)
+            RunFromWindow(s, "Totals", "rbCurRecord")
+            Dim sTrace As String = File.ReadAllText(Path.Combine(Module1.cAppPath, "Trace.log"))
+            Assert.Contains("Calculation before parentheses: ""12"" * ""19.90""", sTrace)
+            Assert.Contains("Result: 238.80", sTrace)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IntegrateAddsTheButtonToCompanyViews()
+        Using s As New HostSession
+            InWindow(s, Sub(f)
+                            HostSession.OnNext(Of FormIntegrate)(Sub(i)
+                                                                     HostSession.Find(Of CheckBox)(i, "chkCompany").Checked = True
+                                                                     HostSession.Find(Of Button)(i, "btnOK").PerformClick()
+                                                                 End Sub)
+                            f.mnuIntegrate.PerformClick()
+                        End Sub)
+            s.Window.ShowView("Act.UI.ICompanyDetailView")
+            Assert.NotNull(s.BarEntry("Company Detail Toolbar"))
+            Assert.Null(s.BarEntry("Group Detail Toolbar"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheEditionAndRefusesACode()
+        Using s As New HostSession(TrialAccepted:=False)
+            HostSession.OnNext(Of FormTrial)(Sub(t) HostSession.Find(Of Button)(t, "btnContinue").PerformClick())
+            Dim sStatus As String = Nothing
+            Dim sMessage As String = Nothing
+            InWindow(s, Sub(f)
+                            HostSession.OnNext(Of FormAboutReg)(
+                                Sub(a)
+                                    sStatus = HostSession.Find(Of Label)(a, "lblStatus").Text
+                                    HostSession.OnNext(Of FormAboutReg)(Sub(b)
+                                                                            HostSession.Find(Of TextBox)(b, "txtUserName").Text = "Admin"
+                                                                            HostSession.Find(Of TextBox)(b, "txtRegCode").Text = "12345678901234"
+                                                                            HostSession.OnNextMessage(Sub(m) sMessage = m)
+                                                                            HostSession.Find(Of Button)(b, "btnRegister").PerformClick()
+                                                                        End Sub)
+                                    HostSession.Find(Of Button)(a, "btnClose").PerformClick()
+                                End Sub)
+                            f.mnuAbout.PerformClick()
+                        End Sub)
+            Assert.StartsWith("Unregistered", sStatus)
+            Assert.Equal("Sorry. This is not a valid registration code!", sMessage)
+            Assert.Null(Registry.CurrentUser.OpenSubKey("Software\Fenmelix\TriggerCalc\Registration").GetValue("Admin"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ManualThatIsMissingIsReported()
+        Using s As New HostSession
+            Dim sMessage As String = Nothing
+            InWindow(s, Sub(f)
+                            HostSession.OnNextMessage(Sub(m) sMessage = m)
+                            f.mnuManual.PerformClick()
+                        End Sub)
+            Assert.StartsWith("Either you don't have Acrobat Reader installed", sMessage)
         End Using
     End Sub
 End Class

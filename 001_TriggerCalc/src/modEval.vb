@@ -8,9 +8,9 @@ Module modEval
     Public sMsgBox As String
     Const FUNC_OBJ As String = " Now Time Day Weekday Weekdayname Month " & _
     "Monthname Year Hour Minute Second Ucase Lcase Trim Ltrim Rtrim Len Space Val " & _
-    "Abs Sgn Sqr Int If Min MinC Max MaxC Count CountC CountBlank CountIf " & _
-    "Avg Large Small Cos Sin Tan Exp Atn Log Left Right Mid DateDiff " & _
-    "DateAdd DatePart Format Fv Ipmt Nper Pmt Pv Rate Round Mod "
+    "Abs Sign Sqrt Int If Min MinC Max MaxC Count CountC CountBlank CountIf " & _
+    "Avg Large Small Cos Sin Tan Exp Atan Log Left Right Mid DateDiff " & _
+    "DateAdd DatePart Format Fv Ipmt Nper Pmt Pv Rate Round Mod String Run Age Replace ReplaceWord "
     Public bFunctionWithoutResult As Boolean
     Public sDecimal As String = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
     Public Function Eval(ByVal expr As String, ByVal Reset As Boolean) As String
@@ -248,6 +248,12 @@ Module modEval
                         Case "xor"
                             o = CBool(o) Xor CBool(Token(expr, lpos))
 
+                        Case "eqv"
+                            o = CBool(o) = CBool(Token(expr, lpos))
+
+                        Case "imp"
+                            o = Not CBool(o) Or CBool(Token(expr, lpos))
+
                     End Select
 
                     If bAborted Then Return lTotal
@@ -432,7 +438,7 @@ Module modEval
                                     Token = Financial_Function(sMsg, _Token, 4, 2)
 
                                 Case "rate"
-                                    Token = Financial_Function(sMsg, _Token, 5, 3)
+                                    Token = Financial_Function(sMsg, _Token, 5, 2)
 
                                 Case "if"
                                     Token = If_Function(_Token)
@@ -592,7 +598,7 @@ Module modEval
         If bAmpersand = False Then
             If IsNumeric(Token) AndAlso Not bFormatFunction Then
                 Token = CDec(Token)
-            ElseIf IsDate(Token) AndAlso Not IsNumeric(Token) Then
+            ElseIf IsDate(Token) AndAlso Not IsNumeric(Token) AndAlso Not bFormatFunction Then
                 Token = CDate(Token)
             End If
         End If
@@ -765,7 +771,7 @@ Module modEval
         End If
 
         If Not IsDate(sParams(2)) Then
-            MsgBox("The 3rd argument of the DateAdd function is not a date!")
+            sMsgBox = "The 3rd argument of the DateAdd function is not a date!"
             bAborted = True
             Exit Function
         End If
@@ -931,6 +937,7 @@ Module modEval
     Private Function Function_Age(ByVal sValue As String)
         Dim dDate As Date
 
+        sValue = Eval(sValue, False)
         If sValue <> "" Then
 
             If IsDate(sValue) Then
@@ -985,7 +992,7 @@ Module modEval
         If sParams(0) <> "" Then
             If UBound(sParams) = 2 Then
 
-                If CInt(sParams(1)) >= Len(sParams(0)) Then
+                If CInt(sParams(1)) > Len(sParams(0)) Then
                     Function_Mid = sParams(0)
                 Else
                     If CInt(sParams(1)) + CInt(sParams(2)) <= Len(sParams(0)) Then
@@ -996,7 +1003,7 @@ Module modEval
                 End If
 
             Else
-                If CInt(sParams(1)) >= Len(sParams(0)) Then
+                If CInt(sParams(1)) > Len(sParams(0)) Then
                     Function_Mid = sParams(0)
                 Else
                     Function_Mid = Mid(sParams(0), CInt(sParams(1)))
@@ -1049,7 +1056,7 @@ Module modEval
 
         Dim sParams() As String = Split_It(sValue)
 
-        If UBound(sParams) > 1 Then
+        If UBound(sParams) <> 1 Then
             sMsgBox = "Invalid number of arguments in the Left Function."
             bAborted = True
             Exit Function
@@ -1095,16 +1102,17 @@ Module modEval
             Exit Function
         End If
 
+        Dim dValues(UBound(sParams) - 1) As Decimal
         For iCount = 1 To UBound(sParams)
-            sParams(iCount) = Eval(sParams(iCount), False)
+            dValues(iCount - 1) = CDec(Eval(sParams(iCount), False))
         Next
 
-        Array.Sort(sParams)
+        Array.Sort(dValues)
 
         If Upper Then
-            GetXthValue = sParams(0)
+            GetXthValue = dValues(dValues.Length - CInt(sParams(0)))
         Else
-            GetXthValue = sParams(sParams.GetUpperBound(0))
+            GetXthValue = dValues(CInt(sParams(0)) - 1)
         End If
 
 
@@ -1343,7 +1351,7 @@ Module modEval
             sParams(1) = Eval(sParams(1), False)
 
             If Not IsNumeric(sParams(1)) Then
-                sMsgBox = "The first argument of the Round function needs to be numeric."
+                sMsgBox = "The second argument of the Round function needs to be numeric."
                 bAborted = True
                 Exit Function
             Else
@@ -1397,7 +1405,7 @@ Module modEval
         Dim sParams() As String = Split_It(sValue)
 
         If UBound(sParams) < iMinArg Then
-            sMsgBox = "The " & sFn & " function requires at least " & iMinArg & " arguments."
+            sMsgBox = "The " & sFn & " function requires at least " & iMinArg + 1 & " arguments."
             bAborted = True
             Exit Function
         End If
@@ -1423,6 +1431,7 @@ Module modEval
                 bAborted = True
                 sMsgBox = "all arguments of the " & sFn & " function need to be numeric." & ControlChars.Cr & _
                           "Argument #" & iCount + 1 & " is not."
+                Exit Function
             End If
         Next
 
@@ -1470,7 +1479,7 @@ Module modEval
     End Function
 
     Private Function Roundup(ByVal sVal As String, ByVal iDecimal As Integer)
-        Return Format$(sVal, "0" & sDecimal & StrDup(iDecimal, "0"))
+        Return Format$(CDbl(sVal), "0" & sDecimal & StrDup(iDecimal, "0"))
 
     End Function
 
