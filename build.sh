@@ -19,3 +19,9 @@ for lib in user32 kernel32; do
   cp "$APP/lib$lib.so" "$OUT/Plugins/"
 done
 cp -n stubs/Sample.pad "$OUT/Sample.pad"
+# Sample calculation and trigger (the Recalc button of the sample's contact layout runs them),
+# for the sample database at its place in the run folder.
+for f in stubs/SampleData/*; do
+  [ -e "$APP/Data/${f##*/}" ] || sed "s#@DB@#$(realpath "$OUT")/Sample.pad#" "$f" > "$APP/Data/${f##*/}"
+done
+cp -n "$APP/Trigger.exe" "$APP/Data/CONT_Totals.exe"

@@ -1,0 +1,8 @@
+[Target]
+Modify=0
+
+[Calculations]
+Calc0=Total
+
+[DB]
+Path=@DB@
