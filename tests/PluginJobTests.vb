@@ -234,32 +234,31 @@ Public Class PluginJobTests
     End Sub
 
     ''' <summary>
-    ''' Closes the next progress window once its run is over and hands on its last message.
+    ''' Closes the next progress window once its run is over showing Expected (a contact list's
+    ''' worker brings the window to the top when done); Seen tells whether it did.
     ''' </summary>
-    Private Shared Sub OnProgressDone(ByVal Seen As Action(Of String))
+    Private Shared Sub OnProgressDone(ByVal Expected As String, ByVal Seen As Action(Of Boolean))
         HostSession.OnNext(Of frmCalc)(Sub(f)
-                                           HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.ProgressBar1.Value = 100)
-                                           Seen(f.lblMessage.Text)
+                                           Seen(HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.lblMessage.Text = Expected AndAlso (f.TopMost OrElse Not Expected.Contains("contacts"))))
                                            f.btnClose.PerformClick()
                                        End Sub)
     End Sub
 
     ''' <summary>
-    ''' Runs a trigger on a list from the TriggerCalc window and returns the progress window's
-    ''' last message, once the run is over.
+    ''' Runs a trigger on a list from the TriggerCalc window; True when its run ended showing Expected.
     ''' </summary>
-    Private Shared Function RunOnList(ByVal s As HostSession, ByVal Trigger As String, ByVal Target As String) As String
-        Dim sMessage As String = Nothing
-        OnProgressDone(Sub(m) sMessage = m)
+    Private Shared Function RunOnList(ByVal s As HostSession, ByVal Trigger As String, ByVal Target As String, ByVal Expected As String) As Boolean
+        Dim bSeen As Boolean
+        OnProgressDone(Expected, Sub(b) bSeen = b)
         RunFromWindow(s, Trigger, Target)
-        Return sMessage
+        Return bSeen
     End Function
 
     <Fact>
     Public Sub TriggerRunsOnAllContactsAndCountsThem()
         Using s As New HostSession
             WriteTotalsTrigger(s)
-            Assert.Equal("3 contacts processed out of 3", RunOnList(s, "Totals", "rbAll"))
+            Assert.True(RunOnList(s, "Totals", "rbAll", "3 contacts processed out of 3"))
             Dim Totals As New List(Of String)
             For i As Integer = 1 To 3
                 Totals.Add(s.Value("Contact.Total"))
@@ -277,9 +276,9 @@ Public Class PluginJobTests
             WriteCalc(s, "GRP_Members", "Group.Members", "3", "[Group.Members] * 2")
             WriteTrigger(s, "GRP_Members", "1", "Members")
             s.Window.ShowView("Act.UI.ICompanyListView")
-            Assert.Equal("2 companies processed out of 2", RunOnList(s, "Staff", "rbCurLookup"))
+            Assert.True(RunOnList(s, "Staff", "rbCurLookup", "2 companies processed out of 2"))
             s.Window.ShowView("Act.UI.IGroupListView")
-            Assert.Equal("2 groups processed out of 2", RunOnList(s, "Members", "rbCurLookup"))
+            Assert.True(RunOnList(s, "Members", "rbCurLookup", "2 groups processed out of 2"))
             Dim Values As New List(Of String)
             For Each View As String In {"Act.UI.ICompanyDetailView", "Act.UI.IGroupDetailView"}
                 s.Window.ShowView(View)
@@ -316,10 +315,10 @@ Public Class PluginJobTests
                                                   HostSession.Find(Of RadioButton)(f, "rbAllRecords").Checked = True
                                                   HostSession.Find(Of Button)(f, "btnOK").PerformClick()
                                               End Sub)
-            Dim sMessage As String = Nothing
-            OnProgressDone(Sub(m) sMessage = m)
+            Dim bSeen As Boolean
+            OnProgressDone("3 contacts processed out of 3", Sub(b) bSeen = b)
             LayoutButton(s, "Recalc").PerformClick()
-            Assert.Equal("3 contacts processed out of 3", sMessage)
+            Assert.True(bSeen)
             s.Window.MoveLast()
             Assert.Equal("190.00", s.Value("Contact.Total"))
         End Using

@@ -253,6 +253,8 @@ Public Class frmCalc
                     MessageBox.Show("Unable to retrieve current list of contacts.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Select
                 End Try
+                ' Total feeds the "contacts processed" message shown once this returns.
+                Total = ContactList.Count
                 LaunchCalcContactThread(ContactList, cCurrentContact.ID.ToString)
         End Select
 
