@@ -245,7 +245,7 @@ Public Class FormMain
 
         If WizardT.ShowDialog() = DialogResult.OK Then
             ' Update the list of calculations triggers...
-            sCalcTrigName = CStr(cboTriggers.SelectedItem.CoreFileName())
+            sCalcTrigName = WizardT.ReturnedValue
             PopulateTriggersList(sCalcTrigName, fFieldType)
         End If
 

@@ -98,8 +98,9 @@ Public Class frmDelete
         oFileInfo = New System.IO.FileInfo(sFile)
         If oFileInfo.Exists Then oFileInfo.Delete()
 
-        ' The program file carries no prefix and no definition extension.
-        sFile = sDataPath & "\" & FileName & ".exe"
+        ' A trigger's program lies beside it under the same name (CONT_x.trg, CONT_x.exe); a
+        ' calculation has none, so its path is left as is and no longer exists.
+        sFile = sFile.Replace(cExtensionTriggerFile, ".exe")
         oFileInfo = New System.IO.FileInfo(sFile)
         If oFileInfo.Exists Then oFileInfo.Delete()
 

@@ -293,7 +293,7 @@ Public Class frmWizardCalc
     End Function
 
     Private Function NameExists(ByVal Name As String) As Boolean
-        Dim fi As New FileInfo(sDataPath & "\" & Name & cExtensionCalcFile)
+        Dim fi As New FileInfo(sDataPath & "\" & Prefixes(iTargetRecords) & Name & cExtensionCalcFile)
         Return fi.Exists
     End Function
 
