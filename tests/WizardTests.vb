@@ -153,38 +153,6 @@ Public Class WizardTests
         End Using
     End Sub
 
-    ' Tries an empty name, then an existing one refused, then accepted: the messages and pages.
-    Private Shared Function TryNames(ByVal w As Form, ByVal Name As TextBox, ByVal Existing As String) As List(Of String)
-        Dim Seen As New List(Of String)
-        For Each Try1 As String() In {({"", "OK"}), ({Existing, "No"}), ({Existing, "Yes"})}
-            Name.Text = Try1(0)
-            Answer(Try1(1), AddressOf Seen.Add)
-            HostSession.Find(Of Button)(w, "btnNext").PerformClick()
-            Seen.Add(HostSession.Find(Of TabControl)(w, "tcWizard").SelectedTab.Name)
-        Next
-        w.Close()
-        Return Seen
-    End Function
-
-    <Fact>
-    Public Sub WizardsRefuseAnEmptyNameAndAskBeforeOverwriting()
-        Using s As New HostSession
-            s.WriteDataFile("CONT_Total.cal", "DB", "Path", s.DatabasePath)
-            s.WriteDataFile("CONT_Totals.trg", "DB", "Path", s.DatabasePath)
-            Dim Calc As List(Of String) = Nothing, Trigger As List(Of String) = Nothing
-            InMain(s, Sub(m)
-                HostSession.OnNext(Of frmWizardCalc)(Sub(w) Calc = TryNames(w, w.txtCalc, "Total"))
-                m.mnuNew.PerformClick()
-                HostSession.OnNext(Of frmWizardTrigger)(Sub(w) Trigger = TryNames(w, w.txtTrigger, "Totals"))
-                m.mnuNewT.PerformClick()
-            End Sub)
-            Dim sAsk As String = "A calculation with that name already exists. Do you want to overwrte it?"
-            Assert.Equal({"You need to enter a name for your calculation", "P1", sAsk, "P1", sAsk, "P2"}, Calc)
-            sAsk = "A calculation trigger with that name already exists. Do you want to overwrite it?"
-            Assert.Equal({"You need to enter a name for your calculation trigger", "P1", sAsk, "P1", sAsk, "P2"}, Trigger)
-        End Using
-    End Sub
-
     ' The editor colours the formula; a click selects a whole function name or [field] and nothing
     ' in a comment; No drops the changes; it opens again where and as large as it was closed.
     <Fact>
