@@ -73,6 +73,15 @@ Public Class HostSession
     End Sub
 
     ''' <summary>
+    ''' Writes calculations or triggers of this database, with nothing else in them, under Names.
+    ''' </summary>
+    Public Sub WriteDatabaseFiles(ByVal ParamArray Names() As String)
+        For Each sName As String In Names
+            WriteDataFile(sName, "DB", "Path", DatabasePath)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' A field's value in the current record of its type, as the host stores it.
     ''' </summary>
     Public Function Value(ByVal Field As String) As String
@@ -100,13 +109,14 @@ Public Class HostSession
     End Sub
 
     ''' <summary>
-    ''' Answers the next message box with its default button and hands its text to Seen.
+    ''' Answers the next message box with the button of that text (else its default button) and
+    ''' hands its text to Seen.
     ''' </summary>
-    Public Shared Sub OnNextMessage(ByVal Seen As Action(Of String))
+    Public Shared Sub OnNextMessage(ByVal Seen As Action(Of String), Optional ByVal Button As String = Nothing)
         OnNextForm(Function(f) f.GetType().Name = "MessageBoxForm",
                    Sub(f)
-                       Seen(CStr(f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)))
-                       f.Close()
+                       Seen?.Invoke(CStr(f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)))
+                       If Button Is Nothing Then f.Close() Else f.Controls.Cast(Of Button).First(Function(b) b.Text = Button).PerformClick()
                    End Sub)
     End Sub
 
@@ -123,6 +133,14 @@ Public Class HostSession
                 Next
             End Sub
         oTimer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Makes Window the active one and waits until it is.
+    ''' </summary>
+    Public Shared Sub Activate(ByVal Window As Form)
+        Window.Activate()
+        WaitFor(Function() Form.ActiveForm Is Window)
     End Sub
 
     ''' <summary>
