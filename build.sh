@@ -14,10 +14,9 @@ dotnet build 001_TriggerCalc/src/TriggerCalc.vbproj -nologo -v q -c Release
 cp $BIN/TriggerCalc/ActHost.exe "$OUT/"
 cp $BIN/TriggerCalc/*.dll "$OUT/Plugins/"
 cp $BIN/Trigger/Trigger.exe $BIN/EntryTrigger/EntryTrigger.exe 001_TriggerCalc/src/TriggerCalc.ico "$APP/"
-for lib in user32 kernel32; do
-  gcc -shared -fPIC -O2 -o "$APP/lib$lib.so" stubs/user32.c
-  cp "$APP/lib$lib.so" "$OUT/Plugins/"
-done
+gcc -shared -fPIC -O2 -o "$APP/libuser32.so" stubs/user32.c
+cp "$APP/libuser32.so" "$APP/libkernel32.so"
+cp "$APP"/lib*.so "$OUT/Plugins/"
 cp -n stubs/Sample.pad "$OUT/Sample.pad"
 # Sample calculation and trigger (the Recalc button of the sample's contact layout runs them),
 # for the sample database at its place in the run folder.

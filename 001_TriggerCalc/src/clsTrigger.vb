@@ -5,17 +5,12 @@ Imports Act.Framework.MutableEntities
 ''' The programs that the host runs when one field is entered, changed or left.
 ''' </summary>
 Public Class clsTrigger
-    Private m_Field As Object
+    Private m_Field As MutableEntityFieldDescriptor
 
-    Public Sub New(ByVal Field As Act.Framework.Contacts.ContactFieldDescriptor)
-        m_Field = Field
-    End Sub
-
-    Public Sub New(ByVal Field As Act.Framework.Companies.CompanyFieldDescriptor)
-        m_Field = Field
-    End Sub
-
-    Public Sub New(ByVal Field As Act.Framework.Groups.GroupFieldDescriptor)
+    ''' <summary>
+    ''' Field is a contact, company or group field.
+    ''' </summary>
+    Public Sub New(ByVal Field As MutableEntityFieldDescriptor)
         m_Field = Field
     End Sub
 
