@@ -96,6 +96,27 @@ Public Class HostSession
         End Select
     End Function
 
+    ''' <summary>
+    ''' Opens the TriggerCalc window, lets Use work in it, then closes it.
+    ''' </summary>
+    Public Sub InTriggerCalc(ByVal Use As Action(Of TriggerCalc.FormMain))
+        OnNext(Of TriggerCalc.FormMain)(Sub(f)
+                                            Use(f)
+                                            CloseWindow(f)
+                                        End Sub)
+        OpenTriggerCalc()
+    End Sub
+
+    ''' <summary>
+    ''' Selects the entry of a combo or list box that shows Text.
+    ''' </summary>
+    Public Shared Sub Pick(ByVal List As ListControl, ByVal Text As String)
+        Dim Items As IList = If(TypeOf List Is ComboBox, CType(List, ComboBox).Items, CType(List, ListBox).Items)
+        For Each Item As Object In Items
+            If List.GetItemText(Item) = Text Then List.SelectedIndex = Items.IndexOf(Item)
+        Next
+    End Sub
+
     Public Shared Function Find(Of T As Control)(ByVal Parent As Control, ByVal Name As String) As T
         Return CType(Parent.Controls.Find(Name, True)(0), T)
     End Function
@@ -141,6 +162,15 @@ Public Class HostSession
     Public Shared Sub Activate(ByVal Window As Form)
         Window.Activate()
         WaitFor(Function() Form.ActiveForm Is Window)
+    End Sub
+
+    ''' <summary>
+    ''' Closes a window as its user does, who first clicks it: Mono ignores a close while another
+    ''' modal window is active, and after a message box the window manager may activate any.
+    ''' </summary>
+    Public Shared Sub CloseWindow(ByVal Window As Form)
+        Activate(Window)
+        Window.Close()
     End Sub
 
     ''' <summary>

@@ -29,7 +29,7 @@ Public Class PluginJobTests
     <Fact>
     Public Sub OpeningAsksForThePasswordOnceThenShowsTheTrialAndTheTriggers()
         Using s As New HostSession(False, "Sales", "secret")
-            s.WriteDataFile("CONT_Totals.trg", "DB", "Path", s.DatabasePath)
+            s.WriteDatabaseFiles("CONT_Totals.trg")
             s.WriteDataFile("CONT_Elsewhere.trg", "DB", "Path", "/other.pad")
             HostSession.OnNext(Of FormLogon)(Sub(f)
                                                  HostSession.Find(Of TextBox)(f, "txtPassword").Text = "secret"
@@ -47,13 +47,11 @@ Public Class PluginJobTests
                                                  bTrial = True
                                                  HostSession.Find(Of Button)(f, "btnContinue").PerformClick()
                                              End Sub)
-            HostSession.OnNext(Of FormMain)(Sub(f)
-                                                For Each Item As Object In f.cboTriggers.Items
-                                                    Listed.Add(Item.TruncatedFileName)
-                                                Next
-                                                f.Close()
-                                            End Sub)
-            s.OpenTriggerCalc()
+            s.InTriggerCalc(Sub(f)
+                                For Each Item As Object In f.cboTriggers.Items
+                                    Listed.Add(Item.TruncatedFileName)
+                                Next
+                            End Sub)
             Assert.True(bTrial)
             Assert.Equal({"Totals"}, Listed)
             Assert.True(Module1.ACTFM.IsLoggedOn)
@@ -65,9 +63,7 @@ Public Class PluginJobTests
     ''' </summary>
     Private Shared Sub RunFromWindow(ByVal s As HostSession, ByVal Trigger As String, ByVal Target As String)
         HostSession.OnNext(Of FormMain)(Sub(f)
-                                            For Each Item As Object In f.cboTriggers.Items
-                                                If Item.TruncatedFileName = Trigger Then f.cboTriggers.SelectedItem = Item
-                                            Next
+                                            HostSession.Pick(f.cboTriggers, Trigger)
                                             HostSession.Find(Of RadioButton)(f, Target).Checked = True
                                             f.btnRun.PerformClick()
                                         End Sub)
@@ -105,7 +101,7 @@ Public Class PluginJobTests
     ''' </summary>
     Private Shared Function AssignOnChange(ByVal s As HostSession, ByVal Field As String, ByVal Trigger As String) As String
         Dim sNotice As String = Nothing
-        HostSession.OnNext(Of FormMain)(
+        s.InTriggerCalc(
             Sub(m)
                 HostSession.OnNext(Of frmChooseField)(
                     Sub(c)
@@ -114,9 +110,7 @@ Public Class PluginJobTests
                         Next
                         HostSession.OnNext(Of frmAssignment)(
                             Sub(a)
-                                For Each t As Object In a.cboTriggers.Items
-                                    If TypeOf t Is FileInfoExt AndAlso t.TruncatedFileName = Trigger Then a.cboTriggers.SelectedItem = t
-                                Next
+                                HostSession.Pick(a.cboTriggers, Trigger)
                                 a.rbChangeTrigger.Checked = True
                                 a.btnOK.PerformClick()
                             End Sub)
@@ -130,9 +124,7 @@ Public Class PluginJobTests
                         c.btnClose.PerformClick()
                     End Sub)
                 m.mnuAssign.PerformClick()
-                m.Close()
             End Sub)
-        s.OpenTriggerCalc()
         Assert.StartsWith("You need to close and re-start", sNotice)
         Return File.ReadAllText(Path.Combine(Module1.cAppPath, "FieldAssignments.txt"))
     End Function
@@ -151,18 +143,25 @@ Public Class PluginJobTests
     End Sub
 
     ''' <summary>
-    ''' The current view's field control of that field.
+    ''' The current view's control that Match picks.
     ''' </summary>
-    Private Shared Function FieldControl(ByVal s As HostSession, ByVal Field As String) As Control
+    Private Shared Function InView(ByVal s As HostSession, ByVal Match As Func(Of Control, Boolean)) As Control
         Dim Found As Control = Nothing
         Dim Walk As Action(Of Control) = Sub(Parent)
                                              For Each c As Control In Parent.Controls
-                                                 If TypeOf c Is Act.UI.PickList.NuPicklistControl AndAlso CType(c, Act.UI.PickList.NuPicklistControl).ContactFieldDescriptor.Name = Field Then Found = c
+                                                 If Match(c) Then Found = c
                                                  Walk(c)
                                              Next
                                          End Sub
         Walk(s.App.CurrentView)
         Return Found
+    End Function
+
+    ''' <summary>
+    ''' The current view's field control of that field.
+    ''' </summary>
+    Private Shared Function FieldControl(ByVal s As HostSession, ByVal Field As String) As Control
+        Return InView(s, Function(c) TypeOf c Is Act.UI.PickList.NuPicklistControl AndAlso CType(c, Act.UI.PickList.NuPicklistControl).ContactFieldDescriptor.Name = Field)
     End Function
 
     <Fact>
@@ -295,15 +294,7 @@ Public Class PluginJobTests
     ''' The current view's button of that caption.
     ''' </summary>
     Private Shared Function LayoutButton(ByVal s As HostSession, ByVal Caption As String) As Button
-        Dim Found As Button = Nothing
-        Dim Walk As Action(Of Control) = Sub(Parent)
-                                             For Each c As Control In Parent.Controls
-                                                 If TypeOf c Is Button AndAlso c.Text = Caption Then Found = c
-                                                 Walk(c)
-                                             Next
-                                         End Sub
-        Walk(s.App.CurrentView)
-        Return Found
+        Return CType(InView(s, Function(c) TypeOf c Is Button AndAlso c.Text = Caption), Button)
     End Function
 
     <Fact>
@@ -324,17 +315,6 @@ Public Class PluginJobTests
         End Using
     End Sub
 
-    ''' <summary>
-    ''' Opens the TriggerCalc window, lets Use work in it, then closes it.
-    ''' </summary>
-    Private Shared Sub InWindow(ByVal s As HostSession, ByVal Use As Action(Of FormMain))
-        HostSession.OnNext(Of FormMain)(Sub(f)
-                                            Use(f)
-                                            f.Close()
-                                        End Sub)
-        s.OpenTriggerCalc()
-    End Sub
-
     <Fact>
     Public Sub PreferencesMoveTheDataFolderAndTurnTracingOn()
         Using s As New HostSession
@@ -346,7 +326,7 @@ Public Class PluginJobTests
             Next
             File.Delete(Path.Combine(Module1.cAppPath, "Trace.log"))
             Dim Listed As New List(Of String)
-            InWindow(s, Sub(f)
+            s.InTriggerCalc(Sub(f)
                             HostSession.OnNext(Of FormBrowseForFolder)(Sub(b)
                                                                            b.txtLocation.Text = sOther
                                                                            HostSession.OnNextMessage(Sub(m) Assert.StartsWith("Tracing has been enable", m))
@@ -369,7 +349,7 @@ Public Class PluginJobTests
     <Fact>
     Public Sub IntegrateAddsTheButtonToCompanyViews()
         Using s As New HostSession
-            InWindow(s, Sub(f)
+            s.InTriggerCalc(Sub(f)
                             HostSession.OnNext(Of FormIntegrate)(Sub(i)
                                                                      HostSession.Find(Of CheckBox)(i, "chkCompany").Checked = True
                                                                      HostSession.Find(Of Button)(i, "btnOK").PerformClick()
@@ -388,7 +368,7 @@ Public Class PluginJobTests
             HostSession.OnNext(Of FormTrial)(Sub(t) HostSession.Find(Of Button)(t, "btnContinue").PerformClick())
             Dim sStatus As String = Nothing
             Dim sMessage As String = Nothing
-            InWindow(s, Sub(f)
+            s.InTriggerCalc(Sub(f)
                             HostSession.OnNext(Of FormAboutReg)(
                                 Sub(a)
                                     sStatus = HostSession.Find(Of Label)(a, "lblStatus").Text
@@ -412,7 +392,7 @@ Public Class PluginJobTests
     Public Sub ManualThatIsMissingIsReported()
         Using s As New HostSession
             Dim sMessage As String = Nothing
-            InWindow(s, Sub(f)
+            s.InTriggerCalc(Sub(f)
                             HostSession.OnNextMessage(Sub(m) sMessage = m)
                             f.mnuManual.PerformClick()
                         End Sub)

@@ -10,30 +10,6 @@ Imports Fenmelix.Act.Controls
 ''' menus through the wizards, the formula editor and the delete dialog.</summary>
 Public Class WizardTests
 
-    ' Opens the TriggerCalc window, runs Steps on it and closes it.
-    Private Shared Sub InMain(ByVal s As HostSession, ByVal Steps As Action(Of FormMain))
-        HostSession.OnNext(Of FormMain)(Sub(m)
-            Steps(m)
-            Shut(m)
-        End Sub)
-        s.OpenTriggerCalc()
-    End Sub
-
-    ' Closes a window as its user does, who first clicks it: Mono ignores a close while another
-    ' modal window is active, and after a message box the window manager may activate any.
-    Private Shared Sub Shut(ByVal Window As Form)
-        HostSession.Activate(Window)
-        Window.Close()
-    End Sub
-
-    ' Selects the list entry shown as Text.
-    Private Shared Sub Pick(ByVal List As ListControl, ByVal Text As String)
-        Dim Items As IList = If(TypeOf List Is ComboBox, CType(List, ComboBox).Items, CType(List, ListBox).Items)
-        For Each Item As Object In Items
-            If List.GetItemText(Item) = Text Then List.SelectedIndex = Items.IndexOf(Item)
-        Next
-    End Sub
-
     Private Shared Function Listed(ByVal List As ComboBox) As String
         Return String.Join(" ", List.Items.Cast(Of Object).Select(AddressOf List.GetItemText))
     End Function
@@ -46,7 +22,7 @@ Public Class WizardTests
     Private Shared Sub ToFormula(ByVal w As frmWizardCalc, ByVal Name As String, ByVal Target As String)
         w.txtCalc.Text = Name
         w.btnNext.PerformClick()
-        Pick(w.CboTargetField, Target)
+        HostSession.Pick(w.CboTargetField, Target)
         w.btnNext.PerformClick()
     End Sub
 
@@ -66,15 +42,15 @@ Public Class WizardTests
         Using s As New HostSession
             Module1.Version = Module1.VersionType.Pro
             Dim Read As New List(Of Object)
-            InMain(s, Sub(m)
+            s.InTriggerCalc(Sub(m)
                 HostSession.OnNext(Of frmWizardCalc)(Sub(w)
                     w.rbAppend.Checked = True
                     w.txtAppend.Text = "/"
                     ToFormula(w, "Label", "Company")
                     HostSession.OnNext(Of frmEditor)(Sub(e)
-                        Pick(e.CboACTFields, "Quantity")
-                        Pick(e.cboOperators, "*")
-                        Pick(e.cboFunctions, "Abs()")
+                        HostSession.Pick(e.CboACTFields, "Quantity")
+                        HostSession.Pick(e.cboOperators, "*")
+                        HostSession.Pick(e.cboFunctions, "Abs()")
                         ' [Contact.Quantity]*Abs(<number>): the field copied over <number>, then cut with *.
                         e.rtbSyntax.Select(0, 18)
                         e.mnuCopy.PerformClick()
@@ -93,7 +69,7 @@ Public Class WizardTests
                 End Sub)
                 m.mnuNew.PerformClick()
                 HostSession.OnNext(Of frmWizardCalc)(Sub(w)
-                    Pick(w.cboCalc, "Label")
+                    HostSession.Pick(w.cboCalc, "Label")
                     w.btnNext.PerformClick()
                     Read.AddRange({w.CboTargetField.Text, w.rbAppend.Checked, w.txtAppend.Text, w.rtbSyntax.Text})
                     w.Close()
@@ -110,7 +86,7 @@ Public Class WizardTests
         Using s As New HostSession
             s.WriteDatabaseFiles("CONT_A.cal", "CONT_B.cal", "CONT_C.cal", "COMP_D.cal")
             Dim Read As New List(Of Object)
-            InMain(s, Sub(m)
+            s.InTriggerCalc(Sub(m)
                 HostSession.OnNext(Of frmWizardTrigger)(Sub(w)
                     w.txtTrigger.Text = "Totals"
                     w.btnNext.PerformClick()
@@ -123,9 +99,9 @@ Public Class WizardTests
                 Read.Add(m.cboTriggers.Text)
             End Sub)
             ' A new window selects no trigger; the edited one is chosen in the wizard.
-            InMain(s, Sub(m)
+            s.InTriggerCalc(Sub(m)
                 HostSession.OnNext(Of frmWizardTrigger)(Sub(w)
-                    Pick(w.cboTrigger, "Totals")
+                    HostSession.Pick(w.cboTrigger, "Totals")
                     w.btnNext.PerformClick()
                     Read.Add(w.rbAll.Checked)
                     w.btnNext.PerformClick()
@@ -151,7 +127,7 @@ Public Class WizardTests
             HostSession.Find(Of Button)(w, "btnNext").PerformClick()
             Seen.Add(HostSession.Find(Of TabControl)(w, "tcWizard").SelectedTab.Name)
         Next
-        Shut(w)
+        HostSession.CloseWindow(w)
         Return Seen
     End Function
 
@@ -160,7 +136,7 @@ Public Class WizardTests
         Using s As New HostSession
             s.WriteDatabaseFiles("CONT_Total.cal", "CONT_Totals.trg")
             Dim Calc As List(Of String) = Nothing, Trigger As List(Of String) = Nothing
-            InMain(s, Sub(m)
+            s.InTriggerCalc(Sub(m)
                 HostSession.OnNext(Of frmWizardCalc)(Sub(w) Calc = TryNames(w, w.txtCalc, "Total"))
                 m.mnuNew.PerformClick()
                 HostSession.OnNext(Of frmWizardTrigger)(Sub(w) Trigger = TryNames(w, w.txtTrigger, "Totals"))
@@ -179,7 +155,7 @@ Public Class WizardTests
     Public Sub EditorColoursAClickSelectsAWholeNameAndPlaceIsKept()
         Using s As New HostSession
             Dim Seen As New List(Of Object)
-            InMain(s, Sub(m)
+            s.InTriggerCalc(Sub(m)
                 HostSession.OnNext(Of frmWizardCalc)(Sub(w)
                     ToFormula(w, "Label", "Company")
                     w.rtbSyntax.Text = "Trim([Contact.Name]) ' note"
@@ -203,7 +179,7 @@ Public Class WizardTests
                     End Sub)
                     w.btnEditor.PerformClick()
                     Seen.Add(w.rtbSyntax.Text)
-                    Shut(w)
+                    HostSession.CloseWindow(w)
                 End Sub)
                 m.mnuNew.PerformClick()
             End Sub)
@@ -222,16 +198,16 @@ Public Class WizardTests
             Dim Delete = Sub(Menu As MenuItem)
                 HostSession.OnNext(Of frmDelete)(Sub(d)
                     Lists.Add(Listed(d.cboItems))
-                    Pick(d.cboItems, "Total")
+                    HostSession.Pick(d.cboItems, "Total")
                     HostSession.OnNextMessage(Nothing, "Yes")
                     d.btnDelete.PerformClick()
                     Lists.Add(Listed(d.cboItems))
-                    Shut(d)
+                    HostSession.CloseWindow(d)
                 End Sub)
                 Menu.PerformClick()
                 Remaining.Add(Directory.GetFiles(s.DataPath).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f).ToArray())
             End Sub
-            InMain(s, Sub(m)
+            s.InTriggerCalc(Sub(m)
                 Delete(m.mnuDelete)
                 Delete(m.mnuDeleteT)
             End Sub)
