@@ -8,7 +8,7 @@ TAG=${BUILD_TAG:+-$BUILD_TAG}
 RUN=build/run$TAG
 RES=build/tests$TAG
 dotnet build tests/Tests.vbproj -nologo -v q -c Release
-rm -rf $RUN $RUN-registry $RES && mkdir -p $RES
+rm -rf $RUN $RUN-home $RES && mkdir -p $RES $RUN-home
 cp -r out$TAG $RUN
 cp ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/*.dll ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe $RUN/
 cat > $RUN/xunit.console.exe.config <<'XML'
@@ -19,7 +19,9 @@ cat > $RUN/xunit.console.exe.config <<'XML'
   </runtime>
 </configuration>
 XML
-export MONO_IOMAP=all MONO_REGISTRY_PATH="$PWD/$RUN-registry"
+# Mono keeps HKCU under $HOME/.mono/registry: the tests get an empty home of their own, so
+# nothing they write reaches the user's own settings.
+export MONO_IOMAP=all HOME="$PWD/$RUN-home"
 set +e
 # A window manager, as on a desktop: forms are activated only under one.
 timeout 1800 xvfb-run -a -s "-screen 0 1024x768x24" bash -c "openbox >/dev/null 2>&1 & sleep 1; mono $RUN/xunit.console.exe build/bin/$BUILD_TAG/Tests/Tests.dll -noshadow -noappdomain -xml $RES/results.xml" | tee $RES/output.txt
