@@ -195,8 +195,14 @@ Public Class PluginJobTests
             WriteTotalsTrigger(s)
             Dim Button As Button = LayoutButton(s, "Recalc")
             Assert.Equal("CONT_Totals", Button.Tag)
+            ' Clicked as a user clicks it: the button takes the focus.
+            HostSession.Activate(s.Window)
+            Button.Focus()
             Button.PerformClick()
             Assert.Equal("238.80", s.Value("Contact.Total"))
+            ' The host saves the record it leaves.
+            s.Window.MoveNext()
+            Assert.Contains("Contact.Total=238.8", File.ReadAllText(s.DatabasePath))
         End Using
     End Sub
 
@@ -275,8 +281,14 @@ Public Class PluginJobTests
             WriteCalc(s, "GRP_Members", "Group.Members", "3", "[Group.Members] * 2")
             WriteTrigger(s, "GRP_Members", "1", "Members")
             s.Window.ShowView("Act.UI.ICompanyListView")
+            ' The user's click in the list of companies.
+            HostSession.Activate(s.Window)
+            InView(s, Function(c) TypeOf c Is ListBox).Focus()
             Assert.True(RunOnList(s, "Staff", "rbCurLookup", "2 companies processed out of 2"))
             s.Window.ShowView("Act.UI.IGroupListView")
+            Dim sSaved As String = File.ReadAllText(s.DatabasePath)
+            Assert.Contains("Company.Employees=121", sSaved)
+            Assert.Contains("Company.Employees=36", sSaved)
             Assert.True(RunOnList(s, "Members", "rbCurLookup", "2 groups processed out of 2"))
             Dim Values As New List(Of String)
             For Each View As String In {"Act.UI.ICompanyDetailView", "Act.UI.IGroupDetailView"}

@@ -147,6 +147,8 @@ Namespace Act.Framework.MutableEntities
         Friend ReadOnly Type As RecordType
         ''' <summary>Stored values by field name, in the file's text form.</summary>
         Friend ReadOnly Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>Values were set since the file was last written.</summary>
+        Friend Changed As Boolean
 
         Friend Sub New(ByVal Db As PadDatabase, ByVal Type As RecordType)
             Me.Db = Db
@@ -179,6 +181,11 @@ Namespace Act.Framework.MutableEntities
         Public Sub Update()
             Db.Save()
         End Sub
+
+        ''' <summary>Writes the file when values were set since it was last written (the host leaves the record).</summary>
+        Friend Sub SaveChanges()
+            If Changed Then Update()
+        End Sub
     End Class
 
     Public Class MutableEntityFieldDescriptor
@@ -202,12 +209,14 @@ Namespace Act.Framework.MutableEntities
 
         ''' <summary>
         ''' Converts the value to the field's kind (throws when it can't) and keeps it in the
-        ''' record; Nothing or "" empties the field. Update() writes it to the file.
+        ''' record; Nothing or "" empties the field. Update() writes it to the file, as the host does
+        ''' when it leaves the record.
         ''' </summary>
         Public Sub SetValue(ByVal Entity As MutableEntity, ByVal Value As Object)
             Dim s As String = PadDatabase.ToText(Def.Code, Value)
             SyncLock Entity.Db
                 Entity.Values(Name) = s
+                Entity.Changed = True
             End SyncLock
         End Sub
     End Class

@@ -1,6 +1,7 @@
 ' Stand-in for the host CRM's program: loads the plug-ins, logs on to a database file and shows its records in detail and list views.
 Imports System.Reflection
 Imports Act.Framework
+Imports Act.Framework.MutableEntities
 Imports Act.UI
 Imports Act.UI.Core
 
@@ -131,7 +132,10 @@ Namespace ActHost
         Public Sub ShowView(ByVal ViewName As String)
             If Array.IndexOf(ViewNames, ViewName) < 0 Then Throw New ArgumentException("Unknown view: " & ViewName)
             Dim old As ActView = App.CurrentView
-            If old IsNot Nothing Then old.CommitPending()
+            If old IsNot Nothing Then
+                old.CommitPending()
+                App.ApplicationState.Cursor(old.RecordType).Current?.SaveChanges()
+            End If
             Dim v As New ActView(App, ViewName) With {.Dock = DockStyle.Fill}
             m_ViewArea.Controls.Add(v)
             If old IsNot Nothing Then
@@ -166,12 +170,16 @@ Namespace ActHost
             Dim v As ActView = App.CurrentView
             If v Is Nothing Then Return
             v.CommitPending()
-            Dim c As RecordCursor = App.ApplicationState.Cursor(v.RecordType)
+            Dim c As RecordCursor = App.ApplicationState.Cursor(v.RecordType), old As MutableEntity = c.Current
             c.Index = Math.Max(0, Math.Min(Where(c), c.Records.Count - 1))
+            c.Left(old)
             v.RefreshView()
         End Sub
 
-        ''' <summary>Raises BeforeLogoff, calls each plug-in's OnUnLoad and logs off (once; closing the window does it too).</summary>
+        ''' <summary>
+        ''' Raises BeforeLogoff, calls each plug-in's OnUnLoad, saves the current records' unsaved
+        ''' values and logs off (once; closing the window does it too).
+        ''' </summary>
         Public Sub Shutdown()
             If m_Closed Then Return
             m_Closed = True
@@ -187,6 +195,9 @@ Namespace ActHost
                 Catch ex As Exception
                     App.ShowStatus(ex.Message)
                 End Try
+            Next
+            For Each c As RecordCursor In App.ApplicationState.Cursor
+                c.Current?.SaveChanges()
             Next
             App.ActFramework.LogOff()
         End Sub

@@ -154,6 +154,7 @@ Namespace Act.Framework
                         sb.AppendLine((f.Name & "=" & String.Join("|", f.DisplayName, f.Code, If(f.Decimals = 0, "", CStr(f.Decimals)), f.Programs(0), f.Programs(1), f.Programs(2))).TrimEnd("|"c))
                     Next
                     For Each r As MutableEntity In Records(t)
+                        r.Changed = False
                         sb.AppendLine().AppendLine("[" & TypeNames(t) & "]").AppendLine("ID=" & r.ID.ToString())
                         For Each v In r.Values
                             If v.Value <> "" Then sb.AppendLine(v.Key & "=" & v.Value)

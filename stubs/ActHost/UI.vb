@@ -148,14 +148,21 @@ Namespace Act.UI
             End Get
         End Property
 
+        ''' <summary>After a move: saves Old, the record current before it, when the move left it.</summary>
+        Public Sub Left(ByVal Old As MutableEntity)
+            If Old IsNot Nothing AndAlso Old IsNot Current Then Old.SaveChanges()
+        End Sub
+
         ''' <summary>Makes Rec current; when it isn't in the lookup, the lookup becomes All.</summary>
         Public Sub Show(ByVal Rec As MutableEntity, ByVal All As IEnumerable(Of MutableEntity))
+            Dim old As MutableEntity = Current
             Dim i As Integer = Records.FindIndex(Function(r) r.ID = Rec.ID)
             If i < 0 Then
                 Records = All.ToList()
                 i = Math.Max(0, Records.FindIndex(Function(r) r.ID = Rec.ID))
             End If
             Index = i
+            Left(old)
         End Sub
     End Class
 
@@ -209,6 +216,7 @@ Namespace Act.UI
             Dim cur As MutableEntity = c.Current
             c.Records = Records.ToList()
             c.Index = If(cur Is Nothing, 0, Math.Max(0, c.Records.FindIndex(Function(r) r.ID = cur.ID)))
+            c.Left(cur)
             m_App.RefreshView()
         End Sub
 
@@ -394,7 +402,9 @@ Namespace Act.UI
 
         Private Sub ListSelected(ByVal sender As Object, ByVal e As EventArgs)
             If m_Loading OrElse m_List.SelectedIndex < 0 Then Return
-            m_App.ApplicationState.Cursor(RecordType).Index = m_List.SelectedIndex
+            Dim c As RecordCursor = m_App.ApplicationState.Cursor(RecordType), old As MutableEntity = c.Current
+            c.Index = m_List.SelectedIndex
+            c.Left(old)
             RefreshView()
         End Sub
 
