@@ -343,6 +343,8 @@ Public Class PluginJobTests
                                                                            b.txtLocation.Text = sOther
                                                                            HostSession.OnNextMessage(Sub(m) Assert.StartsWith("Tracing has been enable", m))
                                                                            b.chkTracingOn.Checked = True
+                                                                           ' After the message box, as a user clicks the window first.
+                                                                           HostSession.Activate(b)
                                                                            b.btnOK.PerformClick()
                                                                        End Sub)
                             f.mnuPreferences.PerformClick()
@@ -359,18 +361,21 @@ Public Class PluginJobTests
     End Sub
 
     <Fact>
-    Public Sub IntegrateAddsTheButtonToCompanyViews()
+    Public Sub IntegrateAddsTheButtonOnceToCompanyAndGroupViews()
         Using s As New HostSession
             s.InTriggerCalc(Sub(f)
                             HostSession.OnNext(Of FormIntegrate)(Sub(i)
                                                                      HostSession.Find(Of CheckBox)(i, "chkCompany").Checked = True
+                                                                     HostSession.Find(Of CheckBox)(i, "chkGroup").Checked = True
                                                                      HostSession.Find(Of Button)(i, "btnOK").PerformClick()
                                                                  End Sub)
                             f.mnuIntegrate.PerformClick()
                         End Sub)
-            s.Window.ShowView("Act.UI.ICompanyDetailView")
-            Assert.NotNull(s.BarEntry("Company Detail Toolbar"))
-            Assert.Null(s.BarEntry("Group Detail Toolbar"))
+            For Each View As String In {"Act.UI.ICompanyListView", "Act.UI.IGroupListView", "Act.UI.ICompanyDetailView", "Act.UI.IGroupDetailView", "Act.UI.ICompanyListView"}
+                s.Window.ShowView(View)
+            Next
+            Assert.Equal({1, 1, 1, 1}, {"Company List", "Group List", "Company Detail", "Group Detail"}.Select(
+                         Function(b) s.App.Explorer.CommandBarCollection(b & " Toolbar").ControlCollection.Count(Function(c) c.Urn = HostSession.Urn)))
         End Using
     End Sub
 
@@ -380,22 +385,28 @@ Public Class PluginJobTests
             HostSession.OnNext(Of FormTrial)(Sub(t) HostSession.Find(Of Button)(t, "btnContinue").PerformClick())
             Dim sStatus As String = Nothing
             Dim sMessage As String = Nothing
+            Dim iShownAgain As Integer
             s.InTriggerCalc(Sub(f)
                             HostSession.OnNext(Of FormAboutReg)(
                                 Sub(a)
                                     sStatus = HostSession.Find(Of Label)(a, "lblStatus").Text
-                                    HostSession.OnNext(Of FormAboutReg)(Sub(b)
-                                                                            HostSession.Find(Of TextBox)(b, "txtUserName").Text = "Admin"
-                                                                            HostSession.Find(Of TextBox)(b, "txtRegCode").Text = "12345678901234"
-                                                                            HostSession.OnNextMessage(Sub(m) sMessage = m)
-                                                                            HostSession.Find(Of Button)(b, "btnRegister").PerformClick()
-                                                                        End Sub)
-                                    HostSession.Find(Of Button)(a, "btnClose").PerformClick()
+                                    HostSession.Find(Of TextBox)(a, "txtUserName").Text = "Admin"
+                                    HostSession.Find(Of TextBox)(a, "txtRegCode").Text = "12345678901234"
+                                    ' Shown again, the window is counted and closed.
+                                    AddHandler a.VisibleChanged, Sub()
+                                                                     If a.Visible Then
+                                                                         iShownAgain += 1
+                                                                         a.BeginInvoke(New MethodInvoker(AddressOf a.Close))
+                                                                     End If
+                                                                 End Sub
+                                    HostSession.OnNextMessage(Sub(m) sMessage = m)
+                                    HostSession.Find(Of Button)(a, "btnRegister").PerformClick()
                                 End Sub)
                             f.mnuAbout.PerformClick()
                         End Sub)
             Assert.StartsWith("Unregistered", sStatus)
             Assert.Equal("Sorry. This is not a valid registration code!", sMessage)
+            Assert.Equal(0, iShownAgain)
             Assert.Null(Registry.CurrentUser.OpenSubKey("Software\Fenmelix\TriggerCalc\Registration").GetValue("Admin"))
         End Using
     End Sub

@@ -58,7 +58,16 @@ Public Class WizardTests
                         e.mnuPaste.PerformClick()
                         e.rtbSyntax.Select(0, 19)
                         e.mnuCut.PerformClick()
+                        ' Abs([Contact.Quantity]): the field selected with the mouse, copied, pasted at the end.
+                        e.rtbSyntax.Select(4, 18)
+                        GetType(Control).GetMethod("OnMouseUp", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(e.rtbSyntax, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+                        If e.mnuCopy.Enabled Then e.mnuCopy.PerformClick()
                         e.rtbSyntax.Select(e.rtbSyntax.TextLength, 0)
+                        e.mnuPaste.PerformClick()
+                        ' Insert field opens the list of fields.
+                        e.mnuInsertField.PerformClick()
+                        Read.Add(e.CboACTFields.DroppedDown)
+                        e.CboACTFields.DroppedDown = False
                         e.mnuInsertComment.PerformClick()
                         HostSession.OnNextMessage(AddressOf Read.Add, "Yes")
                         e.Close()
@@ -76,7 +85,7 @@ Public Class WizardTests
                 End Sub)
                 m.mnuEdit.PerformClick()
             End Sub)
-            Assert.Equal({"Do you want to keep your changes?", "Company", True, "/", "Abs([Contact.Quantity])' Comment"}, Read)
+            Assert.Equal({True, "Do you want to keep your changes?", "Company", True, "/", "Abs([Contact.Quantity])[Contact.Quantity]' Comment"}, Read)
             Assert.Equal("Contact.Company", Ini(s, "CONT_Label.cal", "Calculation", "TargetField"))
         End Using
     End Sub
@@ -195,6 +204,7 @@ Public Class WizardTests
             File.WriteAllText(Path.Combine(s.DataPath, "CONT_Total.exe"), "")
             Dim Lists As New List(Of String)
             Dim Remaining As New List(Of String())
+            Dim Triggers As New List(Of String)
             Dim Delete = Sub(Menu As MenuItem)
                 HostSession.OnNext(Of frmDelete)(Sub(d)
                     Lists.Add(Listed(d.cboItems))
@@ -210,8 +220,10 @@ Public Class WizardTests
             s.InTriggerCalc(Sub(m)
                 Delete(m.mnuDelete)
                 Delete(m.mnuDeleteT)
+                Triggers.Add(Listed(m.cboTriggers))
             End Sub)
             Assert.Equal({"Total", "", "Total", ""}, Lists)
+            Assert.Equal({""}, Triggers)
             ' A calculation leaves the program of the trigger of the same name; a trigger takes its own.
             Assert.Equal({"COMP_Total.cal", "COMP_Total.trg", "CONT_Other.cal", "CONT_Total.exe", "CONT_Total.trg"}, Remaining(0))
             Assert.Equal({"COMP_Total.cal", "COMP_Total.trg", "CONT_Other.cal"}, Remaining(1))

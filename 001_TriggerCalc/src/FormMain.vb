@@ -258,6 +258,9 @@ Public Class FormMain
         formDelete = New frmDelete(DirectCast(fFieldType, frmDelete.FieldType), True)
         formDelete.ShowDialog()
 
+        ' Refresh the list of calculations triggers...
+        PopulateTriggersList("", fFieldType)
+
     End Sub
 
     Private Sub mnuExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExit.Click
@@ -338,7 +341,7 @@ Public Class FormMain
         formAbout.ShowDialog()
 
         If bOlderVersion = False Then
-            If formAbout.ShowDialog() = 1 Then
+            If formAbout.DialogResult = 1 Then
                 ' A 17-character code is checked as a Pro code; any other length is checked as a
                 ' standard code. A valid code is stored under the Registration key as Username =
                 ' RegCode.

@@ -339,7 +339,7 @@ Public Class Plugin
             Dim commandbar As Act.UI.Core.CommandBarControl
             commandbar = ACTAPP.Explorer.CommandBarCollection("Connected Menus").ControlCollection(urn)
             ACTAPP.Explorer.CommandBarCollection("Connected Menus").ControlCollection(GetParentControlURN(urn)).RemoveSubItem(commandbar)
-            Dim cbs() As String = New String() {"Contact Detail Toolbar", "Company Detail Toolbar", "Group Detail Toolbar", "Contact List Toolbar", "Opportunity List Toolbar", "Calendar Toolbar"}
+            Dim cbs() As String = New String() {"Contact Detail Toolbar", "Company Detail Toolbar", "Group Detail Toolbar", "Contact List Toolbar", "Company List Toolbar", "Group List Toolbar", "Opportunity List Toolbar", "Calendar Toolbar"}
             Dim i As Integer
             For i = 0 To cbs.GetUpperBound(0)
                 ' Each toolbar has its own Try, so a toolbar without the button does not stop the

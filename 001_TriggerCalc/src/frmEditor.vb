@@ -211,6 +211,18 @@ Public Class frmEditor
         CommentOperation()
     End Sub
 
+    ''' <summary>
+    ''' Opens the list of fields, functions or operators, whose choice is inserted as when it is
+    ''' picked there; a disabled list (functions in the Regular version) opens nothing.
+    ''' </summary>
+    Private Sub mnuInsertList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuInsertField.Click, mnuInsertFunction.Click, mnuInsertOperator.Click
+        Dim List As ComboBox = If(sender Is mnuInsertField, CboACTFields, If(sender Is mnuInsertFunction, cboFunctions, cboOperators))
+        If List.Enabled Then
+            List.Focus()
+            List.DroppedDown = True
+        End If
+    End Sub
+
 #End Region
 
 #Region " CboActfields Code "
@@ -596,8 +608,14 @@ Public Class frmEditor
     Private Sub rtbSyntax_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles rtbSyntax.KeyDown
     End Sub
 
+    ' KeyDown comes before the key moves the selection; KeyUp sees the new one.
+    Private Sub rtbSyntax_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles rtbSyntax.KeyUp
+        UpdateCutCopy()
+    End Sub
+
     Private Sub rtbSyntax_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles rtbSyntax.MouseUp
         Select_Red()
+        UpdateCutCopy()
     End Sub
 
 
