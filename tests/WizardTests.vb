@@ -204,7 +204,7 @@ Public Class WizardTests
             File.WriteAllText(Path.Combine(s.DataPath, "CONT_Total.exe"), "")
             Dim Lists As New List(Of String)
             Dim Remaining As New List(Of String())
-            Dim Triggers As New List(Of String)
+            Dim sTriggersLeft As String = Nothing
             Dim Delete = Sub(Menu As MenuItem)
                 HostSession.OnNext(Of frmDelete)(Sub(d)
                     Lists.Add(Listed(d.cboItems))
@@ -220,10 +220,10 @@ Public Class WizardTests
             s.InTriggerCalc(Sub(m)
                 Delete(m.mnuDelete)
                 Delete(m.mnuDeleteT)
-                Triggers.Add(Listed(m.cboTriggers))
+                sTriggersLeft = Listed(m.cboTriggers)
             End Sub)
             Assert.Equal({"Total", "", "Total", ""}, Lists)
-            Assert.Equal({""}, Triggers)
+            Assert.Equal("", sTriggersLeft)
             ' A calculation leaves the program of the trigger of the same name; a trigger takes its own.
             Assert.Equal({"COMP_Total.cal", "COMP_Total.trg", "CONT_Other.cal", "CONT_Total.exe", "CONT_Total.trg"}, Remaining(0))
             Assert.Equal({"COMP_Total.cal", "COMP_Total.trg", "CONT_Other.cal"}, Remaining(1))
