@@ -115,7 +115,7 @@ Public Class FormulaTests
               """|"" & LTrim(""  x  "") & ""|""", "|x  |", """|"" & RTrim(""  x  "") & ""|""", "|  x|",
               "Len(""hello"")", "5", """a"" & Space(2) & ""b""", "a  b", "Val(""12abc"")", "12",
               "Left(""abcdef"";2)", "ab", "Right(""abcdef"";2)", "ef", "Left(""abcdef"";9)", "abcdef",
-              "Mid(""abcdef"";2;3)", "bcd", "Mid(""abcdef"";6;1)", "f", "Mid(""abcdef"";3)", "cdef",
+              "Mid(""abcdef"";2;3)", "bcd", "Mid(""abcdef"";6;1)", "f", "Mid(""abcdef"";3)", "cdef", "Mid(""abcdef"";7)", "",
               "Replace(""a-b-c"";""-"";""+"")", "a+b+c", "ReplaceWord(""the cat the end"";""the"";""a"")", "a cat a end")
     End Sub
 
@@ -124,6 +124,19 @@ Public Class FormulaTests
         Check("Abs(-2.5)", "2.5", "Sign(-3)", "-1", "Sqrt(16)", "4", "Int(-2.5)", "-3", "Mod(7;3)", "1",
               "Round(2.345;2)", "2.35", "Round(2.5;0)", "3", "Cos(0)", "1", "Sin(0)", "0", "Tan(0)", "0",
               "Exp(0)", "1", "Log(1)", "0", "Atan(1) * 4 + 0", "3.14159265")
+    End Sub
+
+    <Fact>
+    Public Sub RoundingKeepsItsDecimalsWhereTheCultureWritesAComma()
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("nl-NL")
+        modEval.sDecimal = ","
+        Try
+            Check("Round(2,345;2)", "2,35", "Fv(0,01;12;-100)", "1268,25")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+            modEval.sDecimal = oCulture.NumberFormat.NumberDecimalSeparator
+        End Try
     End Sub
 
     <Fact>

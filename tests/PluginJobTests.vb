@@ -77,10 +77,15 @@ Public Class PluginJobTests
                             "Calculation", "Calc", "' amount" & vbCrLf & "[Contact.Quantity] * [Contact.UnitPrice]")
             s.WriteDataFile("CONT_Label.cal", "Calculation", "TargetField", "Contact.Company", "Calculation", "Overwrite", "1",
                             "Calculation", "Append", "/", "Calculation", "Calc", "[Contact.Total]")
-            s.WriteDataFile("CONT_Totals.trg", "Calculations", "Calc0", "Total", "Calculations", "Calc1", "Label", "DB", "Path", s.DatabasePath)
+            s.WriteDataFile("CONT_Nick.cal", "Calculation", "TargetField", "Contact.Name", "Calculation", "Overwrite", "3",
+                            "Calculation", "Calc", "[Contact.Name] & ""!""")
+            s.WriteDataFile("CONT_Totals.trg", "Calculations", "Calc0", "Total", "Calculations", "Calc1", "Label", "Calculations", "Calc2", "Nick", "DB", "Path", s.DatabasePath)
+            ' A value's own quotes stay text.
+            s.App.ActFramework.Contacts.GetContactFieldDescriptor("Contact.Name").SetValue(s.App.ApplicationState.CurrentContact, "Anna ""Annie"" Berg")
             RunFromWindow(s, "Totals", "rbCurRecord")
             Assert.Equal("238.80", s.Value("Contact.Total"))
             Assert.Equal("Northwind Tools/238.80", s.Value("Contact.Company"))
+            Assert.Equal("Anna ""Annie"" Berg!", s.Value("Contact.Name"))
         End Using
     End Sub
 
@@ -139,6 +144,11 @@ Public Class PluginJobTests
             Assert.Equal("File://" & Module1.cAppPath & "\EntryTrigger.exe", Events.FieldEnter)
             Assert.Equal("File://" & Path.Combine(s.DataPath, "CONT_Totals.exe"), Events.FieldChange)
             Assert.Equal("None://", Events.FieldLeave)
+            ' Set in the host: the change program is another one, the exit program the trigger.
+            Dim Quantity As Act.Framework.Database.FieldDescriptor = s.App.ActFramework.Fields.GetFields(Act.Framework.RecordType.Contact).First(Function(d) d.ColumnName = "Quantity")
+            s.App.ActFramework.Fields.SetFieldProperty(Quantity, Act.Framework.Database.FieldProperty.ChangeTrigger, Path.Combine(Module1.cAppPath, "Trigger.exe"))
+            s.App.ActFramework.Fields.SetFieldProperty(Quantity, Act.Framework.Database.FieldProperty.ExitTrigger, Path.Combine(s.DataPath, "CONT_Totals.exe"))
+            Assert.Contains("Quantity - On Exit: Totals", AssignOnChange(s, "Contact.Phone", "Totals"))
         End Using
     End Sub
 
@@ -239,12 +249,13 @@ Public Class PluginJobTests
     End Sub
 
     ''' <summary>
-    ''' Closes the next progress window once its run is over showing Expected (a contact list's
-    ''' worker brings the window to the top when done); Seen tells whether it did.
+    ''' Closes the next progress window once its run is over showing Expected (a worker, which runs
+    ''' contact lists and all companies or groups, brings the window to the top when done); Seen
+    ''' tells whether it did.
     ''' </summary>
-    Private Shared Sub OnProgressDone(ByVal Expected As String, ByVal Seen As Action(Of Boolean))
+    Private Shared Sub OnProgressDone(ByVal Expected As String, ByVal Seen As Action(Of Boolean), Optional ByVal Worker As Boolean = True)
         HostSession.OnNext(Of frmCalc)(Sub(f)
-                                           Seen(HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.lblMessage.Text = Expected AndAlso (f.TopMost OrElse Not Expected.Contains("contacts"))))
+                                           Seen(HostSession.WaitFor(Function() f.btnClose.Text = "Close" AndAlso f.lblMessage.Text = Expected AndAlso (f.TopMost OrElse Not Worker)))
                                            f.btnClose.PerformClick()
                                        End Sub)
     End Sub
@@ -254,7 +265,7 @@ Public Class PluginJobTests
     ''' </summary>
     Private Shared Function RunOnList(ByVal s As HostSession, ByVal Trigger As String, ByVal Target As String, ByVal Expected As String) As Boolean
         Dim bSeen As Boolean
-        OnProgressDone(Expected, Sub(b) bSeen = b)
+        OnProgressDone(Expected, Sub(b) bSeen = b, Target = "rbAll")
         RunFromWindow(s, Trigger, Target)
         Return bSeen
     End Function
@@ -273,13 +284,21 @@ Public Class PluginJobTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Writes the company trigger Staff (Employees + 1) and the group trigger Members (Members * 2),
+    ''' with the records that each modifies.
+    ''' </summary>
+    Private Shared Sub WriteStaffAndMembers(ByVal s As HostSession, ByVal CompanyModify As String, ByVal GroupModify As String)
+        WriteCalc(s, "COMP_Staff", "Company.Employees", "3", "[Company.Employees] + 1")
+        WriteTrigger(s, "COMP_Staff", CompanyModify, "Staff")
+        WriteCalc(s, "GRP_Members", "Group.Members", "3", "[Group.Members] * 2")
+        WriteTrigger(s, "GRP_Members", GroupModify, "Members")
+    End Sub
+
     <Fact>
     Public Sub TriggerRunsOnTheCompanyAndGroupLookups()
         Using s As New HostSession
-            WriteCalc(s, "COMP_Staff", "Company.Employees", "3", "[Company.Employees] + 1")
-            WriteTrigger(s, "COMP_Staff", "1", "Staff")
-            WriteCalc(s, "GRP_Members", "Group.Members", "3", "[Group.Members] * 2")
-            WriteTrigger(s, "GRP_Members", "1", "Members")
+            WriteStaffAndMembers(s, "1", "1")
             s.Window.ShowView("Act.UI.ICompanyListView")
             ' The user's click in the list of companies.
             HostSession.Activate(s.Window)
@@ -299,6 +318,57 @@ Public Class PluginJobTests
                 Values.Add(s.Value(If(View.Contains("Company"), "Company.Employees", "Group.Members")))
             Next
             Assert.Equal({"121", "36", "4", "2"}, Values)
+            ' Lookups that found nothing.
+            For Each View As String In {"Company", "Group"}
+                s.Window.ShowView("Act.UI.I" & View & "ListView")
+                s.App.ApplicationState.SetLookup(If(View = "Company", Act.Framework.RecordType.Company, Act.Framework.RecordType.Group), {})
+                Assert.True(RunOnList(s, If(View = "Company", "Staff", "Members"), "rbCurLookup", "0 " & If(View = "Company", "companies", "groups") & " processed out of 0"))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs a trigger's program (Trigger.exe under the trigger's name), as the host runs a field's
+    ''' program, and pumps messages until Done.
+    ''' </summary>
+    Private Shared Sub RunTriggerProgram(ByVal s As HostSession, ByVal Trigger As String, ByVal Done As Func(Of Boolean))
+        Dim sExe As String = Path.Combine(s.DataPath, Trigger & ".exe")
+        File.Copy(Path.Combine(Module1.cAppPath, "Trigger.exe"), sExe)
+        Process.Start(New ProcessStartInfo("mono", """" & sExe & """") With {.UseShellExecute = False}).Dispose()
+        Assert.True(HostSession.WaitFor(Done))
+    End Sub
+
+    <Fact>
+    Public Sub TriggerProgramsRunOnAllCompaniesAndGroupsUntilCancelled()
+        Using s As New HostSession
+            WriteStaffAndMembers(s, "2", "3")
+            s.Window.ShowView("Act.UI.ICompanyDetailView")
+            Dim bSeen As Boolean
+            OnProgressDone("2 companies processed out of 2", Sub(b) bSeen = b)
+            RunTriggerProgram(s, "COMP_Staff", Function() bSeen)
+            Dim sSaved As String = File.ReadAllText(s.DatabasePath)
+            Assert.Contains("Company.Employees=121", sSaved)
+            Assert.Contains("Company.Employees=36", sSaved)
+            ' Asked for the records, the user takes all groups, then cancels once the first is done;
+            ' the window shows the progress on its own thread.
+            s.Window.ShowView("Act.UI.IGroupDetailView")
+            Dim Progress As frmCalc = Nothing
+            Dim bOffThread As Boolean
+            HostSession.OnNext(Of FormLookup)(Sub(l)
+                                                  Progress = Application.OpenForms.OfType(Of frmCalc).First()
+                                                  AddHandler Progress.lblMessage.TextChanged,
+                                                      Sub()
+                                                          bOffThread = bOffThread OrElse Progress.InvokeRequired
+                                                          If Progress.lblMessage.Text = "1 groups processed out of 2" Then Progress.Invoke(New MethodInvoker(AddressOf Progress.btnClose.PerformClick))
+                                                      End Sub
+                                                  HostSession.Find(Of RadioButton)(l, "rbAllRecords").Checked = True
+                                                  HostSession.Find(Of Button)(l, "btnOK").PerformClick()
+                                              End Sub)
+            RunTriggerProgram(s, "GRP_Members", Function() Progress IsNot Nothing AndAlso Progress.TopMost)
+            Assert.False(bOffThread)
+            sSaved = File.ReadAllText(s.DatabasePath)
+            Assert.Contains("Group.Members=4", sSaved)
+            Assert.Contains("Group.Members=1", sSaved)
         End Using
     End Sub
 
@@ -331,6 +401,8 @@ Public Class PluginJobTests
     Public Sub PreferencesMoveTheDataFolderAndTurnTracingOn()
         Using s As New HostSession
             Dim sOther As String = Path.Combine(s.DataPath, "..", "Other")
+            Dim sRefused As String = Nothing
+            Dim bStayed As Boolean
             Directory.CreateDirectory(sOther)
             WriteTotalsTrigger(s)
             For Each f As String In Directory.GetFiles(s.DataPath)
@@ -340,6 +412,12 @@ Public Class PluginJobTests
             Dim Listed As New List(Of String)
             s.InTriggerCalc(Sub(f)
                             HostSession.OnNext(Of FormBrowseForFolder)(Sub(b)
+                                                                           ' A folder that isn't there is refused, and can be corrected.
+                                                                           b.txtLocation.Text = Path.Combine(sOther, "Missing")
+                                                                           HostSession.OnNextMessage(Sub(m) sRefused = m)
+                                                                           b.btnOK.PerformClick()
+                                                                           HostSession.Activate(b)
+                                                                           bStayed = b.Visible
                                                                            b.txtLocation.Text = sOther
                                                                            HostSession.OnNextMessage(Sub(m) Assert.StartsWith("Tracing has been enable", m))
                                                                            b.chkTracingOn.Checked = True
@@ -352,6 +430,8 @@ Public Class PluginJobTests
                                 Listed.Add(Item.TruncatedFileName)
                             Next
                         End Sub)
+            Assert.Equal("This file does not exist!", sRefused)
+            Assert.True(bStayed)
             Assert.Equal({"Totals"}, Listed)
             RunFromWindow(s, "Totals", "rbCurRecord")
             Dim sTrace As String = File.ReadAllText(Path.Combine(Module1.cAppPath, "Trace.log"))

@@ -96,6 +96,8 @@ Public Class FormBrowseForFolder
             btnOK.DialogResult = DialogResult.OK
         Else
             MessageBox.Show("This file does not exist!", "Invalid File Specified", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ' The dialog stays open, so the location can be corrected.
+            Exit Sub
         End If
 
         bTracingOn = Me.chkTracingOn.Checked

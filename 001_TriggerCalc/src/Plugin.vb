@@ -85,6 +85,8 @@ Public Class Plugin
     End Sub
     Private Sub AfterViewLoad(ByVal Sender As Object, ByVal e As Act.UI.ViewEventArgs)
         LoadButtons()
+        ' Attached once, however many views load.
+        RemoveHandler ACTAPP.ApplicationState.LayoutLoaded, AddressOf OnLayoutLoaded
         AddHandler ACTAPP.ApplicationState.LayoutLoaded, AddressOf OnLayoutLoaded
     End Sub
     Public Sub OnLayoutLoaded(ByVal e As Act.UI.LayoutDesigner.LayoutFileInfo)

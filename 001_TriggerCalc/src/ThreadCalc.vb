@@ -16,6 +16,10 @@ Public Class ThreadCalc
     End Enum
     Public Shared Count As Integer
     Dim workerThread As Thread
+    ''' <summary>
+    ''' The form's thread, which shows the progress: its controls are changed only there.
+    ''' </summary>
+    Dim uiContext As SynchronizationContext
     Public frm As Form
     Public lblMessage As Label
     Public pbProgress As ProgressBar
@@ -40,6 +44,7 @@ Public Class ThreadCalc
     ''' </summary>
     Public Sub Go()
 
+        uiContext = SynchronizationContext.Current
         Dim ts As New ThreadStart(AddressOf Me.Start)
         workerThread = New Thread(ts)
         workerThread.Start()
@@ -58,10 +63,12 @@ Public Class ThreadCalc
         End Select
         ' Once the list is done, the button becomes "Close" and the form is brought back to the
         ' front.
-        frm.Cursor = Cursors.Default
-        btnCancel.Text = "Close"
-        btnCancel.Visible = True
-        frm.TopMost = True
+        uiContext.Send(Sub(State)
+                           frm.Cursor = Cursors.Default
+                           btnCancel.Text = "Close"
+                           btnCancel.Visible = True
+                           frm.TopMost = True
+                       End Sub, Nothing)
 
 
     End Sub
@@ -72,7 +79,7 @@ Public Class ThreadCalc
     Private Sub ModifyContactList()
         Dim i As Integer
         Dim iRecCount As Integer = ListContact.Count
-        btnCancel.Text = "Cancel"
+        uiContext.Send(Sub(State) btnCancel.Text = "Cancel", Nothing)
         For i = 0 To iRecCount - 1
             ' An error on one contact is swallowed so the rest still run. That record is still
             ' updated and counted.
@@ -83,6 +90,7 @@ Public Class ThreadCalc
                 If Not u.ToString = curRecordID Then
                     Key = Registry.CurrentUser.CreateSubKey(cAppKey)
                     Key.DeleteSubKey("TempValues", False)
+                    Key.Close()
                     If bTracingOn Then
                         Try
                             swTraceFile.WriteLine("Contact: " & ListContact.Item(i).FullName)
@@ -102,8 +110,10 @@ Public Class ThreadCalc
             End Try
             ' Progress is a percentage of the records done, e.g. 1 of 3 gives 33. An empty list
             ' never enters the loop, so no division by zero occurs.
-            pbProgress.Value = 100 * (i + 1) / iRecCount
-            lblMessage.Text = i + 1 & " contacts processed out of " & iRecCount
+            uiContext.Send(Sub(State)
+                               pbProgress.Value = 100 * (i + 1) / iRecCount
+                               lblMessage.Text = i + 1 & " contacts processed out of " & iRecCount
+                           End Sub, Nothing)
             ListContact.Item(i).Update()
             ' Cancellation is checked only after the current contact has been updated.
             If OperationCancelled Then Exit For
@@ -113,7 +123,7 @@ Public Class ThreadCalc
     Private Sub ModifyCompanyList()
         Dim i As Integer
         Dim iRecCount As Integer = ListCompany.Count
-        btnCancel.Text = "Cancel"
+        uiContext.Send(Sub(State) btnCancel.Text = "Cancel", Nothing)
         For i = 0 To iRecCount - 1
             Dim index As Integer
             Dim oIniReader As IniReader
@@ -122,19 +132,23 @@ Public Class ThreadCalc
             For index = 0 To Calculations.GetUpperBound(0)
                 Key = Registry.CurrentUser.CreateSubKey(cAppKey)
                 Key.DeleteSubKey("TempValues", False)
+                Key.Close()
                 oIniReader = New IniReader(Calculations(index).Fullname)
                 ProcessCompanyCalc(ListCompany.Item(i), tTarget, TriggerFile, oIniReader)
                 oIniReader.Close(False)
             Next
-            pbProgress.Value = 100 * (i + 1) / iRecCount
-            lblMessage.Text = i + 1 & " companies processed out of " & iRecCount
+            uiContext.Send(Sub(State)
+                               pbProgress.Value = 100 * (i + 1) / iRecCount
+                               lblMessage.Text = i + 1 & " companies processed out of " & iRecCount
+                           End Sub, Nothing)
             ListCompany.Item(i).Update()
+            If OperationCancelled Then Exit For
         Next
     End Sub
     Private Sub ModifyGroupList()
         Dim i As Integer
         Dim iRecCount As Integer = ListGroup.Count
-        btnCancel.Text = "Cancel"
+        uiContext.Send(Sub(State) btnCancel.Text = "Cancel", Nothing)
         For i = 0 To iRecCount - 1
             Dim index As Integer
             Dim oIniReader As IniReader
@@ -142,13 +156,17 @@ Public Class ThreadCalc
             For index = 0 To Calculations.GetUpperBound(0)
                 Key = Registry.CurrentUser.CreateSubKey(cAppKey)
                 Key.DeleteSubKey("TempValues", False)
+                Key.Close()
                 oIniReader = New IniReader(Calculations(index).Fullname)
                 ProcessGroupCalc(ListGroup.Item(i), tTarget, TriggerFile, oIniReader)
                 oIniReader.Close(False)
             Next
-            pbProgress.Value = 100 * (i + 1) / iRecCount
-            lblMessage.Text = i + 1 & " groups processed out of " & iRecCount
+            uiContext.Send(Sub(State)
+                               pbProgress.Value = 100 * (i + 1) / iRecCount
+                               lblMessage.Text = i + 1 & " groups processed out of " & iRecCount
+                           End Sub, Nothing)
             ListGroup.Item(i).Update()
+            If OperationCancelled Then Exit For
         Next
     End Sub
 

@@ -326,9 +326,8 @@ Public Class frmCalc
 
                 ' Total feeds the "companies processed" message shown once this returns.
                 Total = CompanyList.Count
-                ' The list must hold at least one company, since Item(0) is shown before the loop
-                ' starts.
-                ACTAPP.UICompanyManager.ShowCompany(CompanyList.Item(0))
+                ' The first company is shown before the loop starts; an empty list shows none.
+                If CompanyList.Count > 0 Then ACTAPP.UICompanyManager.ShowCompany(CompanyList.Item(0))
                 For r As Integer = 0 To CompanyList.Count - 1
                     u = CompanyList.Item(r).ID.ToString
                     ACTAPP.UICompanyManager.ShowCompany(CompanyList.Item(r))
@@ -349,6 +348,12 @@ Public Class frmCalc
                         End If
                     Loop Until countr = 100 Or boola
                 Next
+            Case Target.All
+                ' Every company, on the worker thread.
+                ACTAPP.UICompanyManager.ShowAllCompanies()
+                CompanyList = ACTAPP.ApplicationState.CurrentCompanyList
+                Total = CompanyList.Count
+                LaunchCalcCompanyThread(CompanyList)
         End Select
 
     End Sub
@@ -415,10 +420,9 @@ Public Class frmCalc
                 End Try
                 Dim u As String
 
-                ' The list must hold at least one group, since Item(0) is shown before the loop
-                ' starts.
+                ' The first group is shown before the loop starts; an empty list shows none.
                 Total = GroupList.Count
-                ACTAPP.UIGroupManager.ShowGroup(GroupList.Item(0))
+                If GroupList.Count > 0 Then ACTAPP.UIGroupManager.ShowGroup(GroupList.Item(0))
                 For r As Integer = 0 To GroupList.Count - 1
                     u = GroupList.Item(r).ID.ToString
                     ACTAPP.UIGroupManager.ShowGroup(GroupList.Item(r))
@@ -439,6 +443,12 @@ Public Class frmCalc
                         End If
                     Loop Until countr = 100 Or boola
                 Next
+            Case Target.All
+                ' Every group, on the worker thread.
+                ACTAPP.UIGroupManager.ShowAllGroups()
+                GroupList = ACTAPP.ApplicationState.CurrentGroupList
+                Total = GroupList.Count
+                LaunchCalcGroupThread(GroupList)
 
         End Select
 

@@ -158,7 +158,8 @@ Partial Public Class frmChooseField
                                             End If
                                         End If
                                     End If
-                                ElseIf fieldEvents.FieldLeave <> "None://" Then
+                                End If
+                                If fieldEvents.FieldLeave <> "None://" Then
                                     Editor = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
                                     If Editor.Exists Then
                                         If Editor.Extension = ".exe" Then
@@ -195,7 +196,8 @@ Partial Public Class frmChooseField
                                             End If
                                         End If
                                     End If
-                                ElseIf fieldEvents.FieldLeave <> "None://" Then
+                                End If
+                                If fieldEvents.FieldLeave <> "None://" Then
                                     Editor = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
                                     If Editor.Exists Then
                                         If Editor.Extension = ".exe" Then
@@ -232,7 +234,8 @@ Partial Public Class frmChooseField
                                             End If
                                         End If
                                     End If
-                                ElseIf fieldEvents.FieldLeave <> "None://" Then
+                                End If
+                                If fieldEvents.FieldLeave <> "None://" Then
                                     Editor = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
                                     If Editor.Exists Then
                                         If Editor.Extension = ".exe" Then

@@ -85,13 +85,13 @@ Public Class frmDelete
         Dim oFileInfo As System.IO.FileInfo
         Dim sFile As String
 
-        ' The prefix comes from the active view name, not from m_FieldType.
-        Select Case sCurrentViewName
-            Case "Act.UI.IContactDetailView", "Act.UI.IContactListView"
+        ' The prefix comes from the record type whose files the list shows.
+        Select Case m_FieldType
+            Case FieldType.Contact
                 sFile = sDataPath & "\" & Prefixes(FieldType.Contact) & FileName & m_sExtension
-            Case "Act.UI.IGroupDetailView", "Act.UI.IGroupListView"
+            Case FieldType.Group
                 sFile = sDataPath & "\" & Prefixes(FieldType.Group) & FileName & m_sExtension
-            Case "Act.UI.ICompanyDetailView", "Act.UI.ICompanyListView"
+            Case FieldType.Company
                 sFile = sDataPath & "\" & Prefixes(FieldType.Company) & FileName & m_sExtension
         End Select
 

@@ -39,7 +39,7 @@ Module modCompanyCalculations
     frCollection = rx.Matches(sCalc)
 
     For Each m As Match In frCollection
-      sCalc = sCalc.Replace(m.Value, """" & GetFieldValue(m.Value.Replace("[", "").Replace("]", ""), Company) & """")
+      sCalc = sCalc.Replace(m.Value, """" & Replace(GetFieldValue(m.Value.Replace("[", "").Replace("]", ""), Company), """", """""") & """")
     Next
 
     sCalc = TreatParenthesis(sCalc)
@@ -146,7 +146,7 @@ Module modCompanyCalculations
           End Try
 
           If iDecimals <> -1 Then
-            NewDecimalValue = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(iDecimals, "0")))
+            NewDecimalValue = CDec(Format(CDec(NewValue), "0." & StrDup(iDecimals, "0")))
           Else
             NewDecimalValue = CDec(NewValue)
           End If
@@ -190,7 +190,7 @@ Module modCompanyCalculations
           End Try
 
           If iDecimals <> -1 Then
-            NewDecimalValue = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(iDecimals, "0")))
+            NewDecimalValue = CDec(Format(CDec(NewValue), "0." & StrDup(iDecimals, "0")))
           Else
             NewDecimalValue = CDec(NewValue)
           End If

@@ -64,8 +64,9 @@ Module modContactCalculations
             ' Each [Group.Field] token becomes the field's current value in double quotes, e.g.
             ' [Sales.Leads] with value 5 becomes "5". Replace swaps every occurrence at once, so a
             ' repeated token is looked up only once. An unknown field yields Nothing, which
-            ' concatenates as "" and gives an empty quoted value.
-            sCalc = sCalc.Replace(m.Value, Chr(34) & GetFieldValue(m.Value.Replace("[", "").Replace("]", ""), Contact) & Chr(34))
+            ' concatenates as "" and gives an empty quoted value. Quotes in the value are doubled,
+            ' so it stays one literal.
+            sCalc = sCalc.Replace(m.Value, Chr(34) & Replace(GetFieldValue(m.Value.Replace("[", "").Replace("]", ""), Contact), Chr(34), Chr(34) & Chr(34)) & Chr(34))
         Next
 
         ' Treat parenthesis encountered in calc
@@ -231,7 +232,7 @@ Module modContactCalculations
                         ' Format rounds to the field's decimals and the text converts back to
                         ' Decimal. Example: separator ".", 2 decimals, 3.14159 becomes "0.00"
                         ' format, then "3.14", then 3.14.
-                        decNewValue = Format(CDec(NewValue), "0" & sDecimal & StrDup(iDecimals, "0"))
+                        decNewValue = Format(CDec(NewValue), "0." & StrDup(iDecimals, "0"))
                     Else
                         decNewValue = CDec(NewValue)
                     End If
@@ -281,7 +282,7 @@ Module modContactCalculations
                     Catch ex As Exception
                     End Try
                     If iDecimals <> -1 Then
-                        decNewValue = Format(CDec(NewValue), "0" & sDecimal & StrDup(iDecimals, "0"))
+                        decNewValue = Format(CDec(NewValue), "0." & StrDup(iDecimals, "0"))
                     Else
                         decNewValue = CDec(NewValue)
                     End If

@@ -86,8 +86,8 @@ Module modCurrentCompanyCalculations
                 ' strings. String.Replace swaps every copy at once, so when a field is used twice
                 ' the later replace finds nothing left to change. An unknown field shows a message
                 ' and becomes "". Example: [Company.City] & "x" becomes "Paris" & "x" when City
-                ' holds Paris.
-                sCalc = sCalc.Replace(m.Value, """" & GetFieldValue(m.Value.Replace("[", "").Replace("]", "")) & """")
+                ' holds Paris. Quotes in the value are doubled, so it stays one literal.
+                sCalc = sCalc.Replace(m.Value, """" & Replace(GetFieldValue(m.Value.Replace("[", "").Replace("]", "")), """", """""") & """")
             Next
             If bTracingOn Then
                 Try
@@ -249,10 +249,10 @@ Module modCurrentCompanyCalculations
                     End Try
                     Dim dDecimalData As Decimal
                     If Not nAttribute = -1 Then
-                        ' Rounds to the field's decimal places. With nAttribute = 2 and sDecimal
-                        ' ".", the pattern is "0.00" and 3.14159 is stored as 3.14. If the lookup
+                        ' Rounds to the field's decimal places. With nAttribute = 2 the
+                        ' pattern is "0.00" and 3.14159 is stored as 3.14. If the lookup
                         ' failed, nAttribute stays -1 and the value is stored unrounded.
-                        dDecimalData = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(nAttribute, "0")))
+                        dDecimalData = CDec(Format(CDec(NewValue), "0." & StrDup(nAttribute, "0")))
                     Else
                         dDecimalData = CDec(NewValue)
                     End If
@@ -298,7 +298,7 @@ Module modCurrentCompanyCalculations
                     End Try
                     Dim dDecimalData As Decimal
                     If Not nAttribute = -1 Then
-                        dDecimalData = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(nAttribute, "0")))
+                        dDecimalData = CDec(Format(CDec(NewValue), "0." & StrDup(nAttribute, "0")))
                     Else
                         dDecimalData = CDec(NewValue)
                     End If

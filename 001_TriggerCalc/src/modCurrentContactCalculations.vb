@@ -65,9 +65,9 @@ Module modCurrentContactCalculations
                 ' Each [Table.Field] token becomes its value in double quotes, so Eval sees a
                 ' string literal, e.g. [Contact.City] becomes "Amsterdam". Replace swaps every
                 ' occurrence, so a repeated token is already gone when its later match comes
-                ' round.
+                ' round. Quotes in the value are doubled, so it stays one literal.
                 sCalc = sCalc.Replace(mMatch.Value, _
-                                      """" & GetFieldValue(mMatch.Value.Replace("[", "").Replace("]", "")) & """")
+                                      """" & Replace(GetFieldValue(mMatch.Value.Replace("[", "").Replace("]", "")), """", """""") & """")
             Next
 
             If bTracingOn Then
@@ -316,10 +316,10 @@ Module modCurrentContactCalculations
 
                     If iAttribute <> -1 Then
                         ' Rounds to the field's number of decimal places by formatting and parsing
-                        ' back. With two places the pattern is "0" & sDecimal & "00", and 12.346
+                        ' back. With two places the pattern is "0.00", and 12.346
                         ' becomes 12.35. If GetDecimalAttribute failed, iAttribute stays -1 and
                         ' the value is written unrounded.
-                        dNewValue = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(iAttribute, "0")))
+                        dNewValue = CDec(Format(CDec(NewValue), "0." & StrDup(iAttribute, "0")))
                     Else
                         dNewValue = CDec(NewValue)
                     End If
@@ -375,7 +375,7 @@ Module modCurrentContactCalculations
                     Dim dNewValue As Decimal
 
                     If iAttribute <> -1 Then
-                        dNewValue = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(iAttribute, "0")))
+                        dNewValue = CDec(Format(CDec(NewValue), "0." & StrDup(iAttribute, "0")))
                     Else
                         dNewValue = CDec(NewValue)
                     End If

@@ -75,7 +75,8 @@ Module modCurrentGroupCalculations
 				' Each match is quoted so the parser reads the field value as a string
 				' literal. Replace swaps every occurrence at once, so a field used twice is
 				' looked up only once. An unknown field name becomes an empty quoted string.
-				Calculation = Calculation.Replace(Field.Value, """" & GetFieldValue(Field.Value.Replace("[", "").Replace("]", "")) & """")
+				' Quotes in the value are doubled, so it stays one literal.
+				Calculation = Calculation.Replace(Field.Value, """" & Replace(GetFieldValue(Field.Value.Replace("[", "").Replace("]", "")), """", """""") & """")
 			Next
 
 			' treat parenthesis
@@ -309,7 +310,7 @@ Module modCurrentGroupCalculations
 						Case Is <> -1
 							' With numDecimals 2, the value is rounded through text: 12.3456
 							' becomes "12.35" and then 12.35.
-							dvalue = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(numDecimals, "0")))
+							dvalue = CDec(Format(CDec(NewValue), "0." & StrDup(numDecimals, "0")))
 						Case Else
 							dvalue = CDec(NewValue)
 					End Select
@@ -372,7 +373,7 @@ Module modCurrentGroupCalculations
 
 					Select Case numDecimals
 						Case Is <> -1
-							dvalue = CDec(Format(CDec(NewValue), "0" & sDecimal & StrDup(numDecimals, "0")))
+							dvalue = CDec(Format(CDec(NewValue), "0." & StrDup(numDecimals, "0")))
 						Case Else
 							dvalue = CDec(NewValue)
 					End Select

@@ -993,7 +993,7 @@ Module modEval
             If UBound(sParams) = 2 Then
 
                 If CInt(sParams(1)) > Len(sParams(0)) Then
-                    Function_Mid = sParams(0)
+                    Function_Mid = ""
                 Else
                     If CInt(sParams(1)) + CInt(sParams(2)) <= Len(sParams(0)) Then
                         Function_Mid = Mid(sParams(0), CInt(sParams(1)), CInt(sParams(2)))
@@ -1004,7 +1004,7 @@ Module modEval
 
             Else
                 If CInt(sParams(1)) > Len(sParams(0)) Then
-                    Function_Mid = sParams(0)
+                    Function_Mid = ""
                 Else
                     Function_Mid = Mid(sParams(0), CInt(sParams(1)))
                 End If
@@ -1355,7 +1355,7 @@ Module modEval
                 bAborted = True
                 Exit Function
             Else
-                Return Format(CDec(sParams(0)), "0" & sDecimal & StrDup(CInt(sParams(1)), "0"))
+                Return Format(CDec(sParams(0)), "0." & StrDup(CInt(sParams(1)), "0"))
             End If
         End If
     End Function
@@ -1479,7 +1479,7 @@ Module modEval
     End Function
 
     Private Function Roundup(ByVal sVal As String, ByVal iDecimal As Integer)
-        Return Format$(CDbl(sVal), "0" & sDecimal & StrDup(iDecimal, "0"))
+        Return Format$(CDbl(sVal), "0." & StrDup(iDecimal, "0"))
 
     End Function
 

@@ -60,7 +60,7 @@ Module modGroupCalculations
         iMatches = oRegex.Matches(sCalc)
         For Each iMatch In iMatches
             'replace the fields in the calc string with their current value
-            sCalc = sCalc.Replace(iMatch.Value, """" & GetFieldValue(iMatch.Value.Replace("[", "").Replace("]", ""), Group) & """")
+            sCalc = sCalc.Replace(iMatch.Value, """" & Replace(GetFieldValue(iMatch.Value.Replace("[", "").Replace("]", ""), Group), """", """""") & """")
         Next
 
         ' Reset global parser state before each evaluation.
@@ -191,9 +191,9 @@ Module modGroupCalculations
                     End Try
                     If (lNumDecimals) <> -1 Then
                         ' The value is rounded to the field's decimal count and parsed back. With
-                        ' 2 decimals and sDecimal ".", the pattern is "0.00" and 3.14159 becomes
+                        ' 2 decimals the pattern is "0.00" and 3.14159 becomes
                         ' 3.14.
-                        cNewDecValue = CType(Format(CDec(NewValue), "0" & sDecimal & StrDup(lNumDecimals, "0")), Decimal)
+                        cNewDecValue = CType(Format(CDec(NewValue), "0." & StrDup(lNumDecimals, "0")), Decimal)
                     Else 'we do not want to force a specific format for the values to write
                         cNewDecValue = CType(NewValue, Decimal)
                     End If
@@ -238,7 +238,7 @@ Module modGroupCalculations
                         'nothing, because in this case the DecimalAttribute is not set for the field
                     End Try
                     If lNumDecimals <> -1 Then
-                        cNewDecValue = CType(Format(CDec(NewValue), "0" & sDecimal & StrDup(lNumDecimals, "0")), Decimal)
+                        cNewDecValue = CType(Format(CDec(NewValue), "0." & StrDup(lNumDecimals, "0")), Decimal)
                     Else 'we do not want to force a specific format for the values to write
                         cNewDecValue = CType(NewValue, Decimal)
                     End If

@@ -248,6 +248,10 @@ Namespace Act.UI
         Friend Sub New(ByVal App As ActApplication)
             m_App = App
         End Sub
+        ''' <summary>Makes the company lookup all companies.</summary>
+        Public Sub ShowAllCompanies()
+            m_App.ApplicationState.SetLookup(RecordType.Company, m_App.ActFramework.Open().Records(RecordType.Company))
+        End Sub
         Public Sub ShowCompany(ByVal Company As Company)
             m_App.ApplicationState.Cursor(RecordType.Company).Show(Company, m_App.ActFramework.Open().Records(RecordType.Company))
             m_App.RefreshView()
@@ -258,6 +262,10 @@ Namespace Act.UI
         Private ReadOnly m_App As ActApplication
         Friend Sub New(ByVal App As ActApplication)
             m_App = App
+        End Sub
+        ''' <summary>Makes the group lookup all groups.</summary>
+        Public Sub ShowAllGroups()
+            m_App.ApplicationState.SetLookup(RecordType.Group, m_App.ActFramework.Open().Records(RecordType.Group))
         End Sub
         Public Sub ShowGroup(ByVal Group As Group)
             m_App.ApplicationState.Cursor(RecordType.Group).Show(Group, m_App.ActFramework.Open().Records(RecordType.Group))
