@@ -119,13 +119,15 @@ Namespace Messaging
 
         Public Sub New(ByVal File As String)
             Me.New()
-            Dim FS As FileStream = System.IO.File.OpenRead(File)
-            ' The upper bound is the length minus one, so a 10-byte file gives Data(9), ten
-            ' elements, and an empty file gives an empty array. Files larger than the Integer
-            ' range throw OverflowException.
-            Dim Data(CType(FS.Length - 1, Integer)) As Byte
-            FS.Read(Data, 0, CType(FS.Length, Integer))
-            MyBase.LValue = Data
+            ' The file is closed once read, also when the read throws.
+            Using FS As FileStream = System.IO.File.OpenRead(File)
+                ' The upper bound is the length minus one, so a 10-byte file gives Data(9), ten
+                ' elements, and an empty file gives an empty array. Files larger than the Integer
+                ' range throw OverflowException.
+                Dim Data(CType(FS.Length - 1, Integer)) As Byte
+                FS.Read(Data, 0, CType(FS.Length, Integer))
+                MyBase.LValue = Data
+            End Using
         End Sub
 
     End Class

@@ -109,14 +109,16 @@ Namespace Messaging
 
 		''' <summary>
 		''' Reads the whole file into memory. An empty file gives an empty array. Files over
-		''' Integer.MaxValue bytes make CInt throw.
+		''' Integer.MaxValue bytes make CInt throw. The file is closed once read, also when the read
+		''' throws.
 		''' </summary>
 		Public Sub New(ByVal File As String)
 			Me.New()
-			Dim oStream As System.IO.FileStream = System.IO.File.OpenRead(File)
-			Dim bBuffer() As Byte = New Byte(CInt(oStream.Length - 1)) {}
-			oStream.Read(bBuffer, 0, CInt(oStream.Length))
-			MyBase.LValue = bBuffer
+			Using oStream As System.IO.FileStream = System.IO.File.OpenRead(File)
+				Dim bBuffer() As Byte = New Byte(CInt(oStream.Length - 1)) {}
+				oStream.Read(bBuffer, 0, CInt(oStream.Length))
+				MyBase.LValue = bBuffer
+			End Using
 		End Sub
 	End Class
 End Namespace
