@@ -64,6 +64,7 @@ Public Class FormBrowseForFolder
         Else
             Me.chkTracingOn.Checked = False
         End If
+        Key.Close()
 
         bLoading = False
 
@@ -105,6 +106,7 @@ Public Class FormBrowseForFolder
         ' CInt(True) is -1 in VB, so Math.Abs stores 1 for checked and 0 for unchecked, the "1"
         ' that Load compares against.
         Key.SetValue("TracingOn", Math.Abs(CInt(Me.chkTracingOn.Checked)))
+        Key.Close()
 
         Me.Close()
 

@@ -141,7 +141,10 @@ Public Module Module1
     ''' or shows the main form when TriggerName is empty.
     ''' </summary>
     Public Sub LaunchIt(ByVal ACTAPPL As ActApplication, ByVal TriggerName As String)
+        ' Each handler is attached once, however often the host launches.
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf UnhandledException
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf UnhandledException
+        RemoveHandler Application.ThreadException, AddressOf GlobalExceptionControl
         AddHandler Application.ThreadException, AddressOf GlobalExceptionControl
 
         ACTAPP = ACTAPPL

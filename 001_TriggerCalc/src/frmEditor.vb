@@ -72,6 +72,7 @@ Public Class frmEditor
         Me.Height = Key.GetValue("Height", 390)
         Me.Top = Key.GetValue("Top", 300)
         Me.Left = Key.GetValue("Left", 300)
+        Key.Close()
 
         ' Functions can be inserted only in the Pro version.
         cboFunctions.Enabled = (Version = VersionType.Pro)
@@ -353,7 +354,7 @@ Public Class frmEditor
         sFunctions(27, 0) = "MaxC()"
         sFunctions(27, 1) = "MaxC(<value1>;<value2>;<...>)"
         sFunctions(28, 0) = "Count()"
-        sFunctions(28, 1) = "Count(1<value1>;<value2>;<...>)"
+        sFunctions(28, 1) = "Count(<value1>;<value2>;<...>)"
         sFunctions(29, 0) = "CountC()"
         sFunctions(29, 1) = "CountC(<value1>;<value2>;<...>)"
         sFunctions(30, 0) = "CountBlank()"
@@ -636,6 +637,7 @@ Public Class frmEditor
         Key.SetValue("Height", Me.Height)
         Key.SetValue("Top", Me.Top)
         Key.SetValue("Left", Me.Left)
+        Key.Close()
     End Sub
 
 #End Region

@@ -25,6 +25,8 @@ Module modCompanyCalculations
       sTargetFieldValue = GetFieldValue(Field, Company)
     Catch Ex As Exception
       MessageBox.Show("Unable to retrieve current value of field " & sTargetField & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      ' No value of an earlier company is left to decide for this one.
+      sTargetFieldValue = Nothing
     End Try
 
     If (sTargetFieldValue <> "") And (iOverwrite = Module1.Overwrite.Never) Then Exit Sub 'If current field is not empty and user preference is Never overwrites calculation

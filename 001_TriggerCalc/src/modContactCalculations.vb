@@ -44,6 +44,8 @@ Module modContactCalculations
         Catch ex As Exception
             MessageBox.Show("Unable to retrieve current value of field " & sTargetField & "." _
             , cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ' No value of an earlier contact is left to decide for this one.
+            sTargetFieldValue = Nothing
         End Try
 
         ' Never only skips a target that already has a value; an empty target is still written.
@@ -421,6 +423,7 @@ Module modContactCalculations
         ' re-read. cTest is the default that means "nothing cached"; only then is the contact
         ' itself read.
         ContactValue = CStr(Key.GetValue(Field.Name, cTest))   'different fieldnames are possible in other dbs
+        Key.Close()
         If ContactValue = cTest Then
             ContactValue = CStr(Field.GetValue(Contact))
         End If

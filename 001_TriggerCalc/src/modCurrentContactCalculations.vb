@@ -43,10 +43,11 @@ Module modCurrentContactCalculations
 
         Try
             ' sCurrentTargetFieldValue is module-level, and WriteContactData reads it in the
-            ' Append case. If this read fails, the calculation still goes ahead.
+            ' Append case. If this read fails, the calculation still goes ahead with no value.
             sCurrentTargetFieldValue = GetFieldValue(oField)
         Catch ex As Exception
             MessageBox.Show("Unable to retrieve current value of field " & sTargetField & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            sCurrentTargetFieldValue = Nothing
         End Try
 
         ' Only run calc if value isn't empty and overwrite settings = never,

@@ -54,6 +54,8 @@ Module modCurrentGroupCalculations
 			sCurrentTargetFieldValue = GetFieldValue(GroupFieldDescriptor)
 		Catch exc As Exception
 			MessageBox.Show("Unable to retrieve current value of field " & TargetField & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			' No value of an earlier run is left to decide for this one.
+			sCurrentTargetFieldValue = Nothing
 		End Try
 
 		' treat only if overwrite <> never or target field is empty

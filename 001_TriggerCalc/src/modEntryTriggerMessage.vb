@@ -40,6 +40,7 @@ Module modEntryTriggerMessage
             ' An Integer is stored as a DWORD, replacing any earlier handle for the same field
             ' name.
             Key.SetValue(FieldName, FieldHandle)
+            Key.Close()
         End If
 
     End Sub

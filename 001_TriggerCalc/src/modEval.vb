@@ -693,7 +693,9 @@ Module modEval
 
         Else
             Value = Value.Replace("^^éé", ";")
-            If Value.IndexOf(";") = -1 Then Return New String() {Value}
+            ' A single argument whose separators all lie inside its own parentheses stays whole.
+            Dim sBefore As String = Value.Substring(0, Math.Max(Value.IndexOf(";"), 0))
+            If Value.IndexOf(";") = -1 OrElse sBefore.Split("("c).Length <> sBefore.Split(")"c).Length Then Return New String() {Value}
             Return Split_It(Value)
 
         End If

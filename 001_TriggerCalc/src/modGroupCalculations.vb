@@ -42,8 +42,9 @@ Module modGroupCalculations
         Try
             sTargetFieldValue = GetFieldValue(TargetFieldDescriptor, Group)
         Catch ex As Exception
-            ' On failure the run continues, and sTargetFieldValue keeps the value it already held.
+            ' On failure the run continues with no value, not one of an earlier group.
             MessageBox.Show("Unable to retrieve current value of field " & sTargetField & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
+            sTargetFieldValue = Nothing
         End Try
 
         If (sTargetFieldValue <> "" And Overwrite = Module1.Overwrite.Never) Then
@@ -365,6 +366,7 @@ Module modGroupCalculations
         ' empty string. A cached value replaces the live field value, so later formulas see what
         ' earlier ones wrote.
         GetFieldValue = CStr(Key.GetValue(Field.Name, cTest))
+        Key.Close()
         If (GetFieldValue = cTest) Then
             GetFieldValue = CStr(CType(Field, MutableEntityFieldDescriptor).GetValue(Group))
         End If
