@@ -54,6 +54,7 @@ Public Class FormMain
         ' was never saved.
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\Application")
         LastTrigger = Key.GetValue("LastTrigger")
+        Key.Close()
 
         ' Adjust the form's controls to reflect the triggering record type
         Select Case m_sView
@@ -199,6 +200,7 @@ Public Class FormMain
         ' PopulateTriggersList.
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\Application")
         Key.SetValue("LastTrigger", cboTriggers.SelectedItem.CoreFileName)
+        Key.Close()
 
         ' This is set on every path past the empty-name check, including when the trigger file was
         ' not found.
@@ -313,6 +315,7 @@ Public Class FormMain
             sDataPath = BrowseFolder.ReturnedLocation
             Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\Application")
             Key.SetValue("DataFile", sDataPath)
+            Key.Close()
 
             ' Refresh the list of calculations triggers...
             PopulateTriggersList(Nothing, fFieldType)

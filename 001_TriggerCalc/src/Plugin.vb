@@ -100,6 +100,7 @@ Public Class Plugin
         cControl = ACTAPP.CurrentView
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\Application")
         sDataPath = Key.GetValue("DataFile", cAppPath & "\Data")
+        Key.Close()
 
         If ACTAPP.CurrentViewName.IndexOf("Contact") > -1 Then
             Prefix = "CONT_"
@@ -217,6 +218,10 @@ Public Class Plugin
         End Try
         Try
             RemoveMenuItem("act-ui://com.act/application/menu/tools/" & cAppName)
+            ' AfterLogon attaches them again.
+            RemoveHandler ACTAPP.ActFramework.Database.BeforeDatabaseLock, AddressOf ACTAPP_BeforeDatabaseLock
+            RemoveHandler ACTAPP.ViewLoaded, AddressOf AfterViewLoad
+            RemoveHandler ACTAPP.CurrentViewChanged, AddressOf Me.ACTAPP_CurrentViewChanged
         Catch ex As Exception
             Dim frm As New FormError(ex.ToString)
             frm.ShowDialog()
@@ -304,6 +309,7 @@ Public Class Plugin
                 Catch ex As Exception
                 End Try
             End If
+            Key.Close()
         Catch ex As Exception
             Dim frm As New FormError(ex.ToString)
             frm.ShowDialog()

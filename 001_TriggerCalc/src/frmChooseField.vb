@@ -31,6 +31,7 @@ Partial Public Class frmChooseField
         ' that is what Populate receives as the field to preselect.
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\Application")
         sLastAssigned = Key.GetValue("LastAssigned")
+        Key.Close()
         ' Each case sets TypeOfField before Populate, replacing the designer's Contact default
         ' with the entity this form was opened for.
         Select Case _FieldType
@@ -96,6 +97,7 @@ Partial Public Class frmChooseField
         ' Name is stored rather than DisplayName, because Load hands the stored value back to
         ' Populate for preselection.
         Key.SetValue("LastAssigned", CboTargetField.SelectedItem.Name)
+        Key.Close()
 
         ' The notice appears only if some assignment dialog returned OK during this session.
         If bChanged Then

@@ -10,7 +10,7 @@ Module modCompanyCalculations
 
     Dim sTargetField As String = iniCalc.GetKeyValue("Calculation", "TargetField", "")
     Dim sCalc As String = iniCalc.GetKeyValue("Calculation", "Calc", "")
-    Dim iOverwrite As Overwrite = CInt(iniCalc.GetKeyValue("Calculation", "Overwrite", ""))
+    Dim iOverwrite As Overwrite = CInt(iniCalc.GetKeyValue("Calculation", "Overwrite", "0"))
     Dim sAppend As String = iniCalc.GetKeyValue("Calculation", "Append", "")
 
     Dim Field As CompanyFieldDescriptor
@@ -63,6 +63,7 @@ Module modCompanyCalculations
     If tmp <> Nothing Then
       Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\TempValues")
       Key.SetValue(sTargetField, tmp)
+      Key.Close()
     End If
   End Sub
 
@@ -308,6 +309,7 @@ Module modCompanyCalculations
   Private Function GetFieldValue(ByVal Field As CompanyFieldDescriptor, ByVal Company As Company) As String
     Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\FieldHandles")
     Dim hField As String = CStr(Key.GetValue(Field.Name))
+    Key.Close()
 
     If hField IsNot Nothing AndAlso HandleExists(CInt(hField)) Then
       If IsNumeric(hField) Then

@@ -22,8 +22,9 @@ Module modContactCalculations
         sTargetField = iniCalc.GetKeyValue("Calculation", "TargetField", "")
         sCalc = iniCalc.GetKeyValue("Calculation", "Calc", "")
         ' The setting is converted implicitly from the ini text to the Overwrite enum, which
-        ' Option Strict Off allows; the text must be the enum's numeric value.
-        iOverwrite = iniCalc.GetKeyValue("Calculation", "Overwrite", "")
+        ' Option Strict Off allows; the text must be the enum's numeric value. A missing one means
+        ' Never (0), as the wizard reads it.
+        iOverwrite = iniCalc.GetKeyValue("Calculation", "Overwrite", "0")
         sAppend = iniCalc.GetKeyValue("Calculation", "Append", "")
 
         Try
@@ -126,6 +127,7 @@ Module modContactCalculations
         If Not sNewValue Is Nothing Then
             Key = CurrentUser.CreateSubKey(cAppKey & "\TempValues")
             Key.SetValue(sTargetField, sNewValue)
+            Key.Close()
         End If
 
     End Sub

@@ -19,9 +19,9 @@ Module modCurrentCompanyCalculations
         Dim TargetField As String = iniCalc.GetKeyValue("Calculation", "TargetField", "")
         Dim sCalc As String = iniCalc.GetKeyValue("Calculation", "Calc", "")
         ' Overwrite is stored as the enum's number. The String-to-enum conversion parses that
-        ' number, so a missing or non-numeric entry throws here before anything is read or
-        ' written.
-        Dim Overwrite As Module1.Overwrite = CType(iniCalc.GetKeyValue("Calculation", "Overwrite", ""), Module1.Overwrite)
+        ' number, so a non-numeric entry throws here before anything is read or written; a
+        ' missing one means Never (0), as the wizard reads it.
+        Dim Overwrite As Module1.Overwrite = CType(iniCalc.GetKeyValue("Calculation", "Overwrite", "0"), Module1.Overwrite)
         Dim AppendChar As String = iniCalc.GetKeyValue("Calculation", "Append", "")
 
         If bTracingOn Then
@@ -56,10 +56,11 @@ Module modCurrentCompanyCalculations
         Try
             ' sCurrentTargetFieldValue is module-level, not local. The Append branch of
             ' WriteCompanyData reads it directly, so it must be set before writing. If this read
-            ' fails, it keeps the value it held before.
+            ' fails, it is emptied, not left from an earlier run.
             sCurrentTargetFieldValue = GetFieldValue(Field)
         Catch ex As Exception
             MessageBox.Show("Unable to retrieve current value of field " & TargetField & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            sCurrentTargetFieldValue = Nothing
         End Try
         If bTracingOn Then
             Try
@@ -136,6 +137,7 @@ Module modCurrentCompanyCalculations
                 ' user's registry. Nothing is stored when the write produced no value.
                 Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\TempValues")
                 Key.SetValue(TargetField, sData)
+                Key.Close()
                 Try
                     Dim oFieldCombo As New clsLayoutComboBox(Field)
                     ' The on-screen value is replaced only if it still shows what was read before
@@ -422,6 +424,7 @@ Module modCurrentCompanyCalculations
         ' registered.
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\FieldHandles")
         Dim sData As String = CType(Key.GetValue(Field.Name), String)
+        Key.Close()
         ' A handle registered under the field name takes precedence over the value saved in the
         ' company record. Without one, or when the handle no longer exists, the record value is
         ' read.

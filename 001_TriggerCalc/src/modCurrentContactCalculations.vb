@@ -26,9 +26,9 @@ Module modCurrentContactCalculations
 
         Dim sTargetField As String = iniCalc.GetKeyValue("Calculation", "TargetField", "")
         Dim sCalc As String = iniCalc.GetKeyValue("Calculation", "Calc", "")
-        ' An empty or non-numeric Overwrite entry makes CInt throw here, before any field is read,
-        ' and the exception leaves this Sub.
-        Dim iOverwrite As Overwrite = CType(CInt(iniCalc.GetKeyValue("Calculation", "Overwrite", "")), Overwrite)
+        ' A missing Overwrite entry means Never (0), as the wizard reads it. A non-numeric one
+        ' makes CInt throw here, before any field is read, and the exception leaves this Sub.
+        Dim iOverwrite As Overwrite = CType(CInt(iniCalc.GetKeyValue("Calculation", "Overwrite", "0")), Overwrite)
         Dim sAppend As String = iniCalc.GetKeyValue("Calculation", "Append", "")
 
         ' Validate field name and get field descriptor
@@ -152,6 +152,7 @@ Module modCurrentContactCalculations
                     ' or read this field then see this result even though the form has not
                     ' refreshed yet.
                     Key.SetValue(sTargetField, sNewValue)
+                    Key.Close()
 
                     Try
                         ' Check if the corresponding combo box is currently showing the old value
@@ -542,6 +543,7 @@ Module modCurrentContactCalculations
         ' only the default meaning "no entry". Entries under TempValues are not removed here, so a
         ' stored value keeps winning for later triggers on this field.
         Dim sTempValue As String = CStr(Key.GetValue(Field.Name, cTest))
+        Key.Close()
         If sTempValue <> cTest Then
             Return sTempValue
         End If
@@ -551,6 +553,7 @@ Module modCurrentContactCalculations
         ' --------------------
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\FieldHandles")
         Dim sHandle As String = CStr(Key.GetValue(Field.Name))
+        Key.Close()
         If sHandle Is Nothing Or Not HandleExists(CInt(sHandle)) Then
             ' With no recorded window handle, or a window that no longer exists, the value comes
             ' from the contact record instead of the form.

@@ -33,8 +33,9 @@ Module modCurrentGroupCalculations
 
 		TargetField = iniCalc.GetKeyValue("Calculation", "TargetField", "")
 		Calculation = iniCalc.GetKeyValue("Calculation", "Calc", "")
-		' CInt of an empty string throws, so the Overwrite key must be present and numeric.
-		Overwrite = CInt(iniCalc.GetKeyValue("Calculation", "Overwrite", ""))
+		' A missing Overwrite key means Never (0), as the wizard reads it; CInt of a non-numeric
+		' one throws.
+		Overwrite = CInt(iniCalc.GetKeyValue("Calculation", "Overwrite", "0"))
 		Append = iniCalc.GetKeyValue("Calculation", "Append", "")
 
 		' check if group field exist in this db
@@ -123,6 +124,7 @@ Module modCurrentGroupCalculations
 				' Stored under the target field's name, so a later run overwrites the previous
 				' value.
 				Key.SetValue(TargetField, sNewValue)
+				Key.Close()
 
 				' refresh value of target field layout to reflect changes done
 				Try
@@ -523,6 +525,7 @@ Module modCurrentGroupCalculations
 
 		Dim sValue As String
 		Dim sHandle As String = CStr(Key.GetValue(Field.Name))
+		Key.Close()
 
 		If sHandle Is Nothing Or Not modGetControl.HandleExists(CInt(sHandle)) Then
 			' no control available, take value from database

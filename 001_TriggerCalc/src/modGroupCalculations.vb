@@ -24,7 +24,7 @@ Module modGroupCalculations
 
         sTargetField = iniCalc.GetKeyValue("Calculation", "TargetField", "")
         sCalc = iniCalc.GetKeyValue("Calculation", "Calc", "")
-        Overwrite = CType(iniCalc.GetKeyValue("Calculation", "Overwrite", ""), Overwrite)
+        Overwrite = CType(iniCalc.GetKeyValue("Calculation", "Overwrite", "0"), Overwrite)
         sAppend = iniCalc.GetKeyValue("Calculation", "Append", "")
 
         'Get a field descriptor for the target field
@@ -91,6 +91,7 @@ Module modGroupCalculations
             If Not sValueToWrite Is Nothing Then
                 Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\TempValues")
                 Key.SetValue(sFieldName, sValueToWrite)
+                Key.Close()
             End If
 
         End If
