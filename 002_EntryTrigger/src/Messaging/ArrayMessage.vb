@@ -33,7 +33,7 @@ Namespace Messaging
         ''' Indexing an Object is late-bound, so this file needs Option Strict off. It throws if
         ''' Value holds no array.
         ''' </summary>
-        Default Property X(ByVal Index As Integer) As Object
+        Default Property Item(ByVal Index As Integer) As Object
             Get
                 Return LValue(Index)
             End Get
