@@ -1,4 +1,5 @@
 Imports Act.UI
+Imports Act.Framework.Database
 
 ''' <summary>
 ''' A combo box of the current database's field descriptors of one record type. The items are
@@ -71,20 +72,19 @@ Public Class CboACTFields
     End Sub
 
     ''' <summary>
-    ''' Field kinds by their FieldDataType number: 0 yes/no, 1-6 and 16 text, 7 integer,
-    ''' 8 currency, 9 decimal, 10 and 13 date, 11 time, 12 date-time, 14 picture, 17 phone.
+    ''' Field kinds by their FieldDataType; the text kinds and any other show as character fields.
     ''' </summary>
     Private Function IsShown(ByVal Kind As Integer) As Boolean
         If ShowDropDownFieldsOnly Then Return False
         Select Case Kind
-            Case 0 : Return ShowYesNoFields
-            Case 7 : Return ShowNumberFields
-            Case 8 : Return ShowCurrencyFields
-            Case 9 : Return ShowDecimalFields
-            Case 10, 13 : Return ShowDateFields
-            Case 11, 12 : Return ShowDateTimeFields
-            Case 14 : Return ShowPictureFields
-            Case 17 : Return ShowPhoneFields
+            Case FieldDataType.utBitBoolean : Return ShowYesNoFields
+            Case FieldDataType.utInteger : Return ShowNumberFields
+            Case FieldDataType.utCurrency : Return ShowCurrencyFields
+            Case FieldDataType.utDecimal : Return ShowDecimalFields
+            Case FieldDataType.utDate, FieldDataType.utMoneyDate : Return ShowDateFields
+            Case FieldDataType.utTime, FieldDataType.utDateTime : Return ShowDateTimeFields
+            Case FieldDataType.utImageBlob : Return ShowPictureFields
+            Case FieldDataType.utPhone : Return ShowPhoneFields
             Case Else : Return ShowCharacterFields
         End Select
     End Function

@@ -110,7 +110,7 @@ Module modCompanyCalculations
     Dim iTruncValue As Integer
 
     Select Case Field.ACTFieldType
-      Case Database.FieldDataType.dfDatetime, Database.FieldDataType.dfDate
+      Case Database.FieldDataType.utMoneyDate, Database.FieldDataType.utDate
         If IsDate(NewValue) Then
           tmpDate = CDate(NewValue)
           Try
@@ -129,7 +129,7 @@ Module modCompanyCalculations
           End If
         End If
 
-      Case Database.FieldDataType.dfChar, Database.FieldDataType.dfVarchar, Database.FieldDataType.dfFixedString, Database.FieldDataType.dfLogical, Database.FieldDataType.dfLongvarchar, Database.FieldDataType.dfMemo, Database.FieldDataType.dfStringList
+      Case Database.FieldDataType.utTextUnbound, Database.FieldDataType.utTextFixed, Database.FieldDataType.utMemoUnbound, Database.FieldDataType.utMemoFixed, Database.FieldDataType.utMemo2Unbound, Database.FieldDataType.utMemo2Fixed, Database.FieldDataType.utEditUnbound
 
         Try
           Field.SetValue(Company, NewValue)
@@ -138,7 +138,7 @@ Module modCompanyCalculations
           MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
-      Case Database.FieldDataType.dfDecimal
+      Case Database.FieldDataType.utCurrency
 
         If IsNumeric(NewValue) Then
 
@@ -169,7 +169,7 @@ Module modCompanyCalculations
           End If
         End If
 
-      Case Database.FieldDataType.dfTimestamp
+      Case Database.FieldDataType.utDateTime
         If IsDate(NewValue) Then
           Dim tmpDateTime As DateTime = CDate(NewValue)
           Try
@@ -182,7 +182,7 @@ Module modCompanyCalculations
           MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only datetime values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
 
-      Case Database.FieldDataType.dfLong
+      Case Database.FieldDataType.utDecimal
 
         If IsNumeric(NewValue) Then
 
@@ -213,7 +213,7 @@ Module modCompanyCalculations
           End If
         End If
 
-      Case Database.FieldDataType.dfShort
+      Case Database.FieldDataType.utInteger
         If IsNumeric(NewValue) Then
           NewDecimalValue = CDec(NewValue)
           iTruncValue = CInt(NewDecimalValue.ToString("0"))
@@ -232,7 +232,7 @@ Module modCompanyCalculations
           End If
         End If
 
-      Case Database.FieldDataType.dfPhone
+      Case Database.FieldDataType.utPhone
         Dim NewValueTruncated As String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
         If IsNumeric(NewValueTruncated) Then
           Try
@@ -250,10 +250,10 @@ Module modCompanyCalculations
           End If
         End If
 
-      Case Database.FieldDataType.dfImage
+      Case Database.FieldDataType.utImageBlob
         MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only images.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
-      Case Database.FieldDataType.dfTime
+      Case Database.FieldDataType.utTime
         If IsDate(NewValue) Then
           Dim tmpTime As DateTime = CDate(NewValue)
           Try
@@ -272,7 +272,7 @@ Module modCompanyCalculations
           End If
         End If
 
-      Case Database.FieldDataType.dfBoolean
+      Case Database.FieldDataType.utBitBoolean
         Dim tmpBoolean As Boolean
 
         Try

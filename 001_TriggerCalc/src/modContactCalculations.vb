@@ -190,7 +190,7 @@ Module modContactCalculations
         Dim m_Bool As Boolean
 
         Select Case Field.ACTFieldType
-            Case FieldDataType.Date, FieldDataType.PickListDate
+            Case FieldDataType.utDate, FieldDataType.utMoneyDate
                 ' IsDate and CDate follow the current culture's date formats.
                 If IsDate(NewValue) Then
                     UserNewValue = CDate(NewValue)
@@ -213,8 +213,8 @@ Module modContactCalculations
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
-            Case FieldDataType.Text, FieldDataType.FullText, FieldDataType.LookupID, _
-                 FieldDataType.Link, FieldDataType.ContactLink, FieldDataType.OrganizationLink, FieldDataType.Unknown
+            Case FieldDataType.utTextUnbound, FieldDataType.utTextFixed, FieldDataType.utMemoUnbound, _
+                 FieldDataType.utMemoFixed, FieldDataType.utMemo2Unbound, FieldDataType.utMemo2Fixed, FieldDataType.utEditUnbound
                 Try
                     Field.SetValue(Contact, NewValue)
                     Return NewValue
@@ -222,7 +222,7 @@ Module modContactCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, _
                                     MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
-            Case FieldDataType.Numeric
+            Case FieldDataType.utCurrency
                 If IsNumeric(NewValue) Then
                     ' -1 means "no decimals attribute"; it stays -1 if GetDecimalAttribute throws,
                     ' and the value is then stored unrounded.
@@ -257,7 +257,7 @@ Module modContactCalculations
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
-            Case FieldDataType.DateTime
+            Case FieldDataType.utDateTime
                 If IsDate(NewValue) Then
                     UserNewValue = CDate(NewValue)
                     Try
@@ -277,7 +277,7 @@ Module modContactCalculations
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
-            Case FieldDataType.Decimal
+            Case FieldDataType.utDecimal
                 If IsNumeric(NewValue) Then
                     iDecimals = -1
                     Try
@@ -307,7 +307,7 @@ Module modContactCalculations
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
-            Case FieldDataType.Integer
+            Case FieldDataType.utInteger
                 If IsNumeric(NewValue) Then
                     decNewValue = CDec(NewValue)
                     ' ToString("0") rounds to a whole number before CInt, e.g. 7.6 becomes 8.
@@ -329,7 +329,7 @@ Module modContactCalculations
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
-            Case FieldDataType.Phone
+            Case FieldDataType.utPhone
                 ' Only parentheses, dashes and dots are stripped, e.g. "555.123.4567" becomes
                 ' "5551234567". Spaces stay, so a spaced number fails IsNumeric and is rejected.
                 m_String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
@@ -353,11 +353,11 @@ Module modContactCalculations
                     End If
                 End If
             ' Picture fields are never written; this returns Nothing.
-            Case FieldDataType.Picture
+            Case FieldDataType.utImageBlob
                 MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
                                 "because this field accepts only images.", cAppName, _
                                 MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Case FieldDataType.Time
+            Case FieldDataType.utTime
                 If IsDate(NewValue) Then
                     UserNewValue = CDate(NewValue)
                     Try
@@ -377,7 +377,7 @@ Module modContactCalculations
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
-            Case FieldDataType.Bit
+            Case FieldDataType.utBitBoolean
                 Try
                     ' CBool accepts "True"/"False" or numeric text, where non-zero is True; other
                     ' text such as "Yes" throws and is rejected.

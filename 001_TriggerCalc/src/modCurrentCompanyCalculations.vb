@@ -207,14 +207,14 @@ Module modCurrentCompanyCalculations
 
     Private Function WriteDataToField(ByVal Field As CompanyFieldDescriptor, ByVal NewValue As String) As Object
 
-        ' Types are matched by their numeric FieldDataType codes. Returns the value as written,
+        ' Types are matched by their FieldDataType. Returns the value as written,
         ' formatted for display, or Nothing when nothing was written. Types not listed fall
         ' through and write nothing.
         Select Case Field.ACTFieldType
 
-            ' Dates are returned in the short date pattern "d". Code 12 below uses "g" and code 11
+            ' Dates are returned in the short date pattern "d". utDateTime below uses "g" and utTime
             ' uses "t", all in the current culture.
-            Case CType(10, FieldDataType), CType(13, FieldDataType)
+            Case FieldDataType.utDate, FieldDataType.utMoneyDate
                 If IsDate(NewValue) Then
                     Dim sValue As Date = CDate(NewValue)
                     Try
@@ -234,7 +234,7 @@ Module modCurrentCompanyCalculations
                     End If
                 End If
 
-            Case CType(1, FieldDataType), CType(2, FieldDataType), CType(3, FieldDataType), CType(4, FieldDataType), CType(5, FieldDataType), CType(6, FieldDataType), CType(16, FieldDataType)
+            Case FieldDataType.utTextUnbound, FieldDataType.utTextFixed, FieldDataType.utMemoUnbound, FieldDataType.utMemoFixed, FieldDataType.utMemo2Unbound, FieldDataType.utMemo2Fixed, FieldDataType.utEditUnbound
                 Try
                     Field.SetValue(cCurrentCompany, NewValue)
                     WriteDataToField = NewValue
@@ -242,7 +242,7 @@ Module modCurrentCompanyCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
-            Case CType(8, FieldDataType)
+            Case FieldDataType.utCurrency
                 If IsNumeric(NewValue) Then
                     Dim nAttribute As Integer = -1
                     Try
@@ -273,7 +273,7 @@ Module modCurrentCompanyCalculations
                     End If
                 End If
 
-            Case CType(12, FieldDataType)
+            Case FieldDataType.utDateTime
                 If IsDate(NewValue) Then
                     Dim aData As Date = CDate(NewValue)
                     Try
@@ -291,7 +291,7 @@ Module modCurrentCompanyCalculations
                     End If
                 End If
 
-            Case CType(9, FieldDataType)
+            Case FieldDataType.utDecimal
                 If IsNumeric(NewValue) Then
                     Dim nAttribute As Integer = -1
                     Try
@@ -319,7 +319,7 @@ Module modCurrentCompanyCalculations
                     End If
                 End If
 
-            Case CType(7, FieldDataType)
+            Case FieldDataType.utInteger
                 If IsNumeric(NewValue) Then
                     Dim dData As Decimal = CDec(NewValue)
                     ' Format "0" rounds half away from zero before CInt, so 2.5 becomes 3 and -2.5
@@ -341,7 +341,7 @@ Module modCurrentCompanyCalculations
                     End If
                 End If
 
-            Case CType(17, FieldDataType)
+            Case FieldDataType.utPhone
                 ' Separators are removed before the numeric test, and the stripped text is what
                 ' gets stored. Example: "555-123.4567" becomes "5551234567".
                 Dim sData As String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
@@ -361,11 +361,11 @@ Module modCurrentCompanyCalculations
                     End If
                 End If
 
-            Case CType(14, FieldDataType)
+            Case FieldDataType.utImageBlob
                 ' Images are never written from a calculation, so Nothing is returned.
                 MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only images.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
-            Case CType(11, FieldDataType)
+            Case FieldDataType.utTime
                 If IsDate(NewValue) Then
                     Dim sValue As Date = CDate(NewValue)
                     Try
@@ -383,7 +383,7 @@ Module modCurrentCompanyCalculations
                     End If
                 End If
 
-            Case CType(0, FieldDataType)
+            Case FieldDataType.utBitBoolean
                 Dim bValue As Boolean
                 Try
                     ' CBool accepts True/False text and numbers, with any non-zero number giving

@@ -250,8 +250,8 @@ Module modCurrentGroupCalculations
 
 		Select Case Field.ACTFieldType
 
-			Case Act.Framework.Database.FieldDataType.ACTDateTime, _
-				 Act.Framework.Database.FieldDataType.ACTHiresDate
+			Case Act.Framework.Database.FieldDataType.utDate, _
+				 Act.Framework.Database.FieldDataType.utMoneyDate
 				' convert from String to Date
 				If IsDate(NewValue) Then
 					Dim dt As Date
@@ -279,13 +279,13 @@ Module modCurrentGroupCalculations
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
-			Case Act.Framework.Database.FieldDataType.ACTString, _
-				 Act.Framework.Database.FieldDataType.ACTAutoIncrement, _
-				 Act.Framework.Database.FieldDataType.ACTListField, _
-				 Act.Framework.Database.FieldDataType.ACTLookup, _
-				 Act.Framework.Database.FieldDataType.ACTMemo, _
-				 Act.Framework.Database.FieldDataType.ACTPassword, _
-				 Act.Framework.Database.FieldDataType.ACTReference
+			Case Act.Framework.Database.FieldDataType.utTextUnbound, _
+				 Act.Framework.Database.FieldDataType.utTextFixed, _
+				 Act.Framework.Database.FieldDataType.utMemoUnbound, _
+				 Act.Framework.Database.FieldDataType.utMemoFixed, _
+				 Act.Framework.Database.FieldDataType.utMemo2Unbound, _
+				 Act.Framework.Database.FieldDataType.utMemo2Fixed, _
+				 Act.Framework.Database.FieldDataType.utEditUnbound
 				' try to convert result of calc to target field data type
 				Try
 
@@ -298,7 +298,7 @@ Module modCurrentGroupCalculations
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End Try
 
-			Case Act.Framework.Database.FieldDataType.ACTCurrency
+			Case Act.Framework.Database.FieldDataType.utCurrency
 				' convert from String to Currency
 				If IsNumeric(NewValue) Then
 					' take number of decimal of currency format defined in account preferences
@@ -339,7 +339,7 @@ Module modCurrentGroupCalculations
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
-			Case Act.Framework.Database.FieldDataType.ACTDateAndTime
+			Case Act.Framework.Database.FieldDataType.utDateTime
 				' convert from String to Date
 				If IsDate(NewValue) Then
 					Dim dt As Date
@@ -363,7 +363,7 @@ Module modCurrentGroupCalculations
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
-			Case Act.Framework.Database.FieldDataType.ACTNumeric
+			Case Act.Framework.Database.FieldDataType.utDecimal
 				' convert from String to Decimal
 				If IsNumeric(NewValue) Then
 					' take number of decimal of currency format defined in account preferences
@@ -402,7 +402,7 @@ Module modCurrentGroupCalculations
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
-			Case Act.Framework.Database.FieldDataType.ACTShort
+			Case Act.Framework.Database.FieldDataType.utInteger
 				' convert from String to Short
 				If IsNumeric(NewValue) Then
 
@@ -432,7 +432,7 @@ Module modCurrentGroupCalculations
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
-			Case Act.Framework.Database.FieldDataType.ACTPhone
+			Case Act.Framework.Database.FieldDataType.utPhone
 				' convert from String to Phone
 
 				' remove all format from string
@@ -458,11 +458,11 @@ Module modCurrentGroupCalculations
 				End If
 
 			' Picture fields are never written. The function returns Nothing.
-			Case Act.Framework.Database.FieldDataType.ACTPicture
+			Case Act.Framework.Database.FieldDataType.utImageBlob
 				MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only images.", _
 								cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
-			Case Act.Framework.Database.FieldDataType.ACTTimeOnly
+			Case Act.Framework.Database.FieldDataType.utTime
 				' convert from String to Time
 				If IsDate(NewValue) Then
 					Dim dt As Date
@@ -486,7 +486,7 @@ Module modCurrentGroupCalculations
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
-			Case Act.Framework.Database.FieldDataType.ACTBoolean
+			Case Act.Framework.Database.FieldDataType.utBitBoolean
 				' convert from String to Boolean
 				Dim bValue As Boolean
 				Try

@@ -155,7 +155,7 @@ Module modGroupCalculations
         Dim lNumDecimals As Integer
 
         Select Case Field.ACTFieldType
-            Case 10, 13 'date fields
+            Case Database.FieldDataType.utDate, Database.FieldDataType.utMoneyDate 'date fields
                 If IsDate(NewValue) Then
                     dtNewDateValue = CDate(NewValue)
                     Try
@@ -173,7 +173,7 @@ Module modGroupCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only date values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 End If
 
-            Case 1, 2, 3, 4, 5, 6, 16 'string fields
+            Case Database.FieldDataType.utTextUnbound, Database.FieldDataType.utTextFixed, Database.FieldDataType.utMemoUnbound, Database.FieldDataType.utMemoFixed, Database.FieldDataType.utMemo2Unbound, Database.FieldDataType.utMemo2Fixed, Database.FieldDataType.utEditUnbound 'string fields
                 Try
                     CType(Field, MutableEntityFieldDescriptor).SetValue(Group, NewValue)
                     WriteDataToField = NewValue
@@ -181,7 +181,7 @@ Module modGroupCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 End Try
 
-            Case 8 'currency
+            Case Database.FieldDataType.utCurrency 'currency
                 If IsNumeric(NewValue) Then
                     ' -1 marks "no decimal attribute", in which case the value is written
                     ' unrounded.
@@ -213,7 +213,7 @@ Module modGroupCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (currency) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 End If
 
-            Case 12 'datetime
+            Case Database.FieldDataType.utDateTime 'datetime
                 If IsDate(NewValue) Then
                     dtNewDateValue = CDate(NewValue)
                     Try
@@ -229,7 +229,7 @@ Module modGroupCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only datetime values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 End If
 
-            Case 9 'decimal
+            Case Database.FieldDataType.utDecimal 'decimal
                 ' Unlike the other typed branches, an empty result is rejected with a message here
                 ' instead of clearing the field.
                 If IsNumeric(NewValue) Then
@@ -255,7 +255,7 @@ Module modGroupCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 End If
 
-            Case 7 'Integer
+            Case Database.FieldDataType.utInteger 'Integer
                 If IsNumeric(NewValue) Then
                     cNewDecValue = CType(NewValue, Decimal) 'NewValue may contain a decimal value or an integer
                     ' The "0" format rounds half away from zero, so 2.5 gives 3 and -2.5 gives -3.
@@ -275,7 +275,7 @@ Module modGroupCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 End If
 
-            Case 17 'phone
+            Case Database.FieldDataType.utPhone 'phone
                 Dim sPhoneNumber As String
                 ' Only parentheses, hyphens and dots are stripped, so "(555)123-4567" becomes
                 ' "5551234567". An empty result is not numeric and falls through to the clearing
@@ -296,10 +296,10 @@ Module modGroupCalculations
                 End If
 
             ' Image fields are always rejected, so nothing is written or cached.
-            Case 14 'image
+            Case Database.FieldDataType.utImageBlob 'image
                 MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only images.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
 
-            Case 11 'time
+            Case Database.FieldDataType.utTime 'time
                 If IsDate(NewValue) Then
                     Dim dtmNewValue As Date
                     dtmNewValue = CDate(NewValue)
@@ -316,7 +316,7 @@ Module modGroupCalculations
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only time values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                 End If
 
-            Case 0 'boolean
+            Case Database.FieldDataType.utBitBoolean 'boolean
                 Dim lNewBoolValue As Boolean
                 ' CBool accepts "True" and "False" as well as numeric strings, where nonzero is
                 ' True. Anything else, including "", is rejected without writing.

@@ -248,77 +248,26 @@ End Namespace
 
 Namespace Act.Framework.Database
     ''' <summary>
-    ''' Field kinds by number; each kind carries the names of the four spellings the plug-in uses.
+    ''' Field kinds by number, the number that the database file's field lines give.
     ''' </summary>
     Public Enum FieldDataType
-        Bit = 0
-        dfBoolean = 0
         utBitBoolean = 0
-        ACTBoolean = 0
-        Text = 1
-        dfChar = 1
         utTextUnbound = 1
-        ACTString = 1
-        FullText = 2
-        dfVarchar = 2
         utTextFixed = 2
-        ACTAutoIncrement = 2
-        LookupID = 3
-        dfFixedString = 3
         utMemoUnbound = 3
-        ACTListField = 3
-        Link = 4
-        dfLogical = 4
         utMemoFixed = 4
-        ACTLookup = 4
-        ContactLink = 5
-        dfLongvarchar = 5
         utMemo2Unbound = 5
-        ACTMemo = 5
-        OrganizationLink = 6
-        dfMemo = 6
         utMemo2Fixed = 6
-        ACTPassword = 6
-        [Integer] = 7
-        dfShort = 7
         utInteger = 7
-        ACTShort = 7
-        Numeric = 8
-        dfDecimal = 8
         utCurrency = 8
-        ACTCurrency = 8
-        [Decimal] = 9
-        dfLong = 9
         utDecimal = 9
-        ACTNumeric = 9
-        [Date] = 10
-        dfDate = 10
         utDate = 10
-        ACTDateTime = 10
-        Time = 11
-        dfTime = 11
         utTime = 11
-        ACTTimeOnly = 11
-        DateTime = 12
-        dfTimestamp = 12
         utDateTime = 12
-        ACTDateAndTime = 12
-        PickListDate = 13
-        dfDatetime = 13
         utMoneyDate = 13
-        ACTHiresDate = 13
-        Picture = 14
-        dfImage = 14
         utImageBlob = 14
-        ACTPicture = 14
-        Unknown = 16
-        dfStringList = 16
         utEditUnbound = 16
-        ACTReference = 16
-        Phone = 17
-        dfPhone = 17
         utPhone = 17
-        ACTPhone = 17
     End Enum
 
     Public Enum FieldProperty
