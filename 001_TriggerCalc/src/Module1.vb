@@ -448,7 +448,7 @@ Public Module Module1
         sLen = ret + 1
         s = Space(sLen)
         ret = SendMessage(hWnd, WM_GETTEXT, sLen, s)
-        GetWindowText = s.ToString()
+        GetWindowText = s
     End Function
 
     ''' <summary>

@@ -45,8 +45,7 @@ Public Class ThreadCalc
     Public Sub Go()
 
         uiContext = SynchronizationContext.Current
-        Dim ts As New ThreadStart(AddressOf Me.Start)
-        workerThread = New Thread(ts)
+        workerThread = New Thread(AddressOf Me.Start)
         workerThread.Start()
 
     End Sub

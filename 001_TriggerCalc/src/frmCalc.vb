@@ -202,7 +202,7 @@ Public Class frmCalc
         If Target = Target.NA Then
             Dim iniread As New IniReader(TriggerFile.Fullname)
             ' A missing key falls back to 0, which is CurrentRecord.
-            Target = CType(CInt(iniread.GetKeyValue("Target", "Modify", CInt(0))), Target)
+            Target = CType(iniread.GetKeyValue("Target", "Modify", 0), Target)
             ' The resolved target is stored back so that later calls reading m_iTarget, such as
             ' the thread launch, see the real target and not NA.
             m_iTarget = Target
@@ -291,7 +291,7 @@ Public Class frmCalc
 
         If Target = Target.NA Then
             Dim iniread As New IniReader(TriggerFile.Fullname)
-            Target = CType(CInt(iniread.GetKeyValue("Target", "Modify", CInt(0))), Target)
+            Target = CType(iniread.GetKeyValue("Target", "Modify", 0), Target)
             m_iTarget = Target
             If Target <> frmCalc.Target.CurrentRecord Then
                 Visible = True
@@ -385,7 +385,7 @@ Public Class frmCalc
 
         If Target = Target.NA Then
             Dim iniread As New IniReader(TriggerFile.Fullname)
-            Target = CType(CInt(iniread.GetKeyValue("Target", "Modify", CInt(0))), Target)
+            Target = CType(iniread.GetKeyValue("Target", "Modify", 0), Target)
             m_iTarget = Target
             If Target <> frmCalc.Target.CurrentRecord Then
                 Visible = True

@@ -236,7 +236,7 @@ Module modCompanyCalculations
         Dim NewValueTruncated As String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
         If IsNumeric(NewValueTruncated) Then
           Try
-            Field.SetValue(Company, NewValueTruncated.ToString)
+            Field.SetValue(Company, NewValueTruncated)
             WriteDataToField = NewValueTruncated
           Catch ex As Exception
             MessageBox.Show("Unable to write the value '" & NewValueTruncated & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)

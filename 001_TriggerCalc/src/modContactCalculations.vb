@@ -335,7 +335,7 @@ Module modContactCalculations
                 m_String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
                 If IsNumeric(m_String) Then
                     Try
-                        Field.SetValue(Contact, m_String.ToString)
+                        Field.SetValue(Contact, m_String)
                         Return m_String
                     Catch ex As Exception
                         MessageBox.Show("Unable to write the value '" & m_String & "' to field " & Field.Name & "." & Chr(13) & _

@@ -162,7 +162,7 @@ Module modCurrentCompanyCalculations
                 Try
                     WriteCompanyData = CStr(WriteDataToField(Field, NewValue))
                 Catch ex As Exception
-                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             ' An empty result keeps the old value. From ProcessCurrentCompanyCalc an empty result
             ' never gets this far, because of the Nothing check there.
@@ -173,7 +173,7 @@ Module modCurrentCompanyCalculations
                     Try
                         WriteCompanyData = CStr(WriteDataToField(Field, NewValue))
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     'keep current data
@@ -192,14 +192,14 @@ Module modCurrentCompanyCalculations
                     Try
                         WriteCompanyData = CStr(WriteDataToField(Field, oldValue & AppendChar & NewValue))
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & oldValue & AppendChar & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & oldValue & AppendChar & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     'Appending WHILE no previous data in field
                     Try
                         WriteCompanyData = CStr(WriteDataToField(Field, NewValue))
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 End If
         End Select
@@ -221,7 +221,7 @@ Module modCurrentCompanyCalculations
                         Field.SetValue(cCurrentCompany, sValue)
                         WriteDataToField = sValue.ToString("d")
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & sValue.ToString("d") & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & sValue.ToString("d") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     ' An empty result clears the field instead of being rejected. The other typed
@@ -230,7 +230,7 @@ Module modCurrentCompanyCalculations
                         Field.SetValue(cCurrentCompany, "")
                         WriteDataToField = ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only date values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only date values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
 
@@ -239,7 +239,7 @@ Module modCurrentCompanyCalculations
                     Field.SetValue(cCurrentCompany, NewValue)
                     WriteDataToField = NewValue
                 Catch ex As Exception
-                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
             Case FieldDataType.utCurrency
@@ -262,14 +262,14 @@ Module modCurrentCompanyCalculations
                         Field.SetValue(cCurrentCompany, dDecimalData)
                         WriteDataToField = dDecimalData
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     If NewValue = "" Then
                         Field.SetValue(cCurrentCompany, "")
                         WriteDataToField = ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only numeric (currency) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (currency) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
 
@@ -280,14 +280,14 @@ Module modCurrentCompanyCalculations
                         Field.SetValue(cCurrentCompany, aData)
                         WriteDataToField = aData.ToString("g")
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & aData.ToString("g") & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & aData.ToString("g") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     If NewValue = "" Then
                         Field.SetValue(cCurrentCompany, "")
                         WriteDataToField = ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only datetime values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only datetime values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
 
@@ -308,14 +308,14 @@ Module modCurrentCompanyCalculations
                         Field.SetValue(cCurrentCompany, dDecimalData)
                         WriteDataToField = dDecimalData
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     If NewValue = "" Then
                         Field.SetValue(cCurrentCompany, "")
                         WriteDataToField = ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
 
@@ -330,14 +330,14 @@ Module modCurrentCompanyCalculations
                         Field.SetValue(cCurrentCompany, nData)
                         WriteDataToField = nData.ToString
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & nData.ToString & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & nData.ToString & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     If NewValue = "" Then
                         Field.SetValue(cCurrentCompany, "")
                         WriteDataToField = ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
 
@@ -347,23 +347,23 @@ Module modCurrentCompanyCalculations
                 Dim sData As String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
                 If IsNumeric(sData) Then
                     Try
-                        Field.SetValue(cCurrentCompany, sData.ToString)
+                        Field.SetValue(cCurrentCompany, sData)
                         WriteDataToField = sData
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & sData & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & sData & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     If NewValue = "" Then
                         Field.SetValue(cCurrentCompany, "")
                         WriteDataToField = ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & sData & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & sData & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
 
             Case FieldDataType.utImageBlob
                 ' Images are never written from a calculation, so Nothing is returned.
-                MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only images.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only images.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             Case FieldDataType.utTime
                 If IsDate(NewValue) Then
@@ -372,14 +372,14 @@ Module modCurrentCompanyCalculations
                         Field.SetValue(cCurrentCompany, sValue)
                         WriteDataToField = sValue.ToString("t")
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & sValue.ToString("t") & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & sValue.ToString("t") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     If NewValue = "" Then
                         Field.SetValue(cCurrentCompany, "")
                         WriteDataToField = ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only time values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only time values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
 
@@ -390,14 +390,14 @@ Module modCurrentCompanyCalculations
                     ' True. Anything else ends the function here with nothing written.
                     bValue = CBool(NewValue)
                 Catch ex As Exception
-                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & "." & vbCr & "because this field accepts only Yes/No values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only Yes/No values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Function
                 End Try
                 Try
                     Field.SetValue(cCurrentCompany, bValue)
                     WriteDataToField = bValue
                 Catch ex As Exception
-                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & CStr(Field.Name) & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
         End Select

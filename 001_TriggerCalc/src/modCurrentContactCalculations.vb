@@ -432,7 +432,7 @@ Module modCurrentContactCalculations
                 Dim sNewValue As String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
                 If IsNumeric(sNewValue) Then
                     Try
-                        Field.SetValue(cCurrentContact, sNewValue.ToString)
+                        Field.SetValue(cCurrentContact, sNewValue)
 
                         Return sNewValue
                     Catch ex As Exception
@@ -535,7 +535,7 @@ Module modCurrentContactCalculations
         ' If there was already another calc triggered for the contact field,
         ' the value has been stored in the registry. 
         ' Reason: if the calc adds to the current value, the current value
-        ' will not yet have been updated in the form and AdvantageFramework
+        ' will not yet have been updated in the form and ActFramework
         ' will give back the old value
         ' --------------------
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\TempValues")
@@ -560,8 +560,7 @@ Module modCurrentContactCalculations
             Return CStr(Field.GetValue(cCurrentContact))
         Else
             If IsNumeric(sHandle) Then
-                Dim sValue = GetValue(CInt(sHandle))
-                Return sValue
+                Return GetValue(CInt(sHandle))
             End If
         End If
 

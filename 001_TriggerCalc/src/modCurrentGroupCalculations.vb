@@ -442,7 +442,7 @@ Module modCurrentGroupCalculations
 				If IsNumeric(sValue) Then
 					Try
 
-						Field.SetValue(cCurrentGroup, sValue.ToString)
+						Field.SetValue(cCurrentGroup, sValue)
 						Return sValue
 					Catch ex As Exception
 						MessageBox.Show("Unable to write the value '" & sValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only phone values.", _

@@ -88,7 +88,7 @@ Module modGetControl
         Dim strBuffer As New StringBuilder(lngLenTerm)
 
         ' Get the text into the buffer. 
-        lngRtn = SendMessage(hWnd, WM_GETTEXT, CInt(lngLenTerm), strBuffer)
+        lngRtn = SendMessage(hWnd, WM_GETTEXT, lngLenTerm, strBuffer)
 
         Return strBuffer.ToString
 

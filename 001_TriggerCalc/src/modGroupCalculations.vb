@@ -159,7 +159,7 @@ Module modGroupCalculations
                 If IsDate(NewValue) Then
                     dtNewDateValue = CDate(NewValue)
                     Try
-                        CType(Field, MutableEntityFieldDescriptor).SetValue(Group, dtNewDateValue)
+                        Field.SetValue(Group, dtNewDateValue)
                         ' The short-date string is returned so the cached value matches what was
                         ' written.
                         WriteDataToField = dtNewDateValue.ToString("d")
@@ -167,7 +167,7 @@ Module modGroupCalculations
                         MessageBox.Show("Unable to write the value '" & dtNewDateValue.ToString("d") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     End Try
                 ElseIf NewValue = "" Then
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, "")
+                    Field.SetValue(Group, "")
                     WriteDataToField = ""
                 Else
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only date values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -175,7 +175,7 @@ Module modGroupCalculations
 
             Case Database.FieldDataType.utTextUnbound, Database.FieldDataType.utTextFixed, Database.FieldDataType.utMemoUnbound, Database.FieldDataType.utMemoFixed, Database.FieldDataType.utMemo2Unbound, Database.FieldDataType.utMemo2Fixed, Database.FieldDataType.utEditUnbound 'string fields
                 Try
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, NewValue)
+                    Field.SetValue(Group, NewValue)
                     WriteDataToField = NewValue
                 Catch e As Exception
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -201,13 +201,13 @@ Module modGroupCalculations
                     End If
 
                     Try
-                        CType(Field, MutableEntityFieldDescriptor).SetValue(Group, cNewDecValue)
+                        Field.SetValue(Group, cNewDecValue)
                         WriteDataToField = cNewDecValue
                     Catch e As Exception
                         MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     End Try
                 ElseIf NewValue = "" Then
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, "")
+                    Field.SetValue(Group, "")
                     WriteDataToField = ""
                 Else
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (currency) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -217,13 +217,13 @@ Module modGroupCalculations
                 If IsDate(NewValue) Then
                     dtNewDateValue = CDate(NewValue)
                     Try
-                        CType(Field, MutableEntityFieldDescriptor).SetValue(Group, dtNewDateValue)
+                        Field.SetValue(Group, dtNewDateValue)
                         WriteDataToField = dtNewDateValue.ToString("g")
                     Catch e As Exception
                         MessageBox.Show("Unable to write the value '" & dtNewDateValue.ToString("g") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     End Try
                 ElseIf NewValue = "" Then
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, "")
+                    Field.SetValue(Group, "")
                     WriteDataToField = ""
                 Else
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only datetime values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -246,7 +246,7 @@ Module modGroupCalculations
                     End If
 
                     Try
-                        CType(Field, MutableEntityFieldDescriptor).SetValue(Group, cNewDecValue)
+                        Field.SetValue(Group, cNewDecValue)
                         WriteDataToField = cNewDecValue
                     Catch e As Exception
                         MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -263,13 +263,13 @@ Module modGroupCalculations
                     ' exception is caught by the caller in WriteGroupData.
                     lNewIntValue = CType(cNewDecValue.ToString("0"), Integer)
                     Try
-                        CType(Field, MutableEntityFieldDescriptor).SetValue(Group, lNewIntValue)
+                        Field.SetValue(Group, lNewIntValue)
                         WriteDataToField = lNewIntValue.ToString
                     Catch e As Exception
                         MessageBox.Show("Unable to write the value '" & lNewIntValue.ToString & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     End Try
                 ElseIf NewValue = "" Then
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, "")
+                    Field.SetValue(Group, "")
                     WriteDataToField = ""
                 Else
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -283,13 +283,13 @@ Module modGroupCalculations
                 sPhoneNumber = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
                 If IsNumeric(sPhoneNumber) Then
                     Try
-                        CType(Field, MutableEntityFieldDescriptor).SetValue(Group, sPhoneNumber.ToString)
+                        Field.SetValue(Group, sPhoneNumber)
                         WriteDataToField = sPhoneNumber
                     Catch e As Exception
                         MessageBox.Show("Unable to write the value '" & sPhoneNumber & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     End Try
                 ElseIf NewValue = "" Then
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, "")
+                    Field.SetValue(Group, "")
                     WriteDataToField = ""
                 Else
                     MessageBox.Show("Unable to write the value '" & sPhoneNumber & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -304,13 +304,13 @@ Module modGroupCalculations
                     Dim dtmNewValue As Date
                     dtmNewValue = CDate(NewValue)
                     Try
-                        CType(Field, MutableEntityFieldDescriptor).SetValue(Group, dtmNewValue)
+                        Field.SetValue(Group, dtmNewValue)
                         WriteDataToField = dtmNewValue.ToString("t")
                     Catch e As Exception
                         MessageBox.Show("Unable to write the value '" & dtmNewValue.ToString("t") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     End Try
                 ElseIf NewValue = "" Then
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, "")
+                    Field.SetValue(Group, "")
                     WriteDataToField = ""
                 Else
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only time values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -327,7 +327,7 @@ Module modGroupCalculations
                     Exit Function
                 End Try
                 Try
-                    CType(Field, MutableEntityFieldDescriptor).SetValue(Group, lNewBoolValue)
+                    Field.SetValue(Group, lNewBoolValue)
                     WriteDataToField = lNewBoolValue
                 Catch e As Exception
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Stop)
@@ -369,7 +369,7 @@ Module modGroupCalculations
         GetFieldValue = CStr(Key.GetValue(Field.Name, cTest))
         Key.Close()
         If (GetFieldValue = cTest) Then
-            GetFieldValue = CStr(CType(Field, MutableEntityFieldDescriptor).GetValue(Group))
+            GetFieldValue = CStr(Field.GetValue(Group))
         End If
     End Function
 
