@@ -18,7 +18,7 @@ Module modEval
         Dim lTotal As String
         Dim lcnt As Integer
         Dim ltok As String
-        Dim seq As Object, o As Object
+        Dim oNext As Object, oValue As Object
 
         If Reset Then
             Reset = False
@@ -41,13 +41,13 @@ Module modEval
 
         While lpos <= Len(expr) And lcnt <> 1000
             lcnt += 1
-            Dim Data As String = LCase(Mid(expr, lpos, 3))
+            Dim sWord As String = LCase(Mid(expr, lpos, 3))
 
-            If Data = "not" _
-                Or Data = "and" _
-                Or Data = "xor" _
-                Or Data = "eqv" _
-                Or Data = "imp" Then
+            If sWord = "not" _
+                Or sWord = "and" _
+                Or sWord = "xor" _
+                Or sWord = "eqv" _
+                Or sWord = "imp" Then
                 ltok = LCase(Mid(expr, lpos, 3))
                 lpos += 3
             ElseIf LCase(Mid(expr, lpos, 2)) = "or" Then
@@ -55,9 +55,9 @@ Module modEval
                 lpos += 2
             End If
 
-            Dim _Data As String = LCase(Mid(expr, lpos, 1))
+            Dim sChar As String = LCase(Mid(expr, lpos, 1))
 
-            Select Case _Data
+            Select Case sChar
                 Case " "
                     lpos += 1
                 Case "&", "+", "-", "*", "/", "\", "^"
@@ -75,184 +75,184 @@ Module modEval
                 Case Else
                     Select Case ltok
                         Case "" '#FIRST RUN
-                            o = Token(expr, lpos)
+                            oValue = Token(expr, lpos)
 
                         Case "&"
-                            lTotal = lTotal & o
-                            o = Token(expr, lpos)
+                            lTotal = lTotal & oValue
+                            oValue = Token(expr, lpos)
                             bAmpersand = True
 
                         Case "+"
-                            If IsNumeric(o) AndAlso IsNumeric(lTotal) Then
-                                lTotal = CDec(o) + CDec(lTotal)
+                            If IsNumeric(oValue) AndAlso IsNumeric(lTotal) Then
+                                lTotal = CDec(oValue) + CDec(lTotal)
                             Else
-                                lTotal = lTotal + o
+                                lTotal = lTotal + oValue
                             End If
 
-                            o = Token(expr, lpos)
+                            oValue = Token(expr, lpos)
 
                         Case "-"
-                            If IsNumeric(o) AndAlso IsNumeric(lTotal) Then
-                                lTotal = CDec(o) + CDec(lTotal)
+                            If IsNumeric(oValue) AndAlso IsNumeric(lTotal) Then
+                                lTotal = CDec(oValue) + CDec(lTotal)
                             Else
-                                lTotal = lTotal + o
+                                lTotal = lTotal + oValue
                             End If
 
-                            o = Token(expr, lpos)
+                            oValue = Token(expr, lpos)
                             Try
-                                o = (-1) * o
+                                oValue = (-1) * oValue
                             Catch
-                                lTotal = lTotal & o
+                                lTotal = lTotal & oValue
                             End Try
 
                         Case "*"
-                            seq = Token(expr, lpos)
+                            oNext = Token(expr, lpos)
 
-                            If Not seq Is Nothing Then
-                                If o Is Nothing And IsNumeric(seq) Then
-                                    o = 0
+                            If Not oNext Is Nothing Then
+                                If oValue Is Nothing And IsNumeric(oNext) Then
+                                    oValue = 0
                                 Else
-                                    o = CDec(seq) * CDec(o)
+                                    oValue = CDec(oNext) * CDec(oValue)
                                 End If
                             Else
-                                If Not o Is Nothing And IsNumeric(o) Then
-                                    o = CDec(seq) * CDec(o)
+                                If Not oValue Is Nothing And IsNumeric(oValue) Then
+                                    oValue = CDec(oNext) * CDec(oValue)
                                 Else
-                                    o = 0
+                                    oValue = 0
                                 End If
                             End If
 
                         Case "\", "/"
-                            seq = Token(expr, lpos)
+                            oNext = Token(expr, lpos)
 
-                            If Not o Is Nothing Then
-                                If Not seq Is Nothing Then
-                                    If IsNumeric(o) And IsNumeric(seq) Then
-                                        If (seq <> "0") Then
-                                            o = CDec(o) / CDec(seq)
+                            If Not oValue Is Nothing Then
+                                If Not oNext Is Nothing Then
+                                    If IsNumeric(oValue) And IsNumeric(oNext) Then
+                                        If (oNext <> "0") Then
+                                            oValue = CDec(oValue) / CDec(oNext)
                                         Else
-                                            o = 0
+                                            oValue = 0
                                         End If
                                     Else
                                         bAborted = True
                                         sMsgBox = "Invalid division: one or both arguments are not numeric"
                                     End If
                                 Else
-                                    o = 0
+                                    oValue = 0
                                 End If
                             Else
-                                o = 0
+                                oValue = 0
                             End If
 
                         Case "^"
-                            seq = Token(expr, lpos)
+                            oNext = Token(expr, lpos)
 
-                            If Not o Is Nothing Then
-                                If Not seq Is Nothing Then
-                                    If IsNumeric(o) And IsNumeric(seq) Then
-                                        o = CDec(o) ^ CDec(seq)
+                            If Not oValue Is Nothing Then
+                                If Not oNext Is Nothing Then
+                                    If IsNumeric(oValue) And IsNumeric(oNext) Then
+                                        oValue = CDec(oValue) ^ CDec(oNext)
                                     Else
                                         bAborted = True
                                         sMsgBox = "Invalid operation: one or both arguments are not numeric"
                                     End If
                                 Else
-                                    o = 0
+                                    oValue = 0
                                 End If
                             Else
-                                o = 0
+                                oValue = 0
                             End If
 
                         Case "=", "=="
 
                             Try
-                                o = o = Token(expr, lpos)
+                                oValue = oValue = Token(expr, lpos)
                             Catch
-                                o = ""
+                                oValue = ""
                             End Try
 
                         Case ">"
-                            seq = Token(expr, lpos)
+                            oNext = Token(expr, lpos)
 
-                            If IsNumeric(o) AndAlso IsNumeric(seq) Then
-                                o = CDec(o) > CDec(seq)
-                            ElseIf IsDate(o) AndAlso IsDate(seq) Then
-                                o = CDate(o) > CDate(seq)
+                            If IsNumeric(oValue) AndAlso IsNumeric(oNext) Then
+                                oValue = CDec(oValue) > CDec(oNext)
+                            ElseIf IsDate(oValue) AndAlso IsDate(oNext) Then
+                                oValue = CDate(oValue) > CDate(oNext)
                             Else
                                 Try
-                                    o = (o > seq)
+                                    oValue = (oValue > oNext)
                                 Catch
-                                    o = False
+                                    oValue = False
                                 End Try
                             End If
 
                         Case "<"
-                            seq = Token(expr, lpos)
+                            oNext = Token(expr, lpos)
 
-                            If IsNumeric(o) AndAlso IsNumeric(seq) Then
-                                o = CDec(o) < CDec(seq)
-                            ElseIf IsDate(o) AndAlso IsDate(seq) Then
-                                o = CDate(o) < CDate(seq)
+                            If IsNumeric(oValue) AndAlso IsNumeric(oNext) Then
+                                oValue = CDec(oValue) < CDec(oNext)
+                            ElseIf IsDate(oValue) AndAlso IsDate(oNext) Then
+                                oValue = CDate(oValue) < CDate(oNext)
                             Else
                                 Try
-                                    o = (o < seq)
+                                    oValue = (oValue < oNext)
                                 Catch
-                                    o = False
+                                    oValue = False
                                 End Try
                             End If
 
                         Case ">=", "=>"
-                            seq = Token(expr, lpos)
+                            oNext = Token(expr, lpos)
 
-                            If IsNumeric(o) AndAlso IsNumeric(seq) Then
-                                o = CDec(o) >= CDec(seq)
-                            ElseIf IsDate(o) AndAlso IsDate(seq) Then
-                                o = CDate(o) >= CDate(seq)
+                            If IsNumeric(oValue) AndAlso IsNumeric(oNext) Then
+                                oValue = CDec(oValue) >= CDec(oNext)
+                            ElseIf IsDate(oValue) AndAlso IsDate(oNext) Then
+                                oValue = CDate(oValue) >= CDate(oNext)
                             Else
                                 Try
-                                    o = (o >= seq)
+                                    oValue = (oValue >= oNext)
                                 Catch
-                                    o = False
+                                    oValue = False
 
                                 End Try
                             End If
 
                         Case "<=", "=<"
-                            seq = Token(expr, lpos)
+                            oNext = Token(expr, lpos)
 
-                            If IsNumeric(o) AndAlso IsNumeric(seq) Then
-                                o = CDec(o) <= CDec(seq)
+                            If IsNumeric(oValue) AndAlso IsNumeric(oNext) Then
+                                oValue = CDec(oValue) <= CDec(oNext)
 
-                            ElseIf IsDate(o) AndAlso IsDate(seq) Then
-                                o = CDate(o) <= CDate(seq)
+                            ElseIf IsDate(oValue) AndAlso IsDate(oNext) Then
+                                oValue = CDate(oValue) <= CDate(oNext)
 
                             Else
                                 Try
-                                    o = (o <= seq)
+                                    oValue = (oValue <= oNext)
                                 Catch
-                                    o = False
+                                    oValue = False
                                 End Try
                             End If
 
                         Case "<>"
-                            o = Not (o = Token(expr, lpos))
+                            oValue = Not (oValue = Token(expr, lpos))
 
                         Case "not"
-                            o = Not CBool(Token(expr, lpos))
+                            oValue = Not CBool(Token(expr, lpos))
 
                         Case "and"
-                            o = CBool(o) And CBool(Token(expr, lpos))
+                            oValue = CBool(oValue) And CBool(Token(expr, lpos))
 
                         Case "or"
-                            o = CBool(o) Or CBool(Token(expr, lpos))
+                            oValue = CBool(oValue) Or CBool(Token(expr, lpos))
 
                         Case "xor"
-                            o = CBool(o) Xor CBool(Token(expr, lpos))
+                            oValue = CBool(oValue) Xor CBool(Token(expr, lpos))
 
                         Case "eqv"
-                            o = CBool(o) = CBool(Token(expr, lpos))
+                            oValue = CBool(oValue) = CBool(Token(expr, lpos))
 
                         Case "imp"
-                            o = Not CBool(o) Or CBool(Token(expr, lpos))
+                            oValue = Not CBool(oValue) Or CBool(Token(expr, lpos))
 
                     End Select
 
@@ -266,32 +266,32 @@ Module modEval
         Else
 
             If bAmpersand Then 'This would mean the string contains &
-                Eval = lTotal & o
+                Eval = lTotal & oValue
                 Return Eval
             Else
                 Try
                     If Not bFormatFunction Then
 
-                        If IsNumeric(lTotal) And IsNumeric(o) Then
-                            Eval = Math.Round(CDec(lTotal) + CDec(o), 8)
+                        If IsNumeric(lTotal) And IsNumeric(oValue) Then
+                            Eval = Math.Round(CDec(lTotal) + CDec(oValue), 8)
                             Return Eval
                         Else
-                            If lTotal Is Nothing AndAlso o Is Nothing Then
+                            If lTotal Is Nothing AndAlso oValue Is Nothing Then
                                 Eval = ""
                             Else
-                                Eval = lTotal + o
+                                Eval = lTotal + oValue
                             End If
 
                             Return Eval
                         End If
 
                     Else
-                        Eval = lTotal + o
+                        Eval = lTotal + oValue
                         Return Eval
                     End If
 
                 Catch ex As Exception
-                    Eval = lTotal & o
+                    Eval = lTotal & oValue
                     Return Eval
                 End Try
             End If
@@ -300,14 +300,14 @@ Module modEval
     End Function
 
     Private Function Token(ByVal expr As Object, ByRef pos As Object) As String
-        Dim lbol As Integer, _pos As Integer, _Data As String
-        Dim sMsg As String, _Token As String, sString As String
+        Dim iDepth As Integer, iStart As Integer, sChar As String
+        Dim sFunctionName As String, sArguments As String, sString As String
 
         While Not pos > Len(expr)
 
-            _Data = Mid(expr, pos, 1) ' Get token.
+            sChar = Mid(expr, pos, 1) ' Get token.
 
-            Select Case _Data
+            Select Case sChar
 
                 Case "&", "+", "-", "/", "\", "*", "^", " ", "<", ">", "="
 
@@ -315,70 +315,70 @@ Module modEval
 
                 Case "(" 'search for another paramters
 
-                    lbol = 1
+                    iDepth = 1
                     pos += 1
-                    _pos = pos
+                    iStart = pos
 
-                    While Not (lbol = 0 Or pos > Len(expr))
+                    While Not (iDepth = 0 Or pos > Len(expr))
 
-                        _Data = Mid(expr, pos, 1)
+                        sChar = Mid(expr, pos, 1)
 
-                        Select Case _Data
+                        Select Case sChar
                             Case "("
-                                lbol += 1
+                                iDepth += 1
                             Case ")"
-                                lbol -= 1
+                                iDepth -= 1
                         End Select
 
                         pos += 1
                     End While
 
-                    _Token = Mid(expr, _pos, ((pos - _pos) - 1))
+                    sArguments = Mid(expr, iStart, ((pos - iStart) - 1))
 
-                    sMsg = Trim(LCase(Token))
+                    sFunctionName = Trim(LCase(Token))
 
                     Try
                         If Module1.Version = Module1.VersionType.Pro Then
-                            Select Case sMsg
+                            Select Case sFunctionName
 
                                 Case "abs"
-                                    Token = Math.Abs(CDbl(Eval(_Token, False)))
+                                    Token = Math.Abs(CDbl(Eval(sArguments, False)))
 
                                 Case "sign"
-                                    Token = Math.Sign(CDbl(Eval(_Token, False)))
+                                    Token = Math.Sign(CDbl(Eval(sArguments, False)))
 
                                 Case "sqrt"
-                                    Token = Math.Sqrt(Eval(_Token, False))
+                                    Token = Math.Sqrt(Eval(sArguments, False))
 
                                 Case "int"
-                                    Token = Int(Eval(_Token, False))
+                                    Token = Int(Eval(sArguments, False))
 
                                 Case "day"
-                                    Token = Microsoft.VisualBasic.DateAndTime.Day(Eval(_Token, False))
+                                    Token = Microsoft.VisualBasic.DateAndTime.Day(Eval(sArguments, False))
 
                                 Case "month"
-                                    Token = Microsoft.VisualBasic.DateAndTime.Month(Eval(_Token, False))
+                                    Token = Microsoft.VisualBasic.DateAndTime.Month(Eval(sArguments, False))
 
                                 Case "monthname"
-                                    Token = MonthName(Microsoft.VisualBasic.DateAndTime.Month(Eval(_Token, False)))
+                                    Token = MonthName(Microsoft.VisualBasic.DateAndTime.Month(Eval(sArguments, False)))
 
                                 Case "year"
-                                    Token = Microsoft.VisualBasic.DateAndTime.Year(Eval(_Token, False))
+                                    Token = Microsoft.VisualBasic.DateAndTime.Year(Eval(sArguments, False))
 
                                 Case "weekday"
-                                    Token = Microsoft.VisualBasic.DateAndTime.Weekday(Eval(_Token, False))
+                                    Token = Microsoft.VisualBasic.DateAndTime.Weekday(Eval(sArguments, False))
 
                                 Case "weekdayname"
-                                    Token = WeekdayName(Microsoft.VisualBasic.DateAndTime.Weekday(Eval(_Token, False)))
+                                    Token = WeekdayName(Microsoft.VisualBasic.DateAndTime.Weekday(Eval(sArguments, False)))
 
                                 Case "hour"
-                                    Token = Microsoft.VisualBasic.DateAndTime.Hour(Eval(_Token, False))
+                                    Token = Microsoft.VisualBasic.DateAndTime.Hour(Eval(sArguments, False))
 
                                 Case "minute"
-                                    Token = Microsoft.VisualBasic.DateAndTime.Minute(Eval(_Token, False))
+                                    Token = Microsoft.VisualBasic.DateAndTime.Minute(Eval(sArguments, False))
 
                                 Case "second"
-                                    Token = Microsoft.VisualBasic.DateAndTime.Second(Eval(_Token, False))
+                                    Token = Microsoft.VisualBasic.DateAndTime.Second(Eval(sArguments, False))
 
                                 Case "date"
                                     Token = Format$(Now, "short date")
@@ -390,159 +390,159 @@ Module modEval
                                     Token = Now
 
                                 Case "len"
-                                    Token = Len(Eval(_Token, False))
+                                    Token = Len(Eval(sArguments, False))
 
                                 Case "trim"
-                                    Token = Trim(Eval(_Token, False))
+                                    Token = Trim(Eval(sArguments, False))
 
                                 Case "ltrim"
-                                    Token = LTrim(Eval(_Token, False))
+                                    Token = LTrim(Eval(sArguments, False))
 
                                 Case "rtrim"
-                                    Token = RTrim(Eval(_Token, False))
+                                    Token = RTrim(Eval(sArguments, False))
 
                                 Case "ucase"
-                                    Token = UCase(Eval(_Token, False))
+                                    Token = UCase(Eval(sArguments, False))
 
                                 Case "lcase"
-                                    Token = LCase(Eval(_Token, False))
+                                    Token = LCase(Eval(sArguments, False))
 
                                 Case "fcase"
-                                    Token = FCase(Eval(_Token, False))
+                                    Token = FCase(Eval(sArguments, False))
 
                                 Case "val"
-                                    Token = Val(Eval(_Token, False))
+                                    Token = Val(Eval(sArguments, False))
 
                                 Case "chr"
-                                    Token = Chr(CInt(Eval(_Token, False)))
+                                    Token = Chr(CInt(Eval(sArguments, False)))
 
                                 Case "asc"
-                                    Token = Asc(Eval(_Token, False))
+                                    Token = Asc(Eval(sArguments, False))
 
                                 Case "space"
-                                    Token = Space(CInt(Eval(_Token, False)))
+                                    Token = Space(CInt(Eval(sArguments, False)))
 
                                 Case "fv"
-                                    Token = Financial_Function(sMsg, _Token, 4, 2)
+                                    Token = Financial_Function(sFunctionName, sArguments, 4, 2)
 
                                 Case "ipmt"
-                                    Token = Financial_Function(sMsg, _Token, 5, 3)
+                                    Token = Financial_Function(sFunctionName, sArguments, 5, 3)
 
                                 Case "nper"
-                                    Token = Financial_Function(sMsg, _Token, 4, 2)
+                                    Token = Financial_Function(sFunctionName, sArguments, 4, 2)
 
                                 Case "pmt"
-                                    Token = Financial_Function(sMsg, _Token, 4, 2)
+                                    Token = Financial_Function(sFunctionName, sArguments, 4, 2)
 
                                 Case "pv"
-                                    Token = Financial_Function(sMsg, _Token, 4, 2)
+                                    Token = Financial_Function(sFunctionName, sArguments, 4, 2)
 
                                 Case "rate"
-                                    Token = Financial_Function(sMsg, _Token, 5, 2)
+                                    Token = Financial_Function(sFunctionName, sArguments, 5, 2)
 
                                 Case "if"
-                                    Token = If_Function(_Token)
+                                    Token = If_Function(sArguments)
 
                                 Case "min"
-                                    Token = Minimum(_Token)
+                                    Token = Minimum(sArguments)
 
                                 Case "minc"
-                                    Token = MinimumC(_Token)
+                                    Token = MinimumC(sArguments)
 
                                 Case "max"
-                                    Token = Maximum(_Token)
+                                    Token = Maximum(sArguments)
 
                                 Case "maxc"
-                                    Token = MaximumC(_Token)
+                                    Token = MaximumC(sArguments)
 
                                 Case "count"
-                                    Token = Count_Val(_Token, 1)
+                                    Token = Count_Val(sArguments, 1)
 
                                 Case "countc"
-                                    Token = Count_Val(_Token, 0)
+                                    Token = Count_Val(sArguments, 0)
 
                                 Case "countblank"
-                                    Token = Count_Val(_Token, 2)
+                                    Token = Count_Val(sArguments, 2)
 
                                 Case "countif"
-                                    Token = CountIf(_Token)
+                                    Token = CountIf(sArguments)
 
                                 Case "avg"
-                                    Token = Average(_Token)
+                                    Token = Average(sArguments)
 
                                 Case "large"
-                                    Token = GetXthValue(_Token, True)
+                                    Token = GetXthValue(sArguments, True)
 
                                 Case "small"
-                                    Token = GetXthValue(_Token, False)
+                                    Token = GetXthValue(sArguments, False)
 
                                 Case "sin"
-                                    Token = Math.Sin(Eval(_Token, False))
+                                    Token = Math.Sin(Eval(sArguments, False))
 
                                 Case "cos"
-                                    Token = Math.Cos(Eval(_Token, False))
+                                    Token = Math.Cos(Eval(sArguments, False))
 
                                 Case "tan"
-                                    Token = Math.Tan(Eval(_Token, False))
+                                    Token = Math.Tan(Eval(sArguments, False))
 
                                 Case "exp"
-                                    Token = Math.Exp(Eval(_Token, False))
+                                    Token = Math.Exp(Eval(sArguments, False))
 
                                 Case "log"
-                                    Token = Math.Log(Eval(_Token, False))
+                                    Token = Math.Log(Eval(sArguments, False))
 
                                 Case "atan"
-                                    Token = Math.Atan(Eval(_Token, False))
+                                    Token = Math.Atan(Eval(sArguments, False))
 
                                 Case "mod"
-                                    Token = Mod_Function(_Token)
+                                    Token = Mod_Function(sArguments)
 
                                 Case "round"
-                                    Token = RoundIT(_Token)
+                                    Token = RoundIT(sArguments)
 
                                 Case "right"
-                                    Token = Function_Right(_Token)
+                                    Token = Function_Right(sArguments)
 
                                 Case "left"
-                                    Token = Function_Left(_Token)
+                                    Token = Function_Left(sArguments)
 
                                 Case "mid"
-                                    Token = Function_Mid(_Token)
+                                    Token = Function_Mid(sArguments)
 
                                 Case "format"
-                                    Token = Function_Format(_Token)
+                                    Token = Function_Format(sArguments)
 
                                 Case "string"
                                     bFormatFunction = True
-                                    Token = Eval(_Token, False)
+                                    Token = Eval(sArguments, False)
 
                                 Case "replace"
-                                    Token = Function_Replace(_Token)
+                                    Token = Function_Replace(sArguments)
 
                                 Case "replaceword"
-                                    Token = Function_ReplaceWord(_Token)
+                                    Token = Function_ReplaceWord(sArguments)
 
                                 Case "datediff"
-                                    Token = Function_DateDiff(_Token)
+                                    Token = Function_DateDiff(sArguments)
 
                                 Case "datepart"
-                                    Token = Function_DatePart(_Token)
+                                    Token = Function_DatePart(sArguments)
 
                                 Case "dateadd"
-                                    Token = Function_DateAdd(_Token)
+                                    Token = Function_DateAdd(sArguments)
 
                                 Case "age"
-                                    Token = Function_Age(_Token)
+                                    Token = Function_Age(sArguments)
 
                                 Case "run"
-                                    ProcessIt(Eval(_Token, False))
+                                    ProcessIt(Eval(sArguments, False))
                                     bFunctionWithoutResult = True
 
                                 Case Else
-                                    Token = Eval(_Token, False)
+                                    Token = Eval(sArguments, False)
                             End Select
                         Else
-                            If InStr(FUNC_OBJ, sMsg, CompareMethod.Text) > 0 Then
+                            If InStr(FUNC_OBJ, sFunctionName, CompareMethod.Text) > 0 Then
                                 MessageBox.Show("Some of the calculations to be performed require the Pro version of TriggerCalc!", Module1.cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                                 bAborted = True
                                 Exit Function
@@ -559,16 +559,16 @@ Module modEval
 
                 Case """"
 
-                    lbol = 1
+                    iDepth = 1
                     pos += 1
-                    _pos = pos
+                    iStart = pos
 
-                    While Not (lbol = 0 Or pos > Len(expr))
+                    While Not (iDepth = 0 Or pos > Len(expr))
 
-                        _Data = Mid(expr, pos, 1)
+                        sChar = Mid(expr, pos, 1)
                         pos += 1
 
-                        If _Data = """" Then
+                        If sChar = """" Then
 
                             If Mid(expr, pos, 1) = """" Then
                                 sString += """"
@@ -580,7 +580,7 @@ Module modEval
                             End If
 
                         Else
-                            sString += _Data
+                            sString += sChar
 
                         End If
 
@@ -590,7 +590,7 @@ Module modEval
                     Exit While
 
                 Case Else
-                    Token = Token & _Data
+                    Token = Token & sChar
                     pos += 1
             End Select
         End While
@@ -1447,7 +1447,7 @@ Module modEval
             Case "nper"
                 Financial_Function = fNPER(sParams)
             Case "pmt"
-                Financial_Function = ffPMT(sParams)
+                Financial_Function = fPMT(sParams)
             Case "rate"
                 Financial_Function = fRATE(sParams)
         End Select
@@ -1472,8 +1472,8 @@ Module modEval
         fNPER = Microsoft.VisualBasic.Financial.NPer(CDbl(sValue(0)), CDbl(sValue(1)), CDbl(sValue(2)), CDbl(sValue(3)), CInt(sValue(4)))
     End Function
 
-    Private Function ffPMT(ByVal sValue) As String
-        ffPMT = Microsoft.VisualBasic.Financial.Pmt(CDbl(sValue(0)), CDbl(sValue(1)), CDbl(sValue(2)), CDbl(sValue(3)), CInt(sValue(4)))
+    Private Function fPMT(ByVal sValue) As String
+        fPMT = Microsoft.VisualBasic.Financial.Pmt(CDbl(sValue(0)), CDbl(sValue(1)), CDbl(sValue(2)), CDbl(sValue(3)), CInt(sValue(4)))
     End Function
 
     Private Function fRATE(ByVal sValue) As String
