@@ -152,31 +152,31 @@ Public Class Plugin
     Private Sub AddButton(ByVal Text As String, ByVal Parent As Act.UI.Designer.Controls.Panel, ByVal Size As System.Drawing.Size, ByVal Location As System.Drawing.Point)
         Dim Args() As String = Text.Split(New [Char]() {"/"c})
         If Args.GetUpperBound(0) > 1 Then
-            Butt = New Button
-            Butt.FlatStyle = FlatStyle.System
-            Butt.Text = Args(1)
-            Butt.Width = Size.Width
-            Butt.Location = Location
-            Butt.Visible = True
-            Butt.Tag = Prefix & Args(2)
-            ToolTip1.SetToolTip(Butt, "Click to launch the '" & Args(2) & "' calculation trigger")
-            Parent.Controls.Add(Butt)
-            AddHandler Butt.Click, AddressOf Clicked
+            LayoutButton = New Button
+            LayoutButton.FlatStyle = FlatStyle.System
+            LayoutButton.Text = Args(1)
+            LayoutButton.Width = Size.Width
+            LayoutButton.Location = Location
+            LayoutButton.Visible = True
+            LayoutButton.Tag = Prefix & Args(2)
+            ToolTip1.SetToolTip(LayoutButton, "Click to launch the '" & Args(2) & "' calculation trigger")
+            Parent.Controls.Add(LayoutButton)
+            AddHandler LayoutButton.Click, AddressOf Clicked
         End If
     End Sub
     Private Sub AddButton(ByVal Text As String, ByVal Parent As TabPage, ByVal Size As System.Drawing.Size, ByVal Location As System.Drawing.Point)
         Dim Args() As String = Text.Split(New [Char]() {"/"c})
         If Args.GetUpperBound(0) > 1 Then
-            Butt = New Button
-            Butt.FlatStyle = FlatStyle.System
-            Butt.Text = Args(1)
-            Butt.Width = Size.Width
-            Butt.Location = Location
-            Butt.Visible = True
-            Butt.Tag = Prefix & Args(2)
-            ToolTip1.SetToolTip(Butt, "Click to launch the '" & Args(2) & "' calculation trigger")
-            Parent.Controls.Add(Butt)
-            AddHandler Butt.Click, AddressOf Clicked
+            LayoutButton = New Button
+            LayoutButton.FlatStyle = FlatStyle.System
+            LayoutButton.Text = Args(1)
+            LayoutButton.Width = Size.Width
+            LayoutButton.Location = Location
+            LayoutButton.Visible = True
+            LayoutButton.Tag = Prefix & Args(2)
+            ToolTip1.SetToolTip(LayoutButton, "Click to launch the '" & Args(2) & "' calculation trigger")
+            Parent.Controls.Add(LayoutButton)
+            AddHandler LayoutButton.Click, AddressOf Clicked
         End If
     End Sub
     ''' <summary>
@@ -254,58 +254,58 @@ Public Class Plugin
             ' ".../menu/tools".
             parentControl = ACTAPP.Explorer.CommandBarCollection("Connected Menus").ControlCollection(GetParentControlURN(urn))
 
-            Dim commandbar As Act.UI.Core.CommandBarButton
-            commandbar = New Act.UI.Core.CommandBarButton(MenuText, MenuText, Nothing, urn, Nothing, Nothing)
-            commandbar.DisplayStyle = Act.UI.Core.CommandBarControl.ItemDisplayStyle.TextOnly
+            Dim MenuButton As Act.UI.Core.CommandBarButton
+            MenuButton = New Act.UI.Core.CommandBarButton(MenuText, MenuText, Nothing, urn, Nothing, Nothing)
+            MenuButton.DisplayStyle = Act.UI.Core.CommandBarControl.ItemDisplayStyle.TextOnly
 
             ACTAPP.RegisterCommand(urn, Handler, Act.UI.RegisterType.PublicCommand)
-            parentControl.AddSubItem(commandbar)
-            Dim objIcon2 As New Drawing.Icon(System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath) & "\\Fenmelix\\" & cAppName & "\\" & cAppName & ".ico")
+            parentControl.AddSubItem(MenuButton)
+            Dim AppIcon As New Drawing.Icon(System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath) & "\\Fenmelix\\" & cAppName & "\\" & cAppName & ".ico")
 
-            Dim cmds1 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Contact Detail Toolbar")
-            Dim cmds2 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Contact List Toolbar")
-            Dim cmds3 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Company Detail Toolbar")
-            Dim cmds4 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Company List Toolbar")
-            Dim cmds5 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Group Detail Toolbar")
-            Dim cmds6 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Group List Toolbar")
-            Dim cmds7 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("CalendarToolbar")
-            Dim cmds8 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Opportunity List Toolbar")
-            Dim cmds9 As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Task List Toolbar")
+            Dim ContactDetailToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Contact Detail Toolbar")
+            Dim ContactListToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Contact List Toolbar")
+            Dim CompanyDetailToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Company Detail Toolbar")
+            Dim CompanyListToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Company List Toolbar")
+            Dim GroupDetailToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Group Detail Toolbar")
+            Dim GroupListToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Group List Toolbar")
+            Dim CalendarToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("CalendarToolbar")
+            Dim OpportunityListToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Opportunity List Toolbar")
+            Dim TaskListToolbar As Act.UI.Core.CommandBar = ACTAPP.Explorer.CommandBarCollection("Task List Toolbar")
 
 
 
-            Dim Ellipsis1 As New Act.UI.Core.CommandBarButton(cAppName, cAppName, Nothing, urn, objIcon2)
+            Dim ToolbarButton As New Act.UI.Core.CommandBarButton(cAppName, cAppName, Nothing, urn, AppIcon)
 
             Key = Registry.CurrentUser.CreateSubKey("Software\Fenmelix\" & cAppName & "\Application\Integrate")
             ' Each toolbar add has its own Try, so a toolbar that is missing in this view does not
             ' stop the others.
             Try
-                cmds1.ControlCollection.Add(Ellipsis1)
+                ContactDetailToolbar.ControlCollection.Add(ToolbarButton)
             Catch ex As Exception
             End Try
             Try
-                cmds2.ControlCollection.Add(Ellipsis1)
+                ContactListToolbar.ControlCollection.Add(ToolbarButton)
             Catch ex As Exception
             End Try
             ' Company and group toolbars get the button only when the Integrate registry values
             ' are nonzero. Contact toolbars always get it.
             If Not Key.GetValue("ToolbarCompany", 0) = 0 Then
                 Try
-                    cmds3.ControlCollection.Add(Ellipsis1)
+                    CompanyDetailToolbar.ControlCollection.Add(ToolbarButton)
                 Catch ex As Exception
                 End Try
                 Try
-                    cmds4.ControlCollection.Add(Ellipsis1)
+                    CompanyListToolbar.ControlCollection.Add(ToolbarButton)
                 Catch ex As Exception
                 End Try
             End If
             If Not Key.GetValue("ToolbarGroup", 0) = 0 Then
                 Try
-                    cmds5.ControlCollection.Add(Ellipsis1)
+                    GroupDetailToolbar.ControlCollection.Add(ToolbarButton)
                 Catch ex As Exception
                 End Try
                 Try
-                    cmds6.ControlCollection.Add(Ellipsis1)
+                    GroupListToolbar.ControlCollection.Add(ToolbarButton)
                 Catch ex As Exception
                 End Try
             End If
@@ -344,18 +344,18 @@ Public Class Plugin
             ' The command is revoked before its menu entry is removed from the parent control.
             ACTAPP.RevokeCommand(urn)
             ' NB: make sure the correct urn is selected here please or the menu item will not be removed!
-            Dim commandbar As Act.UI.Core.CommandBarControl
-            commandbar = ACTAPP.Explorer.CommandBarCollection("Connected Menus").ControlCollection(urn)
-            ACTAPP.Explorer.CommandBarCollection("Connected Menus").ControlCollection(GetParentControlURN(urn)).RemoveSubItem(commandbar)
+            Dim MenuItem As Act.UI.Core.CommandBarControl
+            MenuItem = ACTAPP.Explorer.CommandBarCollection("Connected Menus").ControlCollection(urn)
+            ACTAPP.Explorer.CommandBarCollection("Connected Menus").ControlCollection(GetParentControlURN(urn)).RemoveSubItem(MenuItem)
             Dim cbs() As String = New String() {"Contact Detail Toolbar", "Company Detail Toolbar", "Group Detail Toolbar", "Contact List Toolbar", "Company List Toolbar", "Group List Toolbar", "Opportunity List Toolbar", "Calendar Toolbar"}
             Dim i As Integer
             For i = 0 To cbs.GetUpperBound(0)
                 ' Each toolbar has its own Try, so a toolbar without the button does not stop the
                 ' rest of the removal.
                 Try
-                    Dim commandbar2 As Act.UI.Core.CommandBarControl
-                    commandbar2 = ACTAPP.Explorer.CommandBarCollection(cbs(i)).ControlCollection(urn)
-                    ACTAPP.Explorer.CommandBarCollection(cbs(i)).ControlCollection.Remove(commandbar2)
+                    Dim ToolbarButton As Act.UI.Core.CommandBarControl
+                    ToolbarButton = ACTAPP.Explorer.CommandBarCollection(cbs(i)).ControlCollection(urn)
+                    ACTAPP.Explorer.CommandBarCollection(cbs(i)).ControlCollection.Remove(ToolbarButton)
                 Catch ex As Exception
                 End Try
             Next i
@@ -366,6 +366,6 @@ Public Class Plugin
     End Sub
 
 
-    Friend WithEvents Butt As System.Windows.Forms.Button
+    Friend WithEvents LayoutButton As System.Windows.Forms.Button
     Friend WithEvents ToolTip1 As New ToolTip
 End Class
