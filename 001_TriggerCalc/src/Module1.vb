@@ -80,7 +80,7 @@ Public Module Module1
     Public bFormatFunction As Boolean
 
     Public Version As VersionType
-    Public cTest As String = "dslkjsdlkfjeuroiuwerj"
+    Public cNotStored As String = "dslkjsdlkfjeuroiuwerj"
 
     Public cCurrentContact As Contact
     Public cCurrentGroup As Group

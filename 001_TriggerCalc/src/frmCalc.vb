@@ -322,31 +322,31 @@ Public Class frmCalc
                     MessageBox.Show("Unable to retrieve current list of contacts.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Select
                 End Try
-                Dim u As String
+                Dim sRecordID As String
 
                 ' Total feeds the "companies processed" message shown once this returns.
                 Total = CompanyList.Count
                 ' The first company is shown before the loop starts; an empty list shows none.
                 If CompanyList.Count > 0 Then ACTAPP.UICompanyManager.ShowCompany(CompanyList.Item(0))
                 For r As Integer = 0 To CompanyList.Count - 1
-                    u = CompanyList.Item(r).ID.ToString
+                    sRecordID = CompanyList.Item(r).ID.ToString
                     ACTAPP.UICompanyManager.ShowCompany(CompanyList.Item(r))
-                    Dim countr As Integer = 0
-                    Dim boola As Boolean = False
+                    Dim iChecks As Integer = 0
+                    Dim bCalculated As Boolean = False
                     ' Calculations run only while cCurrentCompany matches record r. After 100
                     ' checks without a match the record is passed over with nothing calculated.
                     Do
                         cCurrentCompany = ACTAPP.ApplicationState.CurrentCompany
-                        If cCurrentCompany.ID.ToString = u Then
+                        If cCurrentCompany.ID.ToString = sRecordID Then
                             For i = 0 To m_fCalculations.GetUpperBound(0)
                                 Dim iniread As New IniReader(m_fCalculations(i).Fullname)
                                 ProcessCurrentCompanyCalc(cCurrentCompany, m_iTarget, m_TriggerFile, iniread)
                             Next
-                            boola = True
+                            bCalculated = True
                         Else
-                            countr = countr + 1
+                            iChecks = iChecks + 1
                         End If
-                    Loop Until countr = 100 Or boola
+                    Loop Until iChecks = 100 Or bCalculated
                 Next
             Case Target.All
                 ' Every company, on the worker thread.
@@ -418,30 +418,30 @@ Public Class frmCalc
                     Exit Select
 
                 End Try
-                Dim u As String
+                Dim sRecordID As String
 
                 ' The first group is shown before the loop starts; an empty list shows none.
                 Total = GroupList.Count
                 If GroupList.Count > 0 Then ACTAPP.UIGroupManager.ShowGroup(GroupList.Item(0))
                 For r As Integer = 0 To GroupList.Count - 1
-                    u = GroupList.Item(r).ID.ToString
+                    sRecordID = GroupList.Item(r).ID.ToString
                     ACTAPP.UIGroupManager.ShowGroup(GroupList.Item(r))
-                    Dim countr As Integer = 0
-                    Dim boola As Boolean = False
+                    Dim iChecks As Integer = 0
+                    Dim bCalculated As Boolean = False
                     ' Calculations run only while cCurrentGroup matches record r. After 100 checks
                     ' without a match the record is passed over with nothing calculated.
                     Do
                         cCurrentGroup = ACTAPP.ApplicationState.CurrentGroup
-                        If cCurrentGroup.ID.ToString = u Then
+                        If cCurrentGroup.ID.ToString = sRecordID Then
                             For i = 0 To m_fCalculations.GetUpperBound(0)
                                 Dim iniread As New IniReader(m_fCalculations(i).Fullname)
                                 ProcessCurrentGroupCalc(cCurrentGroup, m_iTarget, m_TriggerFile, iniread)
                             Next
-                            boola = True
+                            bCalculated = True
                         Else
-                            countr = countr + 1
+                            iChecks = iChecks + 1
                         End If
-                    Loop Until countr = 100 Or boola
+                    Loop Until iChecks = 100 Or bCalculated
                 Next
             Case Target.All
                 ' Every group, on the worker thread.

@@ -244,7 +244,7 @@ Public Class frmEditor
                 Dim ContactFieldDescriptor As ContactFieldDescriptor
 
                 ContactFieldDescriptor = CType(CboACTFields.Items(CboACTFields.SelectedIndex), ContactFieldDescriptor)
-                ' Field names are inserted in brackets, which SelectBlock1 uses to select them
+                ' Field names are inserted in brackets, which SelectFieldBlock uses to select them
                 ' whole.
                 rtbSyntax.SelectedText = "[" & ContactFieldDescriptor.Name & "]"
 
@@ -272,11 +272,11 @@ Public Class frmEditor
 
     Private Sub cboFunctions_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboFunctions.SelectedIndexChanged
 
-        Dim Function1 As clsFunctions
+        Dim SelectedFunction As clsFunctions
 
         ' Option Strict Off allows the implicit cast from Object.
-        Function1 = cboFunctions.Items(cboFunctions.SelectedIndex)
-        rtbSyntax.SelectedText = Function1.FunctionDescription
+        SelectedFunction = cboFunctions.Items(cboFunctions.SelectedIndex)
+        rtbSyntax.SelectedText = SelectedFunction.FunctionDescription
 
     End Sub
 
@@ -476,12 +476,12 @@ Public Class frmEditor
     ''' rule and Fuchsia the bracket rule; any other colour changes nothing. A selection that spans
     ''' several colours matches neither case.
     ''' </summary>
-    Private Sub Select_Red()
+    Private Sub SelectColouredBlock()
         Select Case rtbSyntax.SelectionColor.ToString
             Case System.Drawing.Color.Red.ToString
                 Me.SelectBlock(sStoppers)
             Case System.Drawing.Color.Fuchsia.ToString
-                Me.SelectBlock1(sStoppers)
+                Me.SelectFieldBlock(sStoppers)
         End Select
     End Sub
 
@@ -496,7 +496,7 @@ Public Class frmEditor
         Dim I As Integer
         Dim blockend As Integer
         Dim CursorPos As Integer = rtbSyntax.SelectionStart
-        Dim RC1 As String
+        Dim sChar As String
         Dim blockstart As Integer
         Dim sTempString As String = rtbSyntax.Text
 
@@ -508,10 +508,10 @@ Public Class frmEditor
         If I <> 0 Then
             Do
                 I = I - 1
-                RC1 = sTempString.Substring(I, 1)
+                sChar = sTempString.Substring(I, 1)
 
                 ' InStr is 1-based and returns 0 when the character is not a stopper.
-                If InStr(Stoppers, RC1, CompareMethod.Text) > 0 Then
+                If InStr(Stoppers, sChar, CompareMethod.Text) > 0 Then
                     blockstart = I + 1
                     Exit Do
                 End If
@@ -524,9 +524,9 @@ Public Class frmEditor
         If I < sTempString.Length - 1 Then
             Do
                 I = I + 1
-                RC1 = sTempString.Substring(I, 1)
+                sChar = sTempString.Substring(I, 1)
 
-                If InStr(Stoppers, RC1, CompareMethod.Text) > 0 Then
+                If InStr(Stoppers, sChar, CompareMethod.Text) > 0 Then
                     blockend = I - 1
                     Exit Do
                 End If
@@ -543,11 +543,11 @@ Public Class frmEditor
     ''' in "x+[Phone];" with the caret at 5, the back scan stops at "[" (2) and the forward scan at
     ''' "]" (8), so "[Phone]" (length 7) is selected.
     ''' </summary>
-    Private Sub SelectBlock1(ByVal Stoppers As String)
+    Private Sub SelectFieldBlock(ByVal Stoppers As String)
         Dim I As Integer
         Dim blockend As Integer
         Dim CursorPos As Integer = rtbSyntax.SelectionStart
-        Dim RC1 As String
+        Dim sChar As String
         Dim blockstart As Integer
         Dim sTempString As String = rtbSyntax.Text
 
@@ -559,17 +559,17 @@ Public Class frmEditor
         If I <> 0 Then
             Do
                 I = I - 1
-                RC1 = sTempString.Substring(I, 1)
+                sChar = sTempString.Substring(I, 1)
 
                 ' A "]" found before any "[" means the caret lies after a closed name, so the
                 ' block starts at the caret.
-                If RC1 = "]" Then
+                If sChar = "]" Then
                     blockstart = CursorPos
                     Exit Do
-                ElseIf RC1 = "[" Then
+                ElseIf sChar = "[" Then
                     blockstart = I
                     Exit Do
-                ElseIf InStr(Stoppers, RC1, CompareMethod.Text) > 0 Then
+                ElseIf InStr(Stoppers, sChar, CompareMethod.Text) > 0 Then
                     blockstart = I + 1
                     Exit Do
                 End If
@@ -584,13 +584,13 @@ Public Class frmEditor
         If I < sTempString.Length - 1 Then
             Do
                 I = I + 1
-                RC1 = sTempString.Substring(I, 1)
+                sChar = sTempString.Substring(I, 1)
 
-                If RC1 = "]" Then
+                If sChar = "]" Then
                     blockend = I
                     Exit Do
 
-                ElseIf InStr(Stoppers, RC1, CompareMethod.Text) > 0 Then
+                ElseIf InStr(Stoppers, sChar, CompareMethod.Text) > 0 Then
                     blockend = I - 1
                     Exit Do
                 End If
@@ -603,7 +603,7 @@ Public Class frmEditor
     End Sub
 
     Private Sub rtbSyntax_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles rtbSyntax.Click
-        Select_Red()
+        SelectColouredBlock()
     End Sub
 
     Private Sub rtbSyntax_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles rtbSyntax.KeyDown
@@ -615,7 +615,7 @@ Public Class frmEditor
     End Sub
 
     Private Sub rtbSyntax_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles rtbSyntax.MouseUp
-        Select_Red()
+        SelectColouredBlock()
         UpdateCutCopy()
     End Sub
 

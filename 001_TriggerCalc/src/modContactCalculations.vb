@@ -186,8 +186,8 @@ Module modContactCalculations
         Dim iDecimals As Integer
         Dim decNewValue As Decimal
         Dim iNewValue As Integer
-        Dim m_String As String
-        Dim m_Bool As Boolean
+        Dim sPhone As String
+        Dim bNewValue As Boolean
 
         Select Case Field.ACTFieldType
             Case FieldDataType.utDate, FieldDataType.utMoneyDate
@@ -332,13 +332,13 @@ Module modContactCalculations
             Case FieldDataType.utPhone
                 ' Only parentheses, dashes and dots are stripped, e.g. "555.123.4567" becomes
                 ' "5551234567". Spaces stay, so a spaced number fails IsNumeric and is rejected.
-                m_String = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
-                If IsNumeric(m_String) Then
+                sPhone = NewValue.Replace("(", "").Replace(")", "").Replace("-", "").Replace(".", "")
+                If IsNumeric(sPhone) Then
                     Try
-                        Field.SetValue(Contact, m_String)
-                        Return m_String
+                        Field.SetValue(Contact, sPhone)
+                        Return sPhone
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & m_String & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & sPhone & "' to field " & Field.Name & "." & Chr(13) & _
                                         "because this field accepts only phone values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
@@ -347,7 +347,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & m_String & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & sPhone & "' to field " & Field.Name & "." & Chr(13) & _
                                         "because this field accepts only phone values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -381,7 +381,7 @@ Module modContactCalculations
                 Try
                     ' CBool accepts "True"/"False" or numeric text, where non-zero is True; other
                     ' text such as "Yes" throws and is rejected.
-                    m_Bool = CBool(NewValue)
+                    bNewValue = CBool(NewValue)
                 Catch ex As Exception
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
                                     "because this field accepts only Yes/No values.", cAppName, _
@@ -389,10 +389,10 @@ Module modContactCalculations
                     Exit Function
                 End Try
                 Try
-                    Field.SetValue(Contact, m_Bool)
+                    Field.SetValue(Contact, bNewValue)
                     ' The Boolean comes back to the caller as "True" or "False" text for the
                     ' registry cache.
-                    Return m_Bool
+                    Return bNewValue
                 Catch ex As Exception
                     MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & ".", cAppName, _
                                     MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -422,11 +422,11 @@ Module modContactCalculations
         Key = CurrentUser.CreateSubKey(cAppKey & "\TempValues")
         ' A value cached in the registry under this field name overrides the contact's stored
         ' value, so a calculation sees what an earlier trigger wrote even before the contact is
-        ' re-read. cTest is the default that means "nothing cached"; only then is the contact
+        ' re-read. cNotStored is the default that means "nothing cached"; only then is the contact
         ' itself read.
-        ContactValue = CStr(Key.GetValue(Field.Name, cTest))   'different fieldnames are possible in other dbs
+        ContactValue = CStr(Key.GetValue(Field.Name, cNotStored))   'different fieldnames are possible in other dbs
         Key.Close()
-        If ContactValue = cTest Then
+        If ContactValue = cNotStored Then
             ContactValue = CStr(Field.GetValue(Contact))
         End If
 

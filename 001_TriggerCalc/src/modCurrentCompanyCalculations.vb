@@ -216,12 +216,12 @@ Module modCurrentCompanyCalculations
             ' uses "t", all in the current culture.
             Case FieldDataType.utDate, FieldDataType.utMoneyDate
                 If IsDate(NewValue) Then
-                    Dim sValue As Date = CDate(NewValue)
+                    Dim dValue As Date = CDate(NewValue)
                     Try
-                        Field.SetValue(cCurrentCompany, sValue)
-                        WriteDataToField = sValue.ToString("d")
+                        Field.SetValue(cCurrentCompany, dValue)
+                        WriteDataToField = dValue.ToString("d")
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & sValue.ToString("d") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & dValue.ToString("d") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     ' An empty result clears the field instead of being rejected. The other typed
@@ -367,12 +367,12 @@ Module modCurrentCompanyCalculations
 
             Case FieldDataType.utTime
                 If IsDate(NewValue) Then
-                    Dim sValue As Date = CDate(NewValue)
+                    Dim dValue As Date = CDate(NewValue)
                     Try
-                        Field.SetValue(cCurrentCompany, sValue)
-                        WriteDataToField = sValue.ToString("t")
+                        Field.SetValue(cCurrentCompany, dValue)
+                        WriteDataToField = dValue.ToString("t")
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & sValue.ToString("t") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        MessageBox.Show("Unable to write the value '" & dValue.ToString("t") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 Else
                     If NewValue = "" Then

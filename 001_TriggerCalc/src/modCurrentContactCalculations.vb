@@ -539,12 +539,12 @@ Module modCurrentContactCalculations
         ' will give back the old value
         ' --------------------
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\TempValues")
-        ' Any stored value, even an empty string, wins over the form and the database; cTest is
+        ' Any stored value, even an empty string, wins over the form and the database; cNotStored is
         ' only the default meaning "no entry". Entries under TempValues are not removed here, so a
         ' stored value keeps winning for later triggers on this field.
-        Dim sTempValue As String = CStr(Key.GetValue(Field.Name, cTest))
+        Dim sTempValue As String = CStr(Key.GetValue(Field.Name, cNotStored))
         Key.Close()
-        If sTempValue <> cTest Then
+        If sTempValue <> cNotStored Then
             Return sTempValue
         End If
 

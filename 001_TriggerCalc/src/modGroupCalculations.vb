@@ -363,12 +363,12 @@ Module modGroupCalculations
         ' The TempValues cache is keyed by field name alone, not by group, so a cached value is
         ' returned for every group.
         Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\TempValues")
-        ' cTest is a sentinel default that tells a missing registry entry apart from a stored
+        ' cNotStored is a sentinel default that tells a missing registry entry apart from a stored
         ' empty string. A cached value replaces the live field value, so later formulas see what
         ' earlier ones wrote.
-        GetFieldValue = CStr(Key.GetValue(Field.Name, cTest))
+        GetFieldValue = CStr(Key.GetValue(Field.Name, cNotStored))
         Key.Close()
-        If (GetFieldValue = cTest) Then
+        If (GetFieldValue = cNotStored) Then
             GetFieldValue = CStr(Field.GetValue(Group))
         End If
     End Function

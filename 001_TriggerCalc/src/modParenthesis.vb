@@ -8,14 +8,14 @@ Module modParenthesis
     ''' </summary>
     Public Function TreatParenthesis(ByVal Calc As String) As String
         Dim intPrefix As Integer
-        Dim Char_Renamed As String
+        Dim sChar As String
         intPrefix = 0
         ' Strips earlier marks first, so a second pass gives the same result instead of doubling
         ' them.
         If Calc.IndexOf("\;") > -1 Then Calc = RemoveAllSlashes(Calc) 'in case the sub is called twice !
         For Cnt As Integer = 1 To Calc.Length
-            Char_Renamed = Mid(Calc, Cnt, 1)
-            Select Case Char_Renamed
+            sChar = Mid(Calc, Cnt, 1)
+            Select Case sChar
                 Case "("
                     intPrefix += 1
                 Case ")"
@@ -23,9 +23,9 @@ Module modParenthesis
                 Case ";"
                     ' A depth below 2, including a negative depth after an extra ")", adds
                     ' nothing.
-                    Char_Renamed = AddSlashes(intPrefix) & Char_Renamed
+                    sChar = AddSlashes(intPrefix) & sChar
             End Select
-            TreatParenthesis = TreatParenthesis & Char_Renamed
+            TreatParenthesis = TreatParenthesis & sChar
         Next Cnt
     End Function
 
@@ -43,20 +43,20 @@ Module modParenthesis
     ''' before any other character is kept.
     ''' </summary>
     Private Function RemoveAllSlashes(ByVal str As String) As String
-        Dim Char_Renamed, NextChar As String
+        Dim sChar, NextChar As String
         For Cnt As Integer = 1 To str.Length
-            Char_Renamed = Mid(str, Cnt, 1)
-            Select Case Char_Renamed
+            sChar = Mid(str, Cnt, 1)
+            Select Case sChar
                 Case "\"
                     NextChar = Mid(str, Cnt + 1, 1)
                     Select Case NextChar
                         Case "\", ";"
-                            Char_Renamed = ""
+                            sChar = ""
                         Case Else
                     End Select
                 Case Else
             End Select
-            RemoveAllSlashes = RemoveAllSlashes & Char_Renamed
+            RemoveAllSlashes = RemoveAllSlashes & sChar
         Next Cnt
     End Function
 End Module
