@@ -44,7 +44,7 @@ Public Class FormBrowseForFolder
 
     Public ReturnedLocation As String
 
-    Private Sub FormLocation_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub FormBrowseForFolder_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Suppresses the restart message while Load sets the checkbox from the registry.
         bLoading = True

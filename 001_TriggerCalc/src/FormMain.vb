@@ -105,7 +105,7 @@ Public Class FormMain
     End Sub
 
     Private Sub btnRun_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRun.Click
-        Dim RadioButton As System.Windows.Forms.Control
+        Dim ctl As System.Windows.Forms.Control
         Dim tmpFileInfo, CalculationTrigger As FileInfoExt
         Dim i As Integer
         Dim iRadio As Integer = -1
@@ -126,9 +126,9 @@ Public Class FormMain
 
         ' Find what target records were selected
 
-        For Each RadioButton In gbTarget.Controls
-            If TypeOf RadioButton Is RadioButton Then
-                rChoice = CType(RadioButton, RadioButton)
+        For Each ctl In gbTarget.Controls
+            If TypeOf ctl Is RadioButton Then
+                rChoice = CType(ctl, RadioButton)
                 If rChoice.Checked Then
                     ' Tag holds "0" (current record), "1" (current lookup) or "2" (all records).
                     ' Option Strict Off converts it to Integer here. iRadio stays -1 if no button

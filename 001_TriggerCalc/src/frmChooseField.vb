@@ -24,7 +24,7 @@ Partial Public Class frmChooseField
     Private bChanged As Boolean = False
 
 #Region " Control Handlers "
-    Private Sub frmChoseField_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmChooseField_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim sLastAssigned As String
 
         ' CreateSubKey opens the key or creates it. On a first run GetValue returns Nothing, and

@@ -102,7 +102,7 @@ Public Class frmWizardCalc
 	''' Selects the whole name on each activation so typing replaces it. Any error while focusing is
 	''' ignored.
 	''' </summary>
-	Private Sub frmWizardTrigger_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
+	Private Sub frmWizardCalc_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
 		Try
 			txtCalc.SelectionStart = 0
 			txtCalc.SelectionLength = txtCalc.Text.Length

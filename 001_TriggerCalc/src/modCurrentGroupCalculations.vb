@@ -15,7 +15,7 @@ Imports Microsoft.Win32
 
 Module modCurrentGroupCalculations
 
-#Region " DECIMAL TYPES CONVERTION "
+#Region " PUBLIC METHODS "
 
 	''' <summary>
 	''' Reads the Calculation section, puts current field values into the formula and evaluates

@@ -17,17 +17,17 @@ Module Module1
 
     <STAThread()> _
     Public Sub Main()
-        Dim snippet(1) As String
+        Dim sInput(1) As String
         ' Read first, before connecting, so the handle is the window that was in front when this
         ' helper started.
         ACThwnd = modGetControl.GetForegroundWindow()
-        snippet(0) = "EntryTrigger"
+        sInput(0) = "EntryTrigger"
         ' Sent as decimal text, which is "0" when no focused field inside that window was found.
-        snippet(1) = CType(modGetControl.GetHandleOfActiveField(ACThwnd), String)
+        sInput(1) = CType(modGetControl.GetHandleOfActiveField(ACThwnd), String)
         'Call Connect to create address
         If Connect() Then
             'Add Request
-            Messenger.SendRequest("EntryTrigger", MessageTopic.ATopic, snippet)
+            Messenger.SendRequest("EntryTrigger", MessageTopic.ATopic, sInput)
         End If
         End
     End Sub
