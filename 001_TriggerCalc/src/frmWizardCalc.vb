@@ -374,19 +374,19 @@ Public Class frmWizardCalc
         End If
 
         Dim n As String
-        ' Case values follow the FieldType numbering (0 contact, 1 group, 2 company). The cast has
+        ' iTargetRecords holds a FieldType number. The cast has
         ' to match the descriptor type that CboTargetField was populated with for that
         ' TypeOfField. The P2 step refuses an empty target field, so SelectedItem is set here.
         Select Case iTargetRecords
-            Case 0
+            Case FieldType.Contact
                 Dim fd As Act.Framework.Contacts.ContactFieldDescriptor = CType(CboTargetField.SelectedItem, Act.Framework.Contacts.ContactFieldDescriptor)
                 n = fd.TableName & "." & fd.ColumnName
                 iniFileCalc.SetKeyValue("Calculation", "TargetField", n, False)
-            Case 2
+            Case FieldType.Company
                 Dim fd As Act.Framework.Companies.CompanyFieldDescriptor = CType(CboTargetField.SelectedItem, Act.Framework.Companies.CompanyFieldDescriptor)
                 n = fd.TableName & "." & fd.ColumnName
                 iniFileCalc.SetKeyValue("Calculation", "TargetField", n, False)
-            Case 1
+            Case FieldType.Group
                 Dim fd As Act.Framework.Groups.GroupFieldDescriptor = CType(CboTargetField.SelectedItem, Act.Framework.Groups.GroupFieldDescriptor)
                 n = fd.TableName & "." & fd.ColumnName
                 iniFileCalc.SetKeyValue("Calculation", "TargetField", n, False)

@@ -17,7 +17,7 @@ Module modCompanyCalculations
     Try
       Field = ACTAPP.ActFramework.Companies.GetCompanyFieldDescriptor(sTargetField)
     Catch Ex As Exception
-      MessageBox.Show("Unable to get field description for company target field!" & Chr(13) & "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      MessageBox.Show("Unable to get field description for company target field!" & vbCr & "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
       Exit Sub
     End Try
 
@@ -48,7 +48,7 @@ Module modCompanyCalculations
 
     NewValue = Eval(sCalc, True)
     If bAborted = True Then
-      MessageBox.Show("No data was written to the target field." & Chr(13) & Chr(13) & "Cause: " & sMsgBox, cAppName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+      MessageBox.Show("No data was written to the target field." & vbCr & vbCr & "Cause: " & sMsgBox, cAppName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
       bAborted = False
       Exit Sub
     ElseIf bFunctionWithoutResult = True Then
@@ -125,7 +125,7 @@ Module modCompanyCalculations
             Field.SetValue(Company, "")
             WriteDataToField = ""
           Else
-            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only date values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only date values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End If
         End If
 
@@ -165,7 +165,7 @@ Module modCompanyCalculations
             Field.SetValue(Company, "")
             WriteDataToField = ""
           Else
-            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only numeric (currency) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (currency) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End If
         End If
 
@@ -179,7 +179,7 @@ Module modCompanyCalculations
             MessageBox.Show("Unable to write the value '" & tmpDateTime.ToString("g") & "' to field " & Field.Name & ".", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End Try
         Else
-          MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only datetime values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+          MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only datetime values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
 
       Case Database.FieldDataType.utDecimal
@@ -209,7 +209,7 @@ Module modCompanyCalculations
             Field.SetValue(Company, "")
             WriteDataToField = ""
           Else
-            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End If
         End If
 
@@ -228,7 +228,7 @@ Module modCompanyCalculations
             Field.SetValue(Company, "")
             WriteDataToField = ""
           Else
-            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End If
         End If
 
@@ -239,19 +239,19 @@ Module modCompanyCalculations
             Field.SetValue(Company, NewValueTruncated)
             WriteDataToField = NewValueTruncated
           Catch ex As Exception
-            MessageBox.Show("Unable to write the value '" & NewValueTruncated & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Unable to write the value '" & NewValueTruncated & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End Try
         Else
           If NewValue = "" Then
             Field.SetValue(Company, "")
             WriteDataToField = ""
           Else
-            MessageBox.Show("Unable to write the value '" & NewValueTruncated & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Unable to write the value '" & NewValueTruncated & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End If
         End If
 
       Case Database.FieldDataType.utImageBlob
-        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only images.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only images.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
       Case Database.FieldDataType.utTime
         If IsDate(NewValue) Then
@@ -268,7 +268,7 @@ Module modCompanyCalculations
             Field.SetValue(Company, "")
             WriteDataToField = ""
           Else
-            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only time values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only time values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           End If
         End If
 
@@ -278,7 +278,7 @@ Module modCompanyCalculations
         Try
           tmpBoolean = CBool(NewValue)
         Catch ex As Exception
-          MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only Yes/No values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+          MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only Yes/No values.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
           Exit Function
         End Try
 
@@ -298,7 +298,7 @@ Module modCompanyCalculations
     Try
       Field = ACTAPP.ActFramework.Companies.GetCompanyFieldDescriptor(FieldName)
     Catch Ex As Exception
-      MessageBox.Show("Unable to retrieve the descriptor for company field '" & FieldName & "'." & Chr(13) & "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      MessageBox.Show("Unable to retrieve the descriptor for company field '" & FieldName & "'." & vbCr & "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
       Exit Function
     End Try
 

@@ -32,7 +32,7 @@ Module modContactCalculations
             ' read or written.
             fd = ACTAPP.ACTFramework.Contacts.GetContactFieldDescriptor(sTargetField)
         Catch ex As Exception
-            MessageBox.Show("Unable to get field description for contact target field!" & Chr(13) & _
+            MessageBox.Show("Unable to get field description for contact target field!" & vbCr & _
                             "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, _
                             MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
@@ -69,7 +69,7 @@ Module modContactCalculations
             ' repeated token is looked up only once. An unknown field yields Nothing, which
             ' concatenates as "" and gives an empty quoted value. Quotes in the value are doubled,
             ' so it stays one literal.
-            sCalc = sCalc.Replace(m.Value, Chr(34) & Replace(GetFieldValue(m.Value.Replace("[", "").Replace("]", ""), Contact), Chr(34), Chr(34) & Chr(34)) & Chr(34))
+            sCalc = sCalc.Replace(m.Value, ControlChars.Quote & Replace(GetFieldValue(m.Value.Replace("[", "").Replace("]", ""), Contact), ControlChars.Quote, ControlChars.Quote & ControlChars.Quote) & ControlChars.Quote)
         Next
 
         ' Treat parenthesis encountered in calc
@@ -98,7 +98,7 @@ Module modContactCalculations
         ' bAborted and bFunctionWithoutResult are shared flags set during Eval; they must be reset
         ' before leaving, or the next calculation would stop early too.
         If bAborted Then
-            MessageBox.Show("No data was written to the target field." & Chr(13) + Chr(13) + _
+            MessageBox.Show("No data was written to the target field." & vbCr + vbCr + _
                             "Cause: " & sMsgBox, cAppName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             bAborted = False
             Exit Sub
@@ -208,7 +208,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only date values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -252,7 +252,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only numeric (currency) values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -272,7 +272,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only datetime values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -302,7 +302,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only numeric (decimal) values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -324,7 +324,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only numeric (decimal) values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -338,7 +338,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, sPhone)
                         Return sPhone
                     Catch ex As Exception
-                        MessageBox.Show("Unable to write the value '" & sPhone & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & sPhone & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only phone values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
@@ -347,14 +347,14 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & sPhone & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & sPhone & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only phone values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
                 End If
             ' Picture fields are never written; this returns Nothing.
             Case FieldDataType.utImageBlob
-                MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                 "because this field accepts only images.", cAppName, _
                                 MessageBoxButtons.OK, MessageBoxIcon.Error)
             Case FieldDataType.utTime
@@ -372,7 +372,7 @@ Module modContactCalculations
                         Field.SetValue(Contact, "")
                         Return ""
                     Else
-                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                        MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                         "because this field accepts only time values.", cAppName, _
                                         MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -383,7 +383,7 @@ Module modContactCalculations
                     ' text such as "Yes" throws and is rejected.
                     bNewValue = CBool(NewValue)
                 Catch ex As Exception
-                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & _
+                    MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & _
                                     "because this field accepts only Yes/No values.", cAppName, _
                                     MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Function
@@ -406,7 +406,7 @@ Module modContactCalculations
         Try
             ContactField = ACTAPP.ACTFramework.Contacts.GetContactFieldDescriptor(FieldName)
         Catch ex As Exception
-            MessageBox.Show("Unable to retrieve the descriptor for contact field '" & FieldName & "'." & Chr(13) & _
+            MessageBox.Show("Unable to retrieve the descriptor for contact field '" & FieldName & "'." & vbCr & _
                    "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, _
                    MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Function

@@ -44,7 +44,7 @@ Module modCurrentGroupCalculations
 			GroupFieldDescriptor = ACTAPP.ActFramework.Groups.GetGroupFieldDescriptor(TargetField)
 		Catch exc As Exception
 			' Stops before evaluating anything, so no field is changed.
-			MessageBox.Show("Unable to get field description for Group target field!" & Chr(13) & "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			MessageBox.Show("Unable to get field description for Group target field!" & vbCr & "Maybe this calculation trigger was created in another database. See user's manual.", cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 			Exit Sub
 		End Try
 
@@ -91,7 +91,7 @@ Module modCurrentGroupCalculations
 			' bAborted and sMsgBox are set during Eval. The flag is reset so the next run
 			' starts clear.
 			If bAborted Then
-				MessageBox.Show("No data was written to the target field." & Chr(13) & Chr(13) & "Cause: " & sMsgBox, cAppName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+				MessageBox.Show("No data was written to the target field." & vbCr & vbCr & "Cause: " & sMsgBox, cAppName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
 				bAborted = False
 				Exit Sub
 			End If
@@ -229,7 +229,7 @@ Module modCurrentGroupCalculations
 		Try
 			Field = ACTAPP.ActFramework.Groups.GetGroupFieldDescriptor(FieldName)
 		Catch ex As Exception
-			MessageBox.Show("Unable to retrieve the descriptor for Group field '" & FieldName & "'." & Chr(13) & "Maybe this calculation trigger was created in another database. See user's manual.", _
+			MessageBox.Show("Unable to retrieve the descriptor for Group field '" & FieldName & "'." & vbCr & "Maybe this calculation trigger was created in another database. See user's manual.", _
 							cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 			Exit Function
 		End Try
@@ -275,7 +275,7 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, "")
 						Return ""
 					End If
-					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only date values.", _
+					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only date values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
@@ -335,7 +335,7 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, "")
 						Return ""
 					End If
-					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only numeric (currency) values.", _
+					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (currency) values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
@@ -359,7 +359,7 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, "")
 						Return ""
 					End If
-					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only datetime values.", _
+					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only datetime values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
@@ -398,7 +398,7 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, "")
 						Return ""
 					End If
-					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only numeric (decimal) values.", _
+					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
@@ -428,7 +428,7 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, "")
 						Return ""
 					End If
-					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only numeric (decimal) values.", _
+					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only numeric (decimal) values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
@@ -445,7 +445,7 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, sValue)
 						Return sValue
 					Catch ex As Exception
-						MessageBox.Show("Unable to write the value '" & sValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only phone values.", _
+						MessageBox.Show("Unable to write the value '" & sValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", _
 										cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 					End Try
 				Else
@@ -453,13 +453,13 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, "")
 						Return ""
 					End If
-					MessageBox.Show("Unable to write the value '" & sValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only phone values.", _
+					MessageBox.Show("Unable to write the value '" & sValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only phone values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
 			' Picture fields are never written. The function returns Nothing.
 			Case Act.Framework.Database.FieldDataType.utImageBlob
-				MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only images.", _
+				MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only images.", _
 								cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
 			Case Act.Framework.Database.FieldDataType.utTime
@@ -482,7 +482,7 @@ Module modCurrentGroupCalculations
 						Field.SetValue(cCurrentGroup, "")
 						Return ""
 					End If
-					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only time values.", _
+					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only time values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 				End If
 
@@ -494,7 +494,7 @@ Module modCurrentGroupCalculations
 					' other number is True. Other text ends up in the message below.
 					bValue = CBool(NewValue)
 				Catch ex As Exception
-					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & Chr(13) & "because this field accepts only Yes/No values.", _
+					MessageBox.Show("Unable to write the value '" & NewValue & "' to field " & Field.Name & "." & vbCr & "because this field accepts only Yes/No values.", _
 									cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 					' The function returns Nothing here, so the caller stores nothing.
 					Exit Function
