@@ -226,7 +226,7 @@ Partial Class frmEditor
         Me.CboACTFields.Sorted = True
         Me.CboACTFields.TabIndex = 7
         Me.ToolTip1.SetToolTip(Me.CboACTFields, "Insert a field")
-        Me.CboACTFields.TypeOfField = CType(CboACTFields.ACTFieldType.Unknown, CboACTFields.ACTFieldType)
+        Me.CboACTFields.TypeOfField = TriggerCalc.CboACTFields.ACTFieldType.Unknown
         '
         'rtbSyntax
         '

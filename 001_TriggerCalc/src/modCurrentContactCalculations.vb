@@ -205,14 +205,12 @@ Module modCurrentContactCalculations
     ''' </remarks>
     ''' ----------------------------------------------------------------------------------
     Private Function WriteContactData(ByVal Field As ContactFieldDescriptor, _
-                                      ByVal _
-                                      Overwrite As Overwrite, ByVal NewValue As String, ByVal oldValue As String, ByVal AppendChar As String) As String
+                                      ByVal Overwrite As Overwrite, ByVal NewValue As String, ByVal oldValue As String, ByVal AppendChar As String) As String
         ' Every failed write shows a message and falls through, and so does an Overwrite value not
         ' listed here. The function then returns Nothing, and the caller skips the registry
         ' update.
-        Select Case _
-            Overwrite
-            Case Overwrite.Never, Global.TriggerCalc.Overwrite.Always
+        Select Case Overwrite
+            Case Global.TriggerCalc.Overwrite.Never, Global.TriggerCalc.Overwrite.Always
                 Try
                     Return WriteDataToField(Field, NewValue)
                 Catch ex As Exception

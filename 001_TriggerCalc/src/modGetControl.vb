@@ -77,9 +77,8 @@ Module modGetControl
 
         Dim lngLen As Integer
         Dim lngRtn As Integer
-        Dim Dummy As Integer
         ' Get the length of the text in the control.
-        lngLen = SendMessage(hWnd, WM_GETTEXTLENGTH, Dummy, Dummy)
+        lngLen = SendMessage(hWnd, WM_GETTEXTLENGTH, 0, 0)
         ' WM_GETTEXT copies at most wParam - 1 characters plus a null. For "Smith" the length is
         ' 5, so the buffer holds 6.
         Dim lngLenTerm As Integer = lngLen + 1 ' Allow for terminator
