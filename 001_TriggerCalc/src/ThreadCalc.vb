@@ -85,8 +85,8 @@ Public Class ThreadCalc
             Try
                 Dim index As Integer
                 Dim oIniReader As IniReader
-                Dim u As Guid = ListContact.Item(i).ID
-                If Not u.ToString = curRecordID Then
+                Dim RecordID As Guid = ListContact.Item(i).ID
+                If Not RecordID.ToString = curRecordID Then
                     Key = Registry.CurrentUser.CreateSubKey(cAppKey)
                     Key.DeleteSubKey("TempValues", False)
                     Key.Close()

@@ -57,36 +57,36 @@ Partial Public Class frmChooseField
         Select Case _FieldType
             Case FieldType.Contact
                 Dim ctlDescriptor As Act.Framework.Contacts.ContactFieldDescriptor
-                Dim FieldEvents As frmAssignment
+                Dim formAssignment As frmAssignment
                 ' The cast only holds because Load filled the combo for this same _FieldType.
                 ctlDescriptor = CboTargetField.SelectedItem
                 ExitTrigger = iniTemp.ReadString(ctlDescriptor.Name, "Exit")
                 ' The "Change" entry is what frmAssignment receives as its EnterTrigger argument.
                 EnterTrigger = iniTemp.ReadString(ctlDescriptor.Name, "Change")
-                FieldEvents = New frmAssignment(ctlDescriptor, EnterTrigger, ExitTrigger)
+                formAssignment = New frmAssignment(ctlDescriptor, EnterTrigger, ExitTrigger)
                 ' Only OK sets bChanged. Once it is True, it stays True for the life of this
                 ' dialog.
-                If FieldEvents.ShowDialog = DialogResult.OK Then
+                If formAssignment.ShowDialog = DialogResult.OK Then
                     bChanged = True
                 End If
             Case FieldType.Company
                 Dim ctlDescriptor As Act.Framework.Companies.CompanyFieldDescriptor
-                Dim FieldEvents As frmAssignment
+                Dim formAssignment As frmAssignment
                 ctlDescriptor = CboTargetField.SelectedItem
                 ExitTrigger = iniTemp.ReadString(ctlDescriptor.Name, "Exit")
                 EnterTrigger = iniTemp.ReadString(ctlDescriptor.Name, "Change")
-                FieldEvents = New frmAssignment(ctlDescriptor, EnterTrigger, ExitTrigger)
-                If FieldEvents.ShowDialog = DialogResult.OK Then
+                formAssignment = New frmAssignment(ctlDescriptor, EnterTrigger, ExitTrigger)
+                If formAssignment.ShowDialog = DialogResult.OK Then
                     bChanged = True
                 End If
             Case FieldType.Group
                 Dim ctlDescriptor As Act.Framework.Groups.GroupFieldDescriptor
-                Dim FieldEvents As frmAssignment
+                Dim formAssignment As frmAssignment
                 ctlDescriptor = CboTargetField.SelectedItem
                 ExitTrigger = iniTemp.ReadString(ctlDescriptor.Name, "Exit")
                 EnterTrigger = iniTemp.ReadString(ctlDescriptor.Name, "Change")
-                FieldEvents = New frmAssignment(ctlDescriptor, EnterTrigger, ExitTrigger)
-                If FieldEvents.ShowDialog = DialogResult.OK Then
+                formAssignment = New frmAssignment(ctlDescriptor, EnterTrigger, ExitTrigger)
+                If formAssignment.ShowDialog = DialogResult.OK Then
                     bChanged = True
                 End If
         End Select
@@ -115,7 +115,7 @@ Partial Public Class frmChooseField
         Dim fsWriter As StreamWriter
         Dim Events As System.Collections.IEnumerator
         Dim fieldEvents As Act.Framework.MutableEntities.FieldEventsAttribute
-        Dim Editor As FileInfoExt
+        Dim ProgramFile As FileInfoExt
         Dim TriggerFile As FileInfoExt
 
         ' The button stays disabled while the report is built and comes back only after the report
@@ -148,26 +148,26 @@ Partial Public Class frmChooseField
                             ' skipped.
                             If fieldEvents.FieldEnter = "File://" & cAppPath & "\EntryTrigger.exe" Then
                                 If fieldEvents.FieldChange <> "None://" Then
-                                    Editor = New FileInfoExt(fieldEvents.FieldChange.Replace("File://", ""), Prefixes)
-                                    If Editor.Exists Then
-                                        If Editor.Extension = ".exe" Then
+                                    ProgramFile = New FileInfoExt(fieldEvents.FieldChange.Replace("File://", ""), Prefixes)
+                                    If ProgramFile.Exists Then
+                                        If ProgramFile.Extension = ".exe" Then
                                             ' A trigger is listed only if a .trg file with the
                                             ' same base name sits beside the .exe, e.g.
                                             ' "C:\Calc\Tax.exe" pairs with "C:\Calc\Tax.trg".
-                                            TriggerFile = New FileInfoExt(Editor.Fullname.Replace(".exe", ".trg"), Prefixes)
+                                            TriggerFile = New FileInfoExt(ProgramFile.Fullname.Replace(".exe", ".trg"), Prefixes)
                                             If TriggerFile.Exists Then
-                                                fsWriter.WriteLine(ctlDescriptor(i).DisplayName & " - On Change: " & Editor.TruncatedFileName)
+                                                fsWriter.WriteLine(ctlDescriptor(i).DisplayName & " - On Change: " & ProgramFile.TruncatedFileName)
                                             End If
                                         End If
                                     End If
                                 End If
                                 If fieldEvents.FieldLeave <> "None://" Then
-                                    Editor = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
-                                    If Editor.Exists Then
-                                        If Editor.Extension = ".exe" Then
-                                            TriggerFile = New FileInfoExt(Editor.Fullname.Replace(".exe", ".trg"), Prefixes)
+                                    ProgramFile = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
+                                    If ProgramFile.Exists Then
+                                        If ProgramFile.Extension = ".exe" Then
+                                            TriggerFile = New FileInfoExt(ProgramFile.Fullname.Replace(".exe", ".trg"), Prefixes)
                                             If TriggerFile.Exists Then
-                                                fsWriter.WriteLine(ctlDescriptor(i).DisplayName & " - On Exit: " & Editor.TruncatedFileName)
+                                                fsWriter.WriteLine(ctlDescriptor(i).DisplayName & " - On Exit: " & ProgramFile.TruncatedFileName)
                                             End If
                                         End If
                                     End If
@@ -189,23 +189,23 @@ Partial Public Class frmChooseField
                             fieldEvents = CType(Events.Current, Act.Framework.MutableEntities.FieldEventsAttribute)
                             If fieldEvents.FieldEnter = "File://" & cAppPath & "\EntryTrigger.exe" Then
                                 If fieldEvents.FieldChange <> "None://" Then
-                                    Editor = New FileInfoExt(fieldEvents.FieldChange.Replace("File://", ""), Prefixes)
-                                    If Editor.Exists Then
-                                        If Editor.Extension = ".exe" Then
-                                            TriggerFile = New FileInfoExt(Editor.Fullname.Replace(".exe", ".trg"), Prefixes)
+                                    ProgramFile = New FileInfoExt(fieldEvents.FieldChange.Replace("File://", ""), Prefixes)
+                                    If ProgramFile.Exists Then
+                                        If ProgramFile.Extension = ".exe" Then
+                                            TriggerFile = New FileInfoExt(ProgramFile.Fullname.Replace(".exe", ".trg"), Prefixes)
                                             If TriggerFile.Exists Then
-                                                fsWriter.WriteLine(comDescriptor(i).DisplayName & " - On Change: " & Editor.TruncatedFileName)
+                                                fsWriter.WriteLine(comDescriptor(i).DisplayName & " - On Change: " & ProgramFile.TruncatedFileName)
                                             End If
                                         End If
                                     End If
                                 End If
                                 If fieldEvents.FieldLeave <> "None://" Then
-                                    Editor = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
-                                    If Editor.Exists Then
-                                        If Editor.Extension = ".exe" Then
-                                            TriggerFile = New FileInfoExt(Editor.Fullname.Replace(".exe", ".trg"), Prefixes)
+                                    ProgramFile = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
+                                    If ProgramFile.Exists Then
+                                        If ProgramFile.Extension = ".exe" Then
+                                            TriggerFile = New FileInfoExt(ProgramFile.Fullname.Replace(".exe", ".trg"), Prefixes)
                                             If TriggerFile.Exists Then
-                                                fsWriter.WriteLine(comDescriptor(i).DisplayName & " - On Exit: " & Editor.TruncatedFileName)
+                                                fsWriter.WriteLine(comDescriptor(i).DisplayName & " - On Exit: " & ProgramFile.TruncatedFileName)
                                             End If
                                         End If
                                     End If
@@ -227,23 +227,23 @@ Partial Public Class frmChooseField
                             fieldEvents = CType(Events.Current, Act.Framework.MutableEntities.FieldEventsAttribute)
                             If fieldEvents.FieldEnter = "File://" & cAppPath & "\EntryTrigger.exe" Then
                                 If fieldEvents.FieldChange <> "None://" Then
-                                    Editor = New FileInfoExt(fieldEvents.FieldChange.Replace("File://", ""), Prefixes)
-                                    If Editor.Exists Then
-                                        If Editor.Extension = ".exe" Then
-                                            TriggerFile = New FileInfoExt(Editor.Fullname.Replace(".exe", ".trg"), Prefixes)
+                                    ProgramFile = New FileInfoExt(fieldEvents.FieldChange.Replace("File://", ""), Prefixes)
+                                    If ProgramFile.Exists Then
+                                        If ProgramFile.Extension = ".exe" Then
+                                            TriggerFile = New FileInfoExt(ProgramFile.Fullname.Replace(".exe", ".trg"), Prefixes)
                                             If TriggerFile.Exists Then
-                                                fsWriter.WriteLine(groupDescriptor(i).DisplayName & " - On Change: " & Editor.TruncatedFileName)
+                                                fsWriter.WriteLine(groupDescriptor(i).DisplayName & " - On Change: " & ProgramFile.TruncatedFileName)
                                             End If
                                         End If
                                     End If
                                 End If
                                 If fieldEvents.FieldLeave <> "None://" Then
-                                    Editor = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
-                                    If Editor.Exists Then
-                                        If Editor.Extension = ".exe" Then
-                                            TriggerFile = New FileInfoExt(Editor.Fullname.Replace(".exe", ".trg"), Prefixes)
+                                    ProgramFile = New FileInfoExt(fieldEvents.FieldLeave.Replace("File://", ""), Prefixes)
+                                    If ProgramFile.Exists Then
+                                        If ProgramFile.Extension = ".exe" Then
+                                            TriggerFile = New FileInfoExt(ProgramFile.Fullname.Replace(".exe", ".trg"), Prefixes)
                                             If TriggerFile.Exists Then
-                                                fsWriter.WriteLine(groupDescriptor(i).DisplayName & " - On Exit: " & Editor.TruncatedFileName)
+                                                fsWriter.WriteLine(groupDescriptor(i).DisplayName & " - On Exit: " & ProgramFile.TruncatedFileName)
                                             End If
                                         End If
                                     End If

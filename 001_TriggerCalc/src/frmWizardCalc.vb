@@ -310,8 +310,6 @@ Public Class frmWizardCalc
         Dim f As String
         Dim i As Integer
 
-        Dim iTemp As Integer
-
         cboCalc.Items.Clear()
 
         For Each f In Directory.GetFiles(sDataPath)
@@ -320,7 +318,7 @@ Public Class frmWizardCalc
                 ' The prefix may appear anywhere in the core name, not only at its start. Prefixes
                 ' is indexed by the FieldType value.
                 If d.CoreFileName.IndexOf(Prefixes(FieldType)) > -1 Then
-                    iTemp = cboCalc.Items.Add(d)
+                    cboCalc.Items.Add(d)
                 End If
             End If
         Next

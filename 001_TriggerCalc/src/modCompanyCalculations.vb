@@ -56,13 +56,13 @@ Module modCompanyCalculations
       Exit Sub
     End If
 
-    Dim tmp As String
+    Dim sWritten As String
 
-    If NewValue <> Nothing Then tmp = WriteCompanyData(Company, Field, iOverwrite, NewValue, sTargetFieldValue, sAppend)
+    If NewValue <> Nothing Then sWritten = WriteCompanyData(Company, Field, iOverwrite, NewValue, sTargetFieldValue, sAppend)
 
-    If tmp <> Nothing Then
+    If sWritten <> Nothing Then
       Key = Registry.CurrentUser.CreateSubKey(cAppKey & "\TempValues")
-      Key.SetValue(sTargetField, tmp)
+      Key.SetValue(sTargetField, sWritten)
       Key.Close()
     End If
   End Sub

@@ -407,20 +407,20 @@ Module modCurrentGroupCalculations
 				If IsNumeric(NewValue) Then
 
 					' try to convert result of calc to target field data type
-					Dim sngValue As Decimal
-					Dim shValue As Integer
+					Dim decValue As Decimal
+					Dim iValue As Integer
 
-					sngValue = CDec(NewValue)
+					decValue = CDec(NewValue)
 					' Rounds to a whole number through text: 3.6 gives "4" and then 4.
-					shValue = CInt(sngValue.ToString("0"))
+					iValue = CInt(decValue.ToString("0"))
 
 					Try
 
-						Field.SetValue(cCurrentGroup, shValue)
-						Return shValue.ToString
+						Field.SetValue(cCurrentGroup, iValue)
+						Return iValue.ToString
 
 					Catch ex As Exception
-						MessageBox.Show("Unable to write the value '" & shValue.ToString & "' to field " & Field.Name & ".", _
+						MessageBox.Show("Unable to write the value '" & iValue.ToString & "' to field " & Field.Name & ".", _
 										cAppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 					End Try
 				Else

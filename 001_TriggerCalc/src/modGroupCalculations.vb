@@ -56,12 +56,12 @@ Module modGroupCalculations
 
         'replace the references of fields with their values
         Dim oRegex As New Regex("\[{1}\w*\.\w*\]{1}") 'This regex returns all field names specified in the calculation string
-        Dim iMatches As MatchCollection
-        Dim iMatch As Match
-        iMatches = oRegex.Matches(sCalc)
-        For Each iMatch In iMatches
+        Dim oMatches As MatchCollection
+        Dim oMatch As Match
+        oMatches = oRegex.Matches(sCalc)
+        For Each oMatch In oMatches
             'replace the fields in the calc string with their current value
-            sCalc = sCalc.Replace(iMatch.Value, """" & Replace(GetFieldValue(iMatch.Value.Replace("[", "").Replace("]", ""), Group), """", """""") & """")
+            sCalc = sCalc.Replace(oMatch.Value, """" & Replace(GetFieldValue(oMatch.Value.Replace("[", "").Replace("]", ""), Group), """", """""") & """")
         Next
 
         ' Reset global parser state before each evaluation.
