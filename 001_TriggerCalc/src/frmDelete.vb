@@ -85,15 +85,8 @@ Public Class frmDelete
         Dim oFileInfo As System.IO.FileInfo
         Dim sFile As String
 
-        ' The prefix comes from the record type whose files the list shows.
-        Select Case m_FieldType
-            Case FieldType.Contact
-                sFile = sDataPath & "\" & Prefixes(FieldType.Contact) & FileName & m_sExtension
-            Case FieldType.Group
-                sFile = sDataPath & "\" & Prefixes(FieldType.Group) & FileName & m_sExtension
-            Case FieldType.Company
-                sFile = sDataPath & "\" & Prefixes(FieldType.Company) & FileName & m_sExtension
-        End Select
+        ' The prefix comes from the record type whose files the list shows, as in Populate.
+        sFile = sDataPath & "\" & Prefixes(m_FieldType) & FileName & m_sExtension
 
         oFileInfo = New System.IO.FileInfo(sFile)
         If oFileInfo.Exists Then oFileInfo.Delete()
